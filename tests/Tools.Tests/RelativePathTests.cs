@@ -1,0 +1,10 @@
+using Xunit;
+
+public class RelativePathTests
+{
+    [Fact]
+    public void ConvertGivesPathRelativeToFolder()
+    {
+        Assert.Equal(@"..\..\d\f.txt", Tools.RelativePath.Convert(@"C:\a\b\c", @"C:\a\d\f.txt"));
+    }
+}
