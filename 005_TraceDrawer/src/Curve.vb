@@ -2429,7 +2429,7 @@ Imports System.Xml
         yValue = CURVE_VALUE_MISSING
       Else
         ' The value itself comes from TraceDrawer.Math.Interpolate on the two bracketing points.
-        yValue = TraceDrawer.Math.Interpolate(_xValues(equalPointIndex), _yValues(equalPointIndex), _xValues(equalPointIndex + stepindex), _yValues(equalPointIndex + stepindex), xValue)
+        yValue = MathFunctions.Interpolate(_xValues(equalPointIndex), _yValues(equalPointIndex), _xValues(equalPointIndex + stepindex), _yValues(equalPointIndex + stepindex), xValue)
       End If
 
     Else

@@ -693,12 +693,12 @@ Imports System.Globalization
                 If Me._numberOfPoints > 0 Then
                     ' NonEquidistantMean is handed both arrays along with the _meanValue and _sd
                     ' fields.
-                    TraceDrawer.Math.NonEquidistantMean(a, b, Me._meanValue, Me._sd)
+                    MathFunctions.NonEquidistantMean(a, b, Me._meanValue, Me._sd)
                 End If
 
                 'calculate gradient
                 If Me._numberOfPoints >= 4 Then
-                    Me._slope = TraceDrawer.Math.Slope(a, b)
+                    Me._slope = MathFunctions.Slope(a, b)
                 Else
                     Me._sd = VALUE_MISSING
                     Me._slope = VALUE_MISSING

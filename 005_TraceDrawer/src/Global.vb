@@ -1,5 +1,6 @@
 Imports System.Globalization
 Imports System.Text.RegularExpressions
+Namespace Global
 
 ''' <summary>
 ''' Holds the program-wide constants and shared state, and runs startup. main reads the config
@@ -922,3 +923,4 @@ Module [Global]
         cursorBitmap.Dispose()
     End Function
 End Module
+End Namespace

@@ -1,4 +1,4 @@
-Module Math
+Module MathFunctions
     ''' <summary>
     ''' Least-squares slope: sum((x-mx)(y-my)) / sum((x-mx)^2); the Sum-named variables hold the
     ''' means. Example: x {1,2,3}, y {2,4,6} gives 4/2 = 2. All-equal x gives 0/0, NaN.
