@@ -428,6 +428,10 @@ namespace rmathmc
                                 curCrv.targetOOMBrk56(scaledParam);
                                 ssq = curCrv.getSsqr() + ssq;
                                 break;
+                            case 20:
+                                curCrv.targetOTfixQrk56(scaledParam);
+                                ssq = curCrv.getSsqr() + ssq;
+                                break;
                             default:
                                 ssq = 0.0;
                                 break;
