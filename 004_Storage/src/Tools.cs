@@ -15,8 +15,9 @@ using System.Reflection;
 using System.Windows.Forms;
 using System.Text;
 using System.Diagnostics;
+using Storage;
 
-namespace Storage
+namespace Tools
 {
 	public static class Tools
 	{
