@@ -110,7 +110,7 @@ Public Class InteractionMapExportData
             If Not _factoryMode Then Throw New InvalidOperationException()
             Dim imapNode As XmlElement = DirectCast(doc.SelectSingleNode(_XML_IMAP_ROOT), XmlElement)
             If imapNode Is Nothing Then Throw New InteractionMapExportException(InteractionMapExportException.IMapExceptionType.InvalidFileFormat)
-            _fileVersion = imapNode.Attributes.Item(_XML_VERSION).Value
+            _fileVersion = imapNode.Attributes.ItemOf(_XML_VERSION).Value
             imapNode.Attributes.RemoveNamedItem(_XML_CHECKSUM)
             CalculateCheckSum(doc.OuterXml)
             imapNode.Attributes.Append(doc.CreateAttribute(_XML_CHECKSUM)).Value = _checkSum.ToString(Globalization.NumberFormatInfo.InvariantInfo)
@@ -262,8 +262,8 @@ Public Class InteractionMapExportData
 
         If iMap Is Nothing Then Throw New InteractionMapExportException(InteractionMapExportException.IMapExceptionType.InvalidFileFormat)
 
-        _fileVersion = iMap.Attributes.Item(_XML_VERSION).Value
-        _licenseKey = iMap.Attributes.Item(_XML_LICENSE_KEY).Value
+        _fileVersion = iMap.Attributes.ItemOf(_XML_VERSION).Value
+        _licenseKey = iMap.Attributes.ItemOf(_XML_LICENSE_KEY).Value
 
         ' --- Read data from file. -------------------------------------
         ' Description.
@@ -310,7 +310,7 @@ Public Class InteractionMapExportData
         curveNodeList = iMap.SelectNodes(_XML_FIT_PROPERTIES & "/" & _XML_PROPERTY)
         _fitProperties = New Dictionary(Of String, String)
         For Each curve In curveNodeList
-            _fitProperties.Add(curve.Attributes.Item(_XML_KEY).Value, curve.Attributes.Item(_XML_VALUE).Value)
+            _fitProperties.Add(curve.Attributes.ItemOf(_XML_KEY).Value, curve.Attributes.ItemOf(_XML_VALUE).Value)
         Next
 
         ' Sources.
@@ -322,10 +322,10 @@ Public Class InteractionMapExportData
             Dim table As Dictionary(Of String, String)
 
             table = New Dictionary(Of String, String)
-            _sourceProperties.Add(curve.Attributes.Item(_XML_NAME).Value, table)
+            _sourceProperties.Add(curve.Attributes.ItemOf(_XML_NAME).Value, table)
             nodes = curve.SelectNodes(_XML_PROPERTY)
             For Each node In nodes
-                table.Add(node.Attributes.Item(_XML_KEY).Value, node.Attributes.Item(_XML_VALUE).Value)
+                table.Add(node.Attributes.ItemOf(_XML_KEY).Value, node.Attributes.ItemOf(_XML_VALUE).Value)
             Next
         Next
     End Sub
@@ -521,7 +521,7 @@ Public Class InteractionMapExportData
     Private Function LoadCurveXYC(ByVal node As XmlNode) As CurveXYC
         Dim curve As CurveXYC
         curve = New CurveXYC
-        curve.id = node.Attributes.Item(_XML_NAME).Value
+        curve.id = node.Attributes.ItemOf(_XML_NAME).Value
         Dim xNode As XmlNode = node.SelectSingleNode(_XML_X)
         Dim str As String = xNode.InnerText
         CleanDataString(str)

@@ -1,4 +1,4 @@
-Public Class AboutForm2
+Partial Public Class AboutForm2
     Inherits System.Windows.Forms.Form
 
     Private components As System.ComponentModel.IContainer

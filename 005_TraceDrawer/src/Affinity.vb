@@ -256,7 +256,7 @@ Partial Public Class Affinity
   ''' <summary>
   ''' The form is created once and reused, so tabPageSize takes effect only on the first call.
   ''' </summary>
-  Public ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As Size) As TabPage
+  Public ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As Size) As TabPage Implements IEvaluationTool.TabPage
     Get
       If Not _handlerAdded Then
         _handlerAdded = True
@@ -295,19 +295,19 @@ Partial Public Class Affinity
     End Get
   End Property
 
-  Public ReadOnly Property PrintTablesStampaXML() As System.Collections.ArrayList
+  Public ReadOnly Property PrintTablesStampaXML() As System.Collections.ArrayList Implements IEvaluationTool.PrintTablesStampaXML
     Get
       Return GetStampaResultTables()
     End Get
   End Property
 
-  Public ReadOnly Property PrintTablesValuesStampa() As System.Collections.ArrayList
+  Public ReadOnly Property PrintTablesValuesStampa() As System.Collections.ArrayList Implements IEvaluationTool.PrintTablesValuesStampa
     Get
       Return GetStampaResultValues()
     End Get
   End Property
 
-  Public ReadOnly Property PrintTablesRTF() As String
+  Public ReadOnly Property PrintTablesRTF() As String Implements IEvaluationTool.PrintTablesRTF
     Get
       Return GetRTFResultTables()
     End Get
@@ -878,7 +878,7 @@ Partial Public Class Affinity
     For Each curve In _curves
       ' Item returns the trace's interval with this name. Traces that lack the interval are
       ' skipped.
-      curveInterval = curve.Item(_affinityCurveIntervalName)
+      curveInterval = curve(_affinityCurveIntervalName)
       If Not curveInterval Is Nothing Then
         ' The interval inherits the trace's visibility, so a hidden trace produces a hidden point
         ' that is left out of the merged curve.
@@ -896,7 +896,7 @@ Partial Public Class Affinity
     For Each curveInterval In intervals
       ' The selected statistic of the interval, for example Average, becomes the y-value of the
       ' point.
-      signal = curveInterval.Item(DirectCast(valueType, CurveInterval.CurveInitervalValue))
+      signal = curveInterval(DirectCast(valueType, CurveInterval.CurveInitervalValue))
       concentrationCurve = New Curve(curveInterval.Curve.LigandConcentration.ToString(_preferences.NumberFormatScientific), "", curveInterval.Curve.RunID, Drawing.Color.Blue)
       concentrationCurve.Ligand = curveInterval.Curve.Ligand
       concentrationCurve.LigandConcentration = curveInterval.Curve.LigandConcentration
@@ -1038,19 +1038,19 @@ Partial Public Class Affinity
     ' Each model maps to its own target function in the fitter.
     Select Case _affinityFitModel
       Case AffinityFitModel.Affinity
-        targetfcn = rmathif.RMath.targetfcn.nllstSignalHiLo
+        targetfcn = rmathif.RMath.targetfcn.Affinity
       Case AffinityFitModel.AffinityAggregation
-        targetfcn = rmathif.RMath.targetfcn.nllstSignalHiLoAggregation
+        targetfcn = rmathif.RMath.targetfcn.AffinityWithAggregation
       Case AffinityFitModel.AffinityOffset
-        targetfcn = rmathif.RMath.targetfcn.nllstSignalHiLoOffset
+        targetfcn = rmathif.RMath.targetfcn.AffinityWithOffset
       Case AffinityFitModel.AffinityOneToTwo
-        targetfcn = rmathif.RMath.targetfcn.nllstSignalHiLoOneToTwo
+        targetfcn = rmathif.RMath.targetfcn.AffinityOneToTwo
       Case AffinityFitModel.EC50HiLo
-        targetfcn = rmathif.RMath.targetfcn.nllstSignalHiLoEC50hiLo
+        targetfcn = rmathif.RMath.targetfcn.EC50hilo
       Case AffinityFitModel.EC50LoHi
-        targetfcn = rmathif.RMath.targetfcn.nllstSignalHiLoEC50LoHi
+        targetfcn = rmathif.RMath.targetfcn.EC50lohi
       Case AffinityFitModel.Linear
-        targetfcn = rmathif.RMath.targetfcn.nllstSignalHiLoLinear
+        targetfcn = rmathif.RMath.targetfcn.Linear
       Case Else
         Throw New Exception("Unknown fit model")
     End Select

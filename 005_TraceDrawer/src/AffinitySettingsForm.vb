@@ -92,7 +92,7 @@ Public Class AffinitySettingsForm
                 item = New ListViewItem(row)
 
                 ' Check the box if not constant
-                If (fitArg.argumentType <> rmathif.FitArgument.FitArgumentType.FIT_ARG_CONST) Then
+                If (fitArg.argumentType <> rmathif.FitArgument.FitArgumentType.Constant) Then
                     item.Checked = True
                 Else
                     item.Checked = False
@@ -123,9 +123,9 @@ Public Class AffinitySettingsForm
                 ' Types are written into _arguments as rows are visited, so a failed check can
                 ' leave earlier rows already updated in the working array. They reach the item
                 ' only through a later accepted OK.
-                _arguments(i).argumentType = rmathif.FitArgument.FitArgumentType.FIT_ARG_VARIABLE
+                _arguments(i).argumentType = rmathif.FitArgument.FitArgumentType.Global
             Else
-                _arguments(i).argumentType = rmathif.FitArgument.FitArgumentType.FIT_ARG_CONST
+                _arguments(i).argumentType = rmathif.FitArgument.FitArgumentType.Constant
             End If
 
             ' Read value

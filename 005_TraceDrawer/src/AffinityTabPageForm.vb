@@ -584,13 +584,13 @@ Public Class AffinityTabPageForm
             ' A bad-data error whose inner error is a non-finite value, a non-convergence or an
             ' index out of range is shown to the user as too few data points; every other math
             ' error goes to the general handler.
-            If ex.Type = rmathif.RMathException.ExceptionType.EXCEPT_RMATH_BADDATA Then
+            If ex.Type = rmathif.RMathException.ExceptionType.InitiationFailed Then
                 If ex.InnerException IsNot Nothing AndAlso TypeOf ex.InnerException Is rmathif.RMathException Then
                     Dim rmathEx As rmathif.RMathException = CType(ex.InnerException, rmathif.RMathException)
-                    If rmathEx.Type = rmathif.RMathException.ExceptionType.EXCEPT_RMATH_BADFINITE Then
+                    If rmathEx.Type = rmathif.RMathException.ExceptionType.TooShortCurve Then
                         MsgBox("There are too few data points for a fit.", MsgBoxStyle.Information + MsgBoxStyle.OKOnly, "TraceDrawer")
                         Exit Sub
-                    ElseIf rmathEx.Type = rmathif.RMathException.ExceptionType.EXCEPT_RMATH_NONC Then
+                    ElseIf rmathEx.Type = rmathif.RMathException.ExceptionType.TooFewDegreesOfFreedom Then
                         MsgBox("There are too few data points for a fit.", MsgBoxStyle.Information + MsgBoxStyle.OKOnly, "TraceDrawer")
                         Exit Sub
                     End If

@@ -23,6 +23,14 @@ Public Interface IEvaluationTool
     ReadOnly Property EvaluationType() As String
     ReadOnly Property CompanyLicenseCode() As String
     ReadOnly Property DisableGeneralTabs() As Integer()
+    ''' <summary>
+    ''' The tool's tab page, built for the main window at the given size; the main window reads it
+    ''' as the default property, activeEvaluationTool(Me, size).
+    ''' </summary>
+    Default ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As Size) As System.Windows.Forms.TabPage
+    ReadOnly Property PrintTablesValuesStampa() As ArrayList
+    ReadOnly Property PrintTablesStampaXML() As ArrayList
+    ReadOnly Property PrintTablesRTF() As String
     Sub Initiate(ByVal id As String, ByVal displayName As String)
     Sub Update()
     Sub SaveToolXML(ByVal parentNode As Xml.XmlNode, ByVal progressForm As ProgressForm)

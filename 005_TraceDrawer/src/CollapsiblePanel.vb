@@ -12,7 +12,7 @@ Imports System.ComponentModel
 ''' </summary>
 <ToolboxBitmap(GetType(CollapsiblePanel), "CollapsiblePanel.bmp")> _
 Public Class CollapsiblePanel
-    Dim _text As String
+    Dim _text As String = ""
     Dim _minimized As Boolean
     ''' <summary>
     ''' Height restored on expanding; first taken in InitializeComponent, then updated by the Resize

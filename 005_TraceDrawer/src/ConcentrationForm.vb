@@ -61,7 +61,7 @@ Public Class ConcentrationForm
     Private _colorRotator As ColorRotator
 
 #Region "Chart declares"
-    Private WithEvents _zoomToExtentsMenuItem As MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
     ''' <summary>
     ''' The single vertical cursor; its X is in axis units and it spans the full chart height. It is
     ''' created once and re-added after each GraphObjList.Clear.
@@ -682,16 +682,16 @@ Public Class ConcentrationForm
         End Try
     End Function
 
-    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal menu As System.Windows.Forms.ContextMenu, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) _
+    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal menu As ContextMenuStrip, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) _
             Handles _chart.ContextMenuBuilder
         Try
             Dim removeItems As New ArrayList
-            Dim unzoomItem As MenuItem = Nothing
-            Dim menu1 As MenuItem
+            Dim unzoomItem As ToolStripItem = Nothing
+            Dim menu1 As ToolStripItem
             ' Items are collected first and removed afterwards, because removing from MenuItems
             ' while enumerating it would break the For Each. Matching is by ZedGraph's own menu
             ' texts, so only those exact labels are removed.
-            For Each menu1 In menu.MenuItems
+            For Each menu1 In menu.Items
                 If menu1 IsNot Nothing Then
                     Select Case menu1.Text
                         Case "Copy"
@@ -724,17 +724,17 @@ Public Class ConcentrationForm
             Next
             For Each menu1 In removeItems
                 ' Remove the remains from ZedGraph
-                menu.MenuItems.Remove(menu1)
+                menu.Items.Remove(menu1)
             Next
             ' Un-Zoom is kept but moved to the end of the menu, just above the new Zoom to extents
             ' item.
             If unzoomItem IsNot Nothing Then
-                menu.MenuItems.Add(unzoomItem)
+                menu.Items.Add(unzoomItem)
             End If
             ' The menu is rebuilt on every right-click, and assigning the WithEvents field moves
             ' its Click handler to the new item.
-            _zoomToExtentsMenuItem = New MenuItem("&Zoom to extents")
-            menu.MenuItems.Add(_zoomToExtentsMenuItem)
+            _zoomToExtentsMenuItem = New ToolStripMenuItem("&Zoom to extents")
+            menu.Items.Add(_zoomToExtentsMenuItem)
 
         Catch ex As Exception
             OnException(ex)

@@ -269,19 +269,19 @@ Public Class CreateArrowForm
 
             ' All three fields are tested, and each failure takes focus, so focus ends on the last
             ' invalid field. The axis value is checked even when the guide line is off.
-            If Not StringToDouble(_sizeTextBox.Text, Nothing) Then
+            If Not StringToDouble(_sizeTextBox.Text, 0.0) Then
                 _sizeTextBox.SelectAll()
                 _sizeTextBox.Focus()
                 validated = False
             End If
 
-            If Not StringToDouble(_lineWidthTextBox.Text, Nothing) Then
+            If Not StringToDouble(_lineWidthTextBox.Text, 0.0) Then
                 _lineWidthTextBox.SelectAll()
                 _lineWidthTextBox.Focus()
                 validated = False
             End If
 
-            If Not StringToDouble(_axisValueTextBox.Text, Nothing) Then
+            If Not StringToDouble(_axisValueTextBox.Text, 0.0) Then
                 _axisValueTextBox.SelectAll()
                 _axisValueTextBox.Focus()
                 validated = False

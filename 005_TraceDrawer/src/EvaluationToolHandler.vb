@@ -1,4 +1,4 @@
-Imports LicenseCheck
+Imports TraceDrawer.LicenseCheck
 
 ''' <summary>
 ''' Holds one template instance per available evaluation tool, in display order, plus a menu item

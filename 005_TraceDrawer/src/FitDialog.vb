@@ -106,7 +106,7 @@ Public Class FitDialog
         ' are assigned only in the OK branch below.
         _fitArguments = _kineticsItem.CopyFitArguments(_kineticsItem.FitArguments)
         _perSetIDHash = CType(_kineticsItem.PerSetIds.Clone(), Hashtable)
-        _visibleCurves = _kineticsItem.VisibleCurves
+        _visibleCurves = _kineticsItem.VisibleCurves(True)
 
         ' Initialize lays out and fills the grids first. The height is then clamped to the
         ' screen's working area, and the form is moved to the top when it was taller.

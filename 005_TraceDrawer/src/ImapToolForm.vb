@@ -59,11 +59,11 @@ Public Class ImapToolForm
     ''' WithEvents fields are reassigned each time the chart context menu is built, so their Handles
     ''' clauses always follow the newest menu item instances.
     ''' </summary>
-    Private WithEvents _export3DMenuItem As MenuItem
-    Private WithEvents _exportMenuItem As MenuItem
-    Private WithEvents _copyPeaksMenuItem As MenuItem
-    Private WithEvents _pastePeaksMenuItem As MenuItem
-    Private WithEvents _clearPeaksMenuItem As MenuItem
+    Private WithEvents _export3DMenuItem As ToolStripMenuItem
+    Private WithEvents _exportMenuItem As ToolStripMenuItem
+    Private WithEvents _copyPeaksMenuItem As ToolStripMenuItem
+    Private WithEvents _pastePeaksMenuItem As ToolStripMenuItem
+    Private WithEvents _clearPeaksMenuItem As ToolStripMenuItem
     ''' <summary>
     ''' Mirrors the radius box through its ValueChanged handler. Callers pass it minus one as the
     ''' pattern radius for the cursor and for manual peak edits.
@@ -881,32 +881,32 @@ Public Class ImapToolForm
     ''' Keeps only ZedGraph's first default item, relabelled as copy to clipboard, and replaces the
     ''' rest with this form's commands. Paste and clear are disabled once the map is finalized.
     ''' </summary>
-    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, ByVal menu As System.Windows.Forms.ContextMenu, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
-        Dim item As MenuItem
+    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, ByVal menu As ContextMenuStrip, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
+        Dim item As ToolStripItem
         Try
-            item = menu.MenuItems(0)
-            menu.MenuItems.Clear()
+            item = menu.Items(0)
+            menu.Items.Clear()
             item.Text = "&Copy to clipboard"
-            menu.MenuItems.Add(item)
+            menu.Items.Add(item)
             ' Fresh items are built on every menu opening. Assigning them to the WithEvents fields
             ' moves the Handles wiring to these new instances.
-            _exportMenuItem = New MenuItem("&Export image...")
-            menu.MenuItems.Add(_exportMenuItem)
+            _exportMenuItem = New ToolStripMenuItem("&Export image...")
+            menu.Items.Add(_exportMenuItem)
             ' The file is checked each time the menu opens, so the item appears or disappears as
             ' the viewer is installed or removed.
             If _im3DViewerPath.Length > 0 AndAlso IO.File.Exists(_im3DViewerPath) Then
-                _export3DMenuItem = New MenuItem("&Open 3D viewer...")
-                menu.MenuItems.Add(_export3DMenuItem)
+                _export3DMenuItem = New ToolStripMenuItem("&Open 3D viewer...")
+                menu.Items.Add(_export3DMenuItem)
             End If
-            menu.MenuItems.Add("-")
-            _copyPeaksMenuItem = New MenuItem("C&opy peak groups")
-            menu.MenuItems.Add(_copyPeaksMenuItem)
-            _pastePeaksMenuItem = New MenuItem("&Paste peak groups")
-            menu.MenuItems.Add(_pastePeaksMenuItem)
+            menu.Items.Add("-")
+            _copyPeaksMenuItem = New ToolStripMenuItem("C&opy peak groups")
+            menu.Items.Add(_copyPeaksMenuItem)
+            _pastePeaksMenuItem = New ToolStripMenuItem("&Paste peak groups")
+            menu.Items.Add(_pastePeaksMenuItem)
             _pastePeaksMenuItem.Enabled = Not _imapItem.Finalized
-            menu.MenuItems.Add("-")
-            _clearPeaksMenuItem = New MenuItem("C&lear peak groups")
-            menu.MenuItems.Add(_clearPeaksMenuItem)
+            menu.Items.Add("-")
+            _clearPeaksMenuItem = New ToolStripMenuItem("C&lear peak groups")
+            menu.Items.Add(_clearPeaksMenuItem)
             _clearPeaksMenuItem.Enabled = Not _imapItem.Finalized
         Catch ex As Exception
             OnException(ex)

@@ -278,7 +278,7 @@ Public Class InteractionMapTool
         ' The form isn't serialized and may be missing after a load, so it is created here on
         ' demand. The image name reaches the caller through ByRef.
         If _imapForm Is Nothing Then
-            _imapForm = New ImapToolForm(Me)
+            _imapForm = New ImapToolForm(Me, Size.Empty, False)
         End If
         Return _imapForm.GetImapBitmapWithGroups
     End Function
@@ -337,21 +337,21 @@ Public Class InteractionMapTool
     End Property
 
     ' build the resulf table and return as RTF snippet
-    Public ReadOnly Property PrintTablesRTF() As System.String
+    Public ReadOnly Property PrintTablesRTF() As System.String Implements IEvaluationTool.PrintTablesRTF
         Get
             Return GetRTFResultTables()
         End Get
     End Property
 
     ' collection of tables: evaluation tool can pass back a variable number of tables. Each table will be place in a row in the run print table. Table is an XML element returnedd by PrintTools.CreateStampaTable
-    Public ReadOnly Property PrintTablesStampaXML() As System.Collections.ArrayList
+    Public ReadOnly Property PrintTablesStampaXML() As System.Collections.ArrayList Implements IEvaluationTool.PrintTablesStampaXML
         Get
             Return GetStampaResultTables()
         End Get
     End Property
 
     ' collection of values: Values are are passed back in a single table where the number of columns is equal to the number of our tables.  Value can be a text, number, RTF font reference, XML Stampa object (PrintTools.CreateStampaText etc.)
-    Public ReadOnly Property PrintTablesValuesStampa() As System.Collections.ArrayList
+    Public ReadOnly Property PrintTablesValuesStampa() As System.Collections.ArrayList Implements IEvaluationTool.PrintTablesValuesStampa
         Get
             Return GetStampaResultValues()
         End Get
@@ -652,7 +652,7 @@ Public Class InteractionMapTool
     ''' re-attaches the form's main-GUI handlers on every request before returning the form's tab
     ''' page.
     ''' </summary>
-    Public ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As Size) As System.Windows.Forms.TabPage
+    Public ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As Size) As System.Windows.Forms.TabPage Implements IEvaluationTool.TabPage
         Get
             _imapMainGUI = mainGUI
             If _imapForm Is Nothing Then
@@ -808,7 +808,7 @@ Public Class InteractionMapTool
             ' afterwards. The result is non-Nothing only if that construction stored a bitmap
             ' through Imap_BitmapWithoutPeakGroups.
             If _imapWithoutPeakGroups Is Nothing Then
-                _imapForm = New ImapToolForm(Me)
+                _imapForm = New ImapToolForm(Me, Size.Empty, False)
             End If
             Return _imapWithoutPeakGroups
         End Get

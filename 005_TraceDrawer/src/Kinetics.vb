@@ -267,17 +267,17 @@ Imports rmathif
     ''' Each of these three properties rebuilds its tables from the current results on every read,
     ''' so they reflect the latest fit and the current ShowErrors setting.
     ''' </summary>
-    Public ReadOnly Property PrintTablesRTF() As String
+    Public ReadOnly Property PrintTablesRTF() As String Implements IEvaluationTool.PrintTablesRTF
         Get
             Return Me.GetRTFResultTables
         End Get
     End Property
-    Public ReadOnly Property PrintTablesStampaXML() As System.Collections.ArrayList
+    Public ReadOnly Property PrintTablesStampaXML() As System.Collections.ArrayList Implements IEvaluationTool.PrintTablesStampaXML
         Get
             Return Me.GetStampaResultTables
         End Get
     End Property
-    Public ReadOnly Property PrintTablesValuesStampa() As System.Collections.ArrayList
+    Public ReadOnly Property PrintTablesValuesStampa() As System.Collections.ArrayList Implements IEvaluationTool.PrintTablesValuesStampa
         Get
             Return Me.GetStampaResultValues
         End Get
@@ -624,7 +624,7 @@ Imports rmathif
     ''' first read and reused afterwards. FitCurves and SetAsFinalized use that stored reference, so
     ''' this property must be read before them.
     ''' </summary>
-    Public ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As System.Drawing.Size) As System.Windows.Forms.TabPage
+    Public ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As System.Drawing.Size) As System.Windows.Forms.TabPage Implements IEvaluationTool.TabPage
         Get
             Me._kineticsMainGUI = mainGUI
             If Me._kineticsForm Is Nothing Then
@@ -1225,19 +1225,19 @@ Imports rmathif
 
         Select Case Me._kineticModel
             Case KineticFitModel.OneToOne
-                target = RMath.targetfcn.Simple1to1
+                target = RMath.targetfcn.KineticsOneOne
             Case KineticFitModel.OneToOneDepletionCorrected
-                target = RMath.targetfcn.Simple1to1Depletion
+                target = RMath.targetfcn.KineticsOneOneDP
             Case KineticFitModel.OneToOneDiffusionCorrected
-                target = RMath.targetfcn.Simple1to1Diffusion
+                target = RMath.targetfcn.KineticsOneOneDL
             Case KineticFitModel.OneToOneTwoState
-                target = RMath.targetfcn.P1to1t
+                target = RMath.targetfcn.KineticsOneOneMB
             Case KineticFitModel.OneToTwo
-                target = RMath.targetfcn.OneToTwoDouble
+                target = RMath.targetfcn.KineticsOneTwo
             Case KineticFitModel.DissociationRate
-                target = RMath.targetfcn.DissociationRate
+                target = RMath.targetfcn.KineticsOneOneDissociationOnly
             Case KineticFitModel.BivalentInteraction
-                target = RMath.targetfcn.bivalent
+                target = RMath.targetfcn.KineticsBivalent
             Case Else
                 Throw New KineticException(KineticException.KineticExceptionType.UnknownFitModel)
         End Select
@@ -1299,12 +1299,12 @@ Imports rmathif
                 ' create results for each curve
                 For Each fittedCurve In Me._fittedKineticCurves
                     Select Case argument.argumentType
-                        Case FitArgument.FitArgumentType.common ' global
+                        Case FitArgument.FitArgumentType.Global ' global
                             ' A common argument has a single fitted value, so every curve receives
                             ' fitVariable(0) and errorMeasures(0), each multiplied back by the
                             ' argument's scale.
                             kineticResult = New Result(argument.name, argument.fitVariable(0) * argument.scale, argument.unit, argument.errorMeasures(0) * argument.scale, Result.Scope.Global)
-                        Case FitArgument.FitArgumentType.per_curve
+                        Case FitArgument.FitArgumentType.Local
                             ' A per_curve argument holds one value per fitted curve in fitter
                             ' order, so the counter steps once per curve. With three curves, the
                             ' curves get values 0, 1 and 2. The value and error are both
@@ -1319,7 +1319,7 @@ Imports rmathif
                             kineticResult.ErrorMeasure = 0
                             kineticResult.HasErrorMeasure = False
                             argumentTypeCounter += 1
-                        Case FitArgument.FitArgumentType.per_set
+                        Case FitArgument.FitArgumentType.PerSet
                             curveName = fittedCurve.Name.Replace(Kinetics.FITTED_SUFFIX, "")
                             ' A per_set argument is indexed by the set id stored for the source
                             ' curve, found by stripping the fitted suffix. Two curves in set 1
@@ -1879,13 +1879,13 @@ Imports rmathif
         Dim values As Double() = Nothing
         Dim index As Integer
         Select Case scope
-            Case FitArgument.FitArgumentType.common
+            Case FitArgument.FitArgumentType.Global
                 ReDim values(0)
                 values(0) = GetNumericalValue(valueType)
                 If values(0) < 0 AndAlso Not allowNeg Then
                     values(0) = System.Math.Abs(values(0))
                 End If
-            Case FitArgument.FitArgumentType.per_curve, FitArgument.FitArgumentType.constant
+            Case FitArgument.FitArgumentType.Local, FitArgument.FitArgumentType.constant
                 ReDim values(Me.VisibleCurves(True).Count - 1)
                 index = 0
                 For Each currentCurve As Curve In Me.VisibleCurves(True)
@@ -1895,7 +1895,7 @@ Imports rmathif
                     End If
                     index += 1
                 Next
-            Case FitArgument.FitArgumentType.per_set
+            Case FitArgument.FitArgumentType.PerSet
                 ReDim values(Me.VisibleCurves(True).Count - 1)
                 index = 0
                 For Each currentCurve As Curve In Me.VisibleCurves(True)

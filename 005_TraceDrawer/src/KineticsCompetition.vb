@@ -281,19 +281,19 @@ Partial Public Class KineticsCompetition
     End Get
   End Property
 
-  Public ReadOnly Property PrintTablesRTF() As String
+  Public ReadOnly Property PrintTablesRTF() As String Implements IEvaluationTool.PrintTablesRTF
     Get
       Return GetRTFResultTables()
     End Get
   End Property
 
-  Public ReadOnly Property PrintTablesStampaXML() As ArrayList
+  Public ReadOnly Property PrintTablesStampaXML() As ArrayList Implements IEvaluationTool.PrintTablesStampaXML
     Get
       Return GetStampaResultTables()
     End Get
   End Property
 
-  Public ReadOnly Property PrintTablesValuesStampa() As ArrayList
+  Public ReadOnly Property PrintTablesValuesStampa() As ArrayList Implements IEvaluationTool.PrintTablesValuesStampa
     Get
       Return GetStampaResultValues()
     End Get
@@ -657,7 +657,7 @@ Partial Public Class KineticsCompetition
   ''' Remembers the GUI passed on every call. The form is created only once, so tabPageSize matters
   ''' only on the first call.
   ''' </summary>
-  Public ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As System.Drawing.Size) As System.Windows.Forms.TabPage
+  Public ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As System.Drawing.Size) As System.Windows.Forms.TabPage Implements IEvaluationTool.TabPage
     Get
       _kineticsMainGUI = mainGUI
       If _kineticsForm Is Nothing Then
@@ -1380,9 +1380,9 @@ Partial Public Class KineticsCompetition
     Select Case _kineticModel
       ' The model decides which built-in target function the fitter evaluates.
       Case CompetitionFitModel.OneOneCompetition
-        targetFunction = RMath.targetfcn.CompCurves1
+        targetFunction = RMath.targetfcn.KineticsOneOneCMP
       Case CompetitionFitModel.OneOneSelfCompetition
-        targetFunction = RMath.targetfcn.SelfCompCurves1
+        targetFunction = RMath.targetfcn.KineticsOneOneSelfCMP
       Case Else
         Throw New KineticException(KineticException.KineticExceptionType.UnknownFitModel)
     End Select

@@ -1295,11 +1295,11 @@ Public Class KineticsCompetitionTabPageForm
             ' A FittingFailed error that wraps TypeOfFitArgumentsNotCorrect gets a specific
             ' message and a log entry. The Finally block still runs after the Exit Sub. All other
             ' RMathException cases reach OnException.
-            If ex.Type = rmathif.RMathException.ExceptionType.FittingFailed Then
+            If ex.Type = rmathif.RMathException.ExceptionType.InitiationFailed Then
                 If ex.InnerException IsNot Nothing AndAlso _
                     TypeOf ex.InnerException Is rmathif.RMathException Then
                     Dim rmathException As rmathif.RMathException = CType(ex.InnerException, rmathif.RMathException)
-                    If rmathException.Type = rmathif.RMathException.ExceptionType.TypeOfFitArgumentsNotCorrect Then
+                    If rmathException.Type = rmathif.RMathException.ExceptionType.FailedToInterpretArgument Then
                         MsgBox("Failed to interpret an argument." _
                                 & vbCrLf & "There is a known issue concerning zero concentration curves and the current kinetic model." _
                                 & vbCrLf & "Please remove the zero concentration curve and retry." _

@@ -1,4 +1,4 @@
-Imports TFitModel = Kinetics.KineticFitModel
+Imports TFitModel = TraceDrawer.Kinetics.KineticFitModel
 Imports System.IO
 Imports InteractionMapExport
 Imports System.Xml
@@ -1255,28 +1255,28 @@ Public Class KineticsTabPageForm
             _kineticsItem.IMainGUI.EnableGUI(True)
             ' Only an optimization error wrapping another RMathException is decoded, using the
             ' inner exception's type. Other RMathException cases are left without a message here.
-            If ex.Type = rmathif.RMathException.ExceptionType.OptimizationException AndAlso Not ex.InnerException Is Nothing Then
+            If ex.Type = rmathif.RMathException.ExceptionType.InitiationFailed AndAlso Not ex.InnerException Is Nothing Then
                 If TypeOf ex.InnerException Is rmathif.RMathException Then
                     Dim rEX As rmathif.RMathException = CType(ex.InnerException, rmathif.RMathException)
                     Select Case rEX.Type
-                        Case rmathif.RMathException.ExceptionType.BadFitArguments
+                        Case rmathif.RMathException.ExceptionType.FailedToInterpretArgument
                             'The error is most likely due to a zero-cnc curve and some arguments set to constants
                             MsgBox("Failed to interpret an argument." & vbCrLf & _
                                    "There is a known issue concerning zero concentration curves and the current kinetic model." & vbCrLf & _
                                    "Please remove the zero concentration curve and retry.", MsgBoxStyle.Exclamation, "TraceDrawer")
                             _log.ExceptionLog(ex)
-                        Case rmathif.RMathException.ExceptionType.DegreeOfFreedom
+                        Case rmathif.RMathException.ExceptionType.TooFewDegreesOfFreedom
                             MsgBox("There are too few degress of freedom in the system." & vbCrLf & _
                                     "Please add a degree and retry.", MsgBoxStyle.Exclamation, "TraceDrawer")
                             _log.ExceptionLog(ex)
-                        Case rmathif.RMathException.ExceptionType.BadData
+                        Case rmathif.RMathException.ExceptionType.TooShortCurve
                             MsgBox("One or more curves in the fit have too few data points.", MsgBoxStyle.Exclamation, "TraceDrawer")
                             _log.ExceptionLog(ex)
                         Case Else
                             OnException(ex)
                     End Select
                     'Run specific
-                    If rEX.Type = rmathif.RMathException.ExceptionType.BadFitArguments Then
+                    If rEX.Type = rmathif.RMathException.ExceptionType.FailedToInterpretArgument Then
                         MsgBox("Failed to interpret an argument." & vbCrLf & _
                                "There is a known issue concerning zero concentration curves and the current kinetic model." & vbCrLf & _
                                "Please remove the zero concentration curve and retry.", MsgBoxStyle.Exclamation, "TraceDrawer")
@@ -1741,7 +1741,7 @@ Public Class KineticsTabPageForm
             For Each r In _kineticsItem.SourceRuns
                 ' Every property of every source run is added under the run's DisplayName, with
                 ' its value converted to a String.
-                For Each prop In r.GetPropertyCollection
+                For Each prop In r.GetPropertyCollection(False)
                     _iMapExport.AddSourceProperty(r.DisplayName, prop.Name, CType(prop.Value, String))
                 Next
             Next

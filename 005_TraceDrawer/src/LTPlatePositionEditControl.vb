@@ -1,4 +1,3 @@
-Imports LTAnalyzer
 
 Public Class LTPlatePositionEditControl
 
@@ -13,12 +12,12 @@ Public Class LTPlatePositionEditControl
     ''' Reading first copies the text box and the checked radio button into the stored position, so
     ''' the caller always gets the current edits; setting loads Id, Name and Type into the controls.
     ''' </summary>
-    Public Property PlatePosition() As LTAnalyzer.LTPlatePosition
+    Public Property PlatePosition() As LTPlatePosition
         Get
             GetInput()
             Return _position
         End Get
-        Set(ByVal Value As LTAnalyzer.LTPlatePosition)
+        Set(ByVal Value As LTPlatePosition)
             _position = Value
             _positionLabel.Text = "Position " + _position.Id.ToString
             _nameTextBox.Text = _position.Name
@@ -26,15 +25,15 @@ Public Class LTPlatePositionEditControl
             ' A Type outside these five leaves the radio buttons as they were, which is Not used
             ' on a fresh control.
             Select Case _position.Type
-                Case LTAnalyzer.LTPlateControl.PlatePositionType.Target
+                Case LTPlateControl.PlatePositionType.Target
                     _targetRadioButton.Checked = True
-                Case LTAnalyzer.LTPlateControl.PlatePositionType.Background
+                Case LTPlateControl.PlatePositionType.Background
                     _backgroundRadioButton.Checked = True
-                Case LTAnalyzer.LTPlateControl.PlatePositionType.PositiveControl
+                Case LTPlateControl.PlatePositionType.PositiveControl
                     _posCtrlRadioButton.Checked = True
-                Case LTAnalyzer.LTPlateControl.PlatePositionType.NegativeControl
+                Case LTPlateControl.PlatePositionType.NegativeControl
                     _negCtrlRadioButton.Checked = True
-                Case LTAnalyzer.LTPlateControl.PlatePositionType.NotUsed
+                Case LTPlateControl.PlatePositionType.NotUsed
                     _notUsedRadioButton.Checked = True
             End Select
         End Set
@@ -47,15 +46,15 @@ Public Class LTPlatePositionEditControl
         ' is left unchanged.
         Select Case True
             Case _targetRadioButton.Checked
-                _position.Type = LTAnalyzer.LTPlateControl.PlatePositionType.Target
+                _position.Type = LTPlateControl.PlatePositionType.Target
             Case _backgroundRadioButton.Checked
-                _position.Type = LTAnalyzer.LTPlateControl.PlatePositionType.Background
+                _position.Type = LTPlateControl.PlatePositionType.Background
             Case _posCtrlRadioButton.Checked
-                _position.Type = LTAnalyzer.LTPlateControl.PlatePositionType.PositiveControl
+                _position.Type = LTPlateControl.PlatePositionType.PositiveControl
             Case _negCtrlRadioButton.Checked
-                _position.Type = LTAnalyzer.LTPlateControl.PlatePositionType.NegativeControl
+                _position.Type = LTPlateControl.PlatePositionType.NegativeControl
             Case _notUsedRadioButton.Checked
-                _position.Type = LTAnalyzer.LTPlateControl.PlatePositionType.NotUsed
+                _position.Type = LTPlateControl.PlatePositionType.NotUsed
 
         End Select
     End Sub

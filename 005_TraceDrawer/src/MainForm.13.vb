@@ -15,6 +15,110 @@ Partial Friend Class MainForm
 #Region "Chart mouse handling"
 
   ''' <summary>
+  ''' Raised when a mouse button is pressed on the chart. It records what lies under the mouse for
+  ''' the context menu and, for the left button, starts a drag: without modifier keys the nearest
+  ''' visible cursor within _DRAG_SNAP_PIXEL_DISTANCE, with Alt (or Shift+Alt) a text box, an arrow
+  ''' (by its start or end when pressed near one) or a selected curve.
+  ''' </summary>
+  ''' <param name="zgControl">The calling ZedGraphControl</param>
+  ''' <param name="e">The MouseEventArgs object containing the mouse position</param>
+  ''' <returns>true when a drag started, false to leave the press to ZedGraph (zoom)</returns>
+  Private Function _chart_MouseDownEvent(ByVal zgControl As ZedGraphControl, ByVal e As MouseEventArgs) As Boolean Handles _chart.MouseDownEvent
+    Const FUNCTION_NAME As String = C_MOD_NAME & "_chart_MouseDownEvent(): "
+    Dim _pane As GraphPane = zgControl.GraphPane
+    Dim newCoords As New PointF(e.X, e.Y) ' Point in screen coordinates
+    Dim _obj As Object = Nothing
+    Dim _index As Integer
+    Dim _pt As PointF
+    Dim _dist1 As Double = Double.MaxValue
+    Dim _dist2 As Double = Double.MaxValue
+
+    Try
+      ' The press point in scale values is the start of every drag and the place of a new text
+      ' box or arrow
+      _pane.ReverseTransform(newCoords, _startX, _startY)
+      _mouseStartClick = New Point(e.X, e.Y)
+      _clickedPoint = New PointF(CSng(_startX), CSng(_startY))
+
+      ' Only the program's own text boxes and arrows (tagged with their ChartTextBox or
+      ' ChartArrow) count, not the cursor names or the coordinate readout
+      _pane.FindNearestObject(newCoords, CreateGraphics, _obj, _index)
+      _axisClicked = TypeOf _obj Is Axis
+      _clickedChartText = Nothing
+      _clickedArrow = Nothing
+      If TypeOf _obj Is TextObj AndAlso TypeOf DirectCast(_obj, TextObj).Tag Is ChartTextBox Then _clickedChartText = DirectCast(_obj, TextObj)
+      If TypeOf _obj Is ArrowObj AndAlso TypeOf DirectCast(_obj, ArrowObj).Tag Is ChartArrow Then _clickedArrow = DirectCast(_obj, ArrowObj)
+      _clickedChartCurve = TryCast(_obj, LineItem)
+
+      If e.Button <> MouseButtons.Left Then
+        Return False
+      End If
+      ' Relative coordinates are shown while the button is held; MouseMove applies object drags
+      ' by the increment since _lastX/_lastY, so they start at zero
+      _relativeCoords = True
+      _lastX = 0
+      _lastY = 0
+
+      ' Cursor drag
+      If Control.ModifierKeys = Keys.None Then
+        If _cursor1.IsVisible Then _dist1 = Math.Abs(_pane.XAxis.Scale.Transform(_cursor1.Location.X) - e.X)
+        If _cursor2.IsVisible Then _dist2 = Math.Abs(_pane.XAxis.Scale.Transform(_cursor2.Location.X) - e.X)
+        If Math.Min(_dist1, _dist2) < _DRAG_SNAP_PIXEL_DISTANCE Then
+          If _dist1 <= _dist2 Then
+            _dragCursor = _cursor1
+          Else
+            _dragCursor = _cursor2
+          End If
+          _startPair = New PointPair(_dragCursor.Location.X, _dragCursor.Location.Y)
+          _isDragCursor = True
+          _chart.Cursor = Cursors.VSplit
+          Return True
+        End If
+
+      ElseIf Control.ModifierKeys = Keys.Alt OrElse Control.ModifierKeys = (Keys.Shift Or Keys.Alt) Then
+        If _clickedChartText IsNot Nothing OrElse _clickedArrow IsNot Nothing Then
+          ' Text box or arrow drag; an arrow pressed near its start or end moves only that point
+          _dragObject = DirectCast(_obj, GraphObj)
+          _isArrow = _clickedArrow IsNot Nothing
+          _isArrowStart = False
+          _isArrowEnd = False
+          If _isArrow Then
+            _pt = _pane.GeneralTransform(New PointF(_clickedArrow.Location.X, _clickedArrow.Location.Y), CoordType.AxisXYScale)
+            _isArrowStart = Math.Abs(e.X - _pt.X) < _DRAG_SNAP_PIXEL_DISTANCE AndAlso Math.Abs(e.Y - _pt.Y) < _DRAG_SNAP_PIXEL_DISTANCE
+            _pt = _pane.GeneralTransform(New PointF(_clickedArrow.Location.X2, _clickedArrow.Location.Y2), CoordType.AxisXYScale)
+            _isArrowEnd = Not _isArrowStart AndAlso Math.Abs(e.X - _pt.X) < _DRAG_SNAP_PIXEL_DISTANCE AndAlso Math.Abs(e.Y - _pt.Y) < _DRAG_SNAP_PIXEL_DISTANCE
+          End If
+          _isDragobject = True
+        ElseIf TypeOf _obj Is CurveItem AndAlso Not TypeOf _Runcollection.CurrentRun Is IEvaluationTool AndAlso _
+               _selectedCurves.ContainsKey(DirectCast(_obj, CurveItem).Label.Text) Then
+          ' Curve drag: _startPair keeps the first point, the reference of the translation
+          _dragCurve = DirectCast(_obj, CurveItem)
+          _startPair = New PointPair(_dragCurve.Points(0).X, _dragCurve.Points(0).Y)
+          _isDragCurve = True
+        End If
+
+        If _isDragobject OrElse _isDragCurve Then
+          ' The dashed line from the press point to the mouse shows the drag distance
+          _dragDistanceCurve.Points(0).X = _startX
+          _dragDistanceCurve.Points(0).Y = _startY
+          _dragDistanceCurve.Points(1).X = _startX
+          _dragDistanceCurve.Points(1).Y = _startY
+          _dragDistanceCurve.IsVisible = True
+          _pane.CurveList.Add(_dragDistanceCurve)
+          _chart.Cursor = Cursors.SizeAll
+          Return True
+        End If
+      End If
+
+      ' Anything else is left to ZedGraph, which zooms
+      Return False
+    Catch ex As Exception
+      OnException(ex)
+      Return False
+    End Try
+  End Function
+
+  ''' <summary>
   ''' Occurs whenever a drag starts, whenever the zedgraph control
   ''' receives an OnMouseMove message (e.g., for activating off-chart
   ''' tooltips.
@@ -433,21 +537,21 @@ Partial Friend Class MainForm
   ''' <summary>
   ''' Occurs when the a context menu is about to be opened in the chart
   ''' </summary>
-  Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal menu As ContextMenu, _
+  Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal menu As ContextMenuStrip, _
         ByVal mousePt As Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) _
             Handles _chart.ContextMenuBuilder
     Const FUNCTION_NAME As String = C_MOD_NAME & "_chart_ContextMenuBuilder(): "
-    ' Items are collected first and removed afterwards, because changing menu.MenuItems inside the
+    ' Items are collected first and removed afterwards, because changing menu.Items inside the
     ' For Each would break the enumeration.
     Dim _menuItemsToRemove As New ArrayList
-    Dim _unZoomMenuItem As MenuItem = Nothing
-    Dim _copyMenuItem As MenuItem = Nothing
-    Dim _menuItem As MenuItem
+    Dim _unZoomMenuItem As ToolStripItem = Nothing
+    Dim _copyMenuItem As ToolStripItem = Nothing
+    Dim _menuItem As ToolStripItem
 
     Try
       ' When zoomed, the menu items weren't reloading correctly,
       ' so the ZedGraph menu items are reloaded here.
-      For Each _menuItem In menu.MenuItems
+      For Each _menuItem In menu.Items
         If _menuItem IsNot Nothing Then
           ' Items are matched by ZedGraph's default menu captions. Copy and Un-Zoom are kept in
           ' variables so they can be put back at new positions.
@@ -477,90 +581,91 @@ Partial Friend Class MainForm
       Next
 
       For Each _menuItem In _menuItemsToRemove
-        menu.MenuItems.Remove(_menuItem)
+        menu.Items.Remove(_menuItem)
       Next
 
       ' "Un-Zoom" //zoom out option first
       If _unZoomMenuItem IsNot Nothing Then
         ' Un-Zoom is re-added first, so zooming out is the top entry.
-        menu.MenuItems.Add(_unZoomMenuItem)
+        menu.Items.Add(_unZoomMenuItem)
       End If
 
       ' Zoom to extents
-      _zoomToExtentsMenuItem = New MenuItem("&Zoom to extents")
+      _zoomToExtentsMenuItem = New ToolStripMenuItem("&Zoom to extents")
       ' New menu items are created on every opening, and zooming to extents is enabled only when
       ' _isZoomAllowed is set.
       _zoomToExtentsMenuItem.Enabled = _isZoomAllowed
-      menu.MenuItems.Add(_zoomToExtentsMenuItem)
+      menu.Items.Add(_zoomToExtentsMenuItem)
 
-      menu.MenuItems.Add("-")
+      menu.Items.Add("-")
 
       ' Toggle visibility of selected curves
-      menu.MenuItems.Add(_hideSelectedMenuItem)
+      _hideSelectedChartMenuItem = New ToolStripMenuItem(_hideSelectedMenuItem.Text)
+      menu.Items.Add(_hideSelectedChartMenuItem)
 
       ' Only one section is added, in this order of priority: a clicked axis, then an empty spot,
       ' then a clicked text box, then a clicked arrow.
       If _axisClicked Then
-        menu.MenuItems.Add("-")
+        menu.Items.Add("-")
 
         ' Axis modifications
-        _axisModificationMenuItem = New MenuItem("&Axis settings")
+        _axisModificationMenuItem = New ToolStripMenuItem("&Axis settings")
         _axisModificationMenuItem.Enabled = _isZoomAllowed 'Axis modification only allowed when zoomed or when manual rescaling selected
-        menu.MenuItems.Add(_axisModificationMenuItem)
+        menu.Items.Add(_axisModificationMenuItem)
         ' Font modifications
-        _fontModificationMenuItem = New MenuItem("&Font settings")
-        menu.MenuItems.Add(_fontModificationMenuItem)
+        _fontModificationMenuItem = New ToolStripMenuItem("&Font settings")
+        menu.Items.Add(_fontModificationMenuItem)
 
       ElseIf _clickedChartText Is Nothing AndAlso _clickedArrow Is Nothing Then
 
-        menu.MenuItems.Add("-")
+        menu.Items.Add("-")
 
         ' The "Add" and "Edit" text box items share the _textBoxAddMenuItem field, and likewise
         ' for arrows, so the field holds whichever item the latest menu built.
-        _textBoxAddMenuItem = New MenuItem("Add &textbox")
-        menu.MenuItems.Add(_textBoxAddMenuItem)
+        _textBoxAddMenuItem = New ToolStripMenuItem("Add &textbox")
+        menu.Items.Add(_textBoxAddMenuItem)
 
-        _arrowAddMenuItem = New MenuItem("Add &line/arrow")
-        menu.MenuItems.Add(_arrowAddMenuItem)
+        _arrowAddMenuItem = New ToolStripMenuItem("Add &line/arrow")
+        menu.Items.Add(_arrowAddMenuItem)
 
       ElseIf _clickedChartText IsNot Nothing Then
 
-        menu.MenuItems.Add("-")
+        menu.Items.Add("-")
 
         ' Textbox modifications
-        _textBoxAddMenuItem = New MenuItem("Edit &textbox")
-        menu.MenuItems.Add(_textBoxAddMenuItem)
-        _textBoxRemoveMenuItem = New MenuItem("Remove &textbox")
-        menu.MenuItems.Add(_textBoxRemoveMenuItem)
+        _textBoxAddMenuItem = New ToolStripMenuItem("Edit &textbox")
+        menu.Items.Add(_textBoxAddMenuItem)
+        _textBoxRemoveMenuItem = New ToolStripMenuItem("Remove &textbox")
+        menu.Items.Add(_textBoxRemoveMenuItem)
 
       ElseIf _clickedArrow IsNot Nothing Then
 
-        menu.MenuItems.Add("-")
+        menu.Items.Add("-")
 
         ' Arrow modifications
 
-        _arrowAddMenuItem = New MenuItem("Edit &line/arrow")
-        menu.MenuItems.Add(_arrowAddMenuItem)
+        _arrowAddMenuItem = New ToolStripMenuItem("Edit &line/arrow")
+        menu.Items.Add(_arrowAddMenuItem)
 
-        _arrowRemoveMenuItem = New MenuItem("Remove &line/arrow")
-        menu.MenuItems.Add(_arrowRemoveMenuItem)
+        _arrowRemoveMenuItem = New ToolStripMenuItem("Remove &line/arrow")
+        menu.Items.Add(_arrowRemoveMenuItem)
 
       End If
 
-      menu.MenuItems.Add("-")
+      menu.Items.Add("-")
 
       'Copy
       If _copyMenuItem IsNot Nothing Then
         ' ZedGraph's own Copy item is reused under a new caption, so its original click behaviour
         ' stays.
         _copyMenuItem.Text = "&Copy to clipboard"
-        menu.MenuItems.Add(_copyMenuItem)
+        menu.Items.Add(_copyMenuItem)
       End If
 
 
       'Export currently selected curve
-      _textExportChartMenuItem = New MenuItem("&Export curves...")
-      menu.MenuItems.Add(_textExportChartMenuItem)
+      _textExportChartMenuItem = New ToolStripMenuItem("&Export curves...")
+      menu.Items.Add(_textExportChartMenuItem)
 
       If objState <> ZedGraphControl.ContextMenuObjectState.Background Then
         If Not (_clickedChartCurve Is Nothing) AndAlso _Runcollection.CurrentRun.ContainsCurve(_clickedChartCurve.Label.Text) Then
@@ -572,6 +677,7 @@ Partial Friend Class MainForm
       If TypeOf _Runcollection.CurrentRun Is IEvaluationTool AndAlso DirectCast(_Runcollection.CurrentRun, IEvaluationTool).Finalized Then
         _removeSelectedCurveMenuItem.Enabled = False
         _hideSelectedMenuItem.Enabled = False
+        _hideSelectedChartMenuItem.Enabled = False
       End If
 
     Catch ex As Exception

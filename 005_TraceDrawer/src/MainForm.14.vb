@@ -567,7 +567,7 @@ Partial Friend Class MainForm
     ''' Hides every curve currently selected on the chart and unchecks its checkbox. Curves are
     ''' found through the checkbox text, which holds the curve name.
     ''' </summary>
-    Private Sub _hideSelectedMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles _hideSelectedMenuItem.Click
+    Private Sub _hideSelectedMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles _hideSelectedMenuItem.Click, _hideSelectedChartMenuItem.Click
         Dim curveCheck As CurveCheckBox
         Dim checkCurve As Curve
         Try

@@ -34,31 +34,33 @@ Partial Friend Class MainForm
 
     '--menu items of the chart--
 
-    Private WithEvents _zoomToExtentsMenuItem As System.Windows.Forms.MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
     ''' <summary>
     ''' These context menu items belong to the chart and are declared WithEvents, so their Click
     ''' handlers are bound through Handles clauses instead of AddHandler.
     ''' </summary>
-    Private WithEvents _copyChartMenuItem As System.Windows.Forms.MenuItem
-    Private WithEvents _textExportChartMenuItem As System.Windows.Forms.MenuItem
-    Private WithEvents _axisModificationMenuItem As System.Windows.Forms.MenuItem
-    Private WithEvents _fontModificationMenuItem As System.Windows.Forms.MenuItem
-    Private WithEvents _textBoxAddMenuItem As System.Windows.Forms.MenuItem
-    Private WithEvents _textBoxRemoveMenuItem As System.Windows.Forms.MenuItem
-    Private WithEvents _arrowAddMenuItem As System.Windows.Forms.MenuItem
-    Private WithEvents _arrowRemoveMenuItem As System.Windows.Forms.MenuItem
+    Private WithEvents _copyChartMenuItem As ToolStripMenuItem
+    Private WithEvents _textExportChartMenuItem As ToolStripMenuItem
+    Private WithEvents _axisModificationMenuItem As ToolStripMenuItem
+    Private WithEvents _fontModificationMenuItem As ToolStripMenuItem
+    Private WithEvents _textBoxAddMenuItem As ToolStripMenuItem
+    Private WithEvents _textBoxRemoveMenuItem As ToolStripMenuItem
+    Private WithEvents _arrowAddMenuItem As ToolStripMenuItem
+    Private WithEvents _arrowRemoveMenuItem As ToolStripMenuItem
+    ' The chart's own "hide selected" item; _hideSelectedMenuItem belongs to the curve list's ContextMenu
+    Private WithEvents _hideSelectedChartMenuItem As ToolStripMenuItem
 
     '--fields related to the Chart as graphical object
 
-    Private _pictureItem As PictureItem
+    Private _pictureItem As ImageObj
     ''' <summary>
     ''' These tables hold the text boxes and arrows added to the chart; the add and remove menu
     ''' items above work on them.
     ''' </summary>
     Private _textItems As Hashtable
     Private _arrowItems As Hashtable
-    Private _addArrowItem As ArrowItem          'contains the current selected arrow
-    Private _addTextItem As TextItem            'contains the current selected text item
+    Private _addArrowItem As ArrowObj           'contains the current selected arrow
+    Private _addTextItem As TextObj             'contains the current selected text item
     Private _isStarting As Boolean = True       'Field used to control the selection of '(New)'
     Private _moveCursorsToPoint As Boolean = False      'Field used to know if a cursor has to move to a distinct point on the current curve
     Private _moveCursorsToNumberFormat As Boolean = False 'Field that controls whether numbers need to be formatted as a duration

@@ -649,7 +649,7 @@ Partial Friend Class MainForm
     ''' <summary>
     ''' Only swaps between the wait cursor and the default cursor; controls stay enabled either way.
     ''' </summary>
-    Private Sub EnableGUI(ByVal enable As Boolean) Implements IMainGUI.EnableGUI
+    Private Sub EnableGUI(ByVal enable As Boolean)
         If enable Then
             Cursor = Cursors.Default
         Else

@@ -154,6 +154,8 @@ Partial Friend Class MainForm
     ''' existing pixels.
     ''' </summary>
     Private Const _SRC_COPY As Integer = &HCC0020
+    ' Prefix of the FUNCTION_NAME constants in the chart handlers (MainForm.13.vb)
+    Private Const C_MOD_NAME As String = "MainForm."
 
 #End Region
 

@@ -108,8 +108,8 @@ Public Class OpenBraverixDataForm
     ''' Recreated each time the chart context menu is built; because these are WithEvents fields,
     ''' assigning a new item rewires the Handles clauses of their Click handlers to it.
     ''' </summary>
-    Private WithEvents _zoomToExtentsMenuItem As MenuItem
-    Private WithEvents _hideShowCurveEventsMenuItem As MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
+    Private WithEvents _hideShowCurveEventsMenuItem As ToolStripMenuItem
 
     ''' <summary>
     ''' Read from the header's "A100 Mode" line; when True the non-2.3 injection parser treats every
@@ -1208,7 +1208,7 @@ Public Class OpenBraverixDataForm
         ' num is empty, so only the base name is shown.
         _nameTextbox.Text = String.Concat(IO.Path.GetFileNameWithoutExtension(_run.DisplayName), num)
         _descriptionTextBox.Text = _run.Description
-        _runPropertyGrid.SelectedObject = _run.GetPropertyCollection()
+        _runPropertyGrid.SelectedObject = _run.GetPropertyCollection(False)
         _runPropertyGrid.Refresh()
     End Sub
 
@@ -1366,7 +1366,7 @@ Public Class OpenBraverixDataForm
         ' Matches digits, one or more commas, then digits, E, + or -, e.g. "0,123" or "1,5E-3";
         ' text using points, such as "0.123", has no such run and does not match.
         regEx = "(?<x>\d*,+[\dE+-]+)"
-        Return (Regex.Match(inData, regEx).Success)
+        Return (System.Text.RegularExpressions.Regex.Match(inData, regEx).Success)
     End Function
 #End Region
 
@@ -1793,11 +1793,11 @@ Public Class OpenBraverixDataForm
     ''' extents and the injection toggle; entries are collected first because a menu collection
     ''' cannot be changed while it is being enumerated.
     ''' </summary>
-    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal chartMenu As System.Windows.Forms.ContextMenu, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
-        Dim chartMenuItem As MenuItem
+    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal chartMenu As ContextMenuStrip, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
+        Dim chartMenuItem As ToolStripItem
         Dim removeMenuItems As New ArrayList
         Try
-            For Each chartMenuItem In chartMenu.MenuItems
+            For Each chartMenuItem In chartMenu.Items
                 If Not chartMenuItem Is Nothing Then
                     Select Case chartMenuItem.Text
                         Case "Copy"
@@ -1822,15 +1822,15 @@ Public Class OpenBraverixDataForm
                 End If
             Next
             For Each chartMenuItem In removeMenuItems
-                chartMenu.MenuItems.Remove(chartMenuItem)
+                chartMenu.Items.Remove(chartMenuItem)
             Next
 
-            _zoomToExtentsMenuItem = New MenuItem("Zoom to extents")
-            chartMenu.MenuItems.Add(_zoomToExtentsMenuItem)
+            _zoomToExtentsMenuItem = New ToolStripMenuItem("Zoom to extents")
+            chartMenu.Items.Add(_zoomToExtentsMenuItem)
 
-            chartMenu.MenuItems.Add("-")
-            _hideShowCurveEventsMenuItem = New MenuItem("Hide/show injections")
-            chartMenu.MenuItems.Add(_hideShowCurveEventsMenuItem)
+            chartMenu.Items.Add("-")
+            _hideShowCurveEventsMenuItem = New ToolStripMenuItem("Hide/show injections")
+            chartMenu.Items.Add(_hideShowCurveEventsMenuItem)
         Catch ex As Exception
             OnException(ex)
         End Try

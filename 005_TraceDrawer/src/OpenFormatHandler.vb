@@ -41,7 +41,7 @@ Public Class OpenFormatHandler
                     ' TAB and ReversedKinetics are accepted but add no reader, while an unlisted
                     ' value stops construction with an exception.
                     Case LicenseCheck.CompanyIdentification.TAB
-                    Case LicenseCheck.CompanyIdentification.EVNEVIK : _formats.Add(New Ixpr36)
+                    Case LicenseCheck.CompanyIdentification.XPR36 : _formats.Add(New Ixpr36)
                     Case LicenseCheck.CompanyIdentification.ralretro : Throw New Exception("No open format for ralretro")
                     Case LicenseCheck.CompanyIdentification.ReversedKinetics
                     Case Else : Throw New Exception("Unknown company identification")

@@ -52,7 +52,7 @@ Public Class OpenGarvanorDataForm
     Private _editedColumn As Integer
     Private _listViewColumnSorter As ListViewColumnSorter = New ListViewColumnSorter
     Private _progressForm As ProgressForm
-    Private WithEvents _zoomToExtentsMenuItem As MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
     Private _coords As ZedGraph.TextObj
     Private _relativeCoords As Boolean
     Private _startX As Double
@@ -1088,13 +1088,13 @@ Public Class OpenGarvanorDataForm
     End Sub
 
     Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, _
-        ByVal menu As System.Windows.Forms.ContextMenu, ByVal mousePt As System.Drawing.Point, _
+        ByVal menu As ContextMenuStrip, ByVal mousePt As System.Drawing.Point, _
         ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
-        Dim menuItem As System.Windows.Forms.MenuItem
+        Dim menuItem As ToolStripItem
         Dim removeMenuItems As New ArrayList
 
         Try
-            For Each menuItem In menu.MenuItems
+            For Each menuItem In menu.Items
                 If Not menuItem Is Nothing Then
                     Select Case menuItem.Text
                         Case "Copy"
@@ -1113,10 +1113,10 @@ Public Class OpenGarvanorDataForm
                 End If
             Next
             For Each menuItem In removeMenuItems
-                menu.MenuItems.Remove(menuItem)
+                menu.Items.Remove(menuItem)
             Next
-            _zoomToExtentsMenuItem = New System.Windows.Forms.MenuItem("Zoom to extents")
-            menu.MenuItems.Add(_zoomToExtentsMenuItem)
+            _zoomToExtentsMenuItem = New ToolStripMenuItem("Zoom to extents")
+            menu.Items.Add(_zoomToExtentsMenuItem)
 
         Catch ex As Exception
             OnException(ex)

@@ -90,7 +90,7 @@ Public Class OpenInteractionMap
             ' Only a bad checksum stops the open; other export exceptions and all other errors
             ' fall through to the versioned layout below.
             Select Case ex.Type
-                Case InteractionMapExportException.IMapExceptionType.InvalidChecksum
+                Case InteractionMapExportException.IMapExceptionType.ChecksumError
                     _progressForm.Hide()
                     MsgBox("The checksum for the file is not correct, the file is corrupt.", MsgBoxStyle.Exclamation, "TraceDrawer")
                     Return Nothing

@@ -111,8 +111,8 @@ Public Class OpenIxsaNiaDataForm
     Private _editedColumn As Integer
     Private _listViewColumnSorter As ListViewColumnSorter = New ListViewColumnSorter
     Private _progressForm As ProgressForm
-    Private WithEvents _zoomToExtentsMenuItem As System.Windows.Forms.MenuItem
-    Private WithEvents _hideShowCurveEventsMenuItem As System.Windows.Forms.MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
+    Private WithEvents _hideShowCurveEventsMenuItem As ToolStripMenuItem
     ''' <summary>
     ''' Signal parameter names found in the file, in config-list order. The parameter combo's
     ''' SelectedIndex indexes into this list, and OpenData uses it as listIndex.
@@ -675,7 +675,7 @@ Public Class OpenIxsaNiaDataForm
                 chartEvent = devEvent
 
                 Select Case chartEvent.DevEvType
-                    Case Storage.DeviceEvent.DevEvType.CycleStartMarker
+                    Case Storage.DeviceEvent.DevEvType.InjectionStartCycle
                         Dim cycleStartEvent As Storage.DeviceEvent.DevEvContentMessage = chartEvent.Content
                         result = ""
                         eventTime = chartEvent.SampTime
@@ -707,10 +707,10 @@ Public Class OpenIxsaNiaDataForm
                         If _ignoreEvents Then
                             result = String.Format("Cycle {0} start", cycleNumber.ToString)
                         End If
-                    Case Storage.DeviceEvent.DevEvType.CycleEndMarker
+                    Case Storage.DeviceEvent.DevEvType.InjectionStopCycle
                         Dim cycleEndEvent As Storage.DeviceEvent.DevEvContentMessage = chartEvent.Content
                         result = ""
-                        eventTime = chartEvent.SampTime()
+                        eventTime = chartEvent.SampTime
                         If chartEvent.ChanID.Length = 0 Then
                             channelId = 0
                         Else
@@ -731,12 +731,12 @@ Public Class OpenIxsaNiaDataForm
                         If _ignoreEvents Then
                             result = String.Format("Cycle {0} end", cycleNumber.ToString)
                         End If
-                    Case Storage.DeviceEvent.DevEvType.Injection
+                    Case Storage.DeviceEvent.DevEvType.InjectionStartInject
                         Dim injectionEvent As Storage.DeviceEvent.DevEvContentInjection = chartEvent.Content
                         ' The marker text is "Injection start: " followed by the reagent, the
                         ' volume and the volume unit.
                         result = "Injection start: " & injectionEvent.Reagent & " " & injectionEvent.Volume & injectionEvent.VolumeUnit
-                        eventTime = chartEvent.SampTime()
+                        eventTime = chartEvent.SampTime
                         ' The injection is stored under the current cycle at its 1-based position.
                         ' Injections before the first cycle marker are counted but not stored.
                         If _cycleInjections.Count > 0 Then
@@ -749,20 +749,12 @@ Public Class OpenIxsaNiaDataForm
                         ' The counter advances even when nothing is stored, so positions keep
                         ' matching the order of events within the cycle.
                         injectionCount += 1
-                    ' Info, warning and error log entries become markers that show their message
-                    ' text.
-                    Case Storage.DeviceEvent.DevEvType.LogInfoMessage
+                    ' Application messages and user notes become markers that show their message
+                    ' text (Storage has no warning or error events).
+                    Case Storage.DeviceEvent.DevEvType.AppMessage, Storage.DeviceEvent.DevEvType.UserNote
                         Dim infoEvent As Storage.DeviceEvent.DevEvContentMessage = chartEvent.Content
                         result = infoEvent.Message
-                        eventTime = chartEvent.SampTime()
-                    Case Storage.DeviceEvent.DevEvType.LogWarningMessage
-                        Dim warningEvent As Storage.DeviceEvent.DevEvContentMessage = chartEvent.Content
-                        result = warningEvent.Message
-                        eventTime = chartEvent.SampTime()
-                    Case Storage.DeviceEvent.DevEvType.LogErrorMessage
-                        Dim errorEvent As Storage.DeviceEvent.DevEvContentMessage = chartEvent.Content
-                        result = errorEvent.Message
-                        eventTime = chartEvent.SampTime()
+                        eventTime = chartEvent.SampTime
                 End Select
 
                 ' A non-empty result adds one marker to each listed channel that has a curve,
@@ -867,7 +859,7 @@ Public Class OpenIxsaNiaDataForm
         Catch e As Exception
             ' The error is logged and execution falls through to return an empty Run, which
             ' callers treat as a file without curves.
-            _log.ExceptionLog(e, filename)
+            _log.ExceptionLog(e, New String(0) {filename})
         Finally
         End Try
         ' Err. Must have failed.
@@ -1667,12 +1659,12 @@ Public Class OpenIxsaNiaDataForm
 
     End Sub
 
-    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal menu As System.Windows.Forms.ContextMenu, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
-        Dim item As MenuItem
+    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal menu As ContextMenuStrip, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
+        Dim item As ToolStripItem
         Dim removeItems As New ArrayList
         Try
             ' Remove menu options that doesn't work
-            For Each item In menu.MenuItems
+            For Each item In menu.Items
                 If Not item Is Nothing Then
                     Select Case item.Text
                         Case "Copy"
@@ -1692,15 +1684,15 @@ Public Class OpenIxsaNiaDataForm
             Next
             ' Remove them
             For Each item In removeItems
-                menu.MenuItems.Remove(item)
+                menu.Items.Remove(item)
             Next
             ' The menu is rebuilt on each right-click. Assigning the WithEvents fields each time
             ' hooks their Click handlers to the newest items.
-            _zoomToExtentsMenuItem = New MenuItem("Zoom to extents")
-            menu.MenuItems.Add(_zoomToExtentsMenuItem)
-            menu.MenuItems.Add("-")
-            _hideShowCurveEventsMenuItem = New MenuItem("Hide/show injections")
-            menu.MenuItems.Add(_hideShowCurveEventsMenuItem)
+            _zoomToExtentsMenuItem = New ToolStripMenuItem("Zoom to extents")
+            menu.Items.Add(_zoomToExtentsMenuItem)
+            menu.Items.Add("-")
+            _hideShowCurveEventsMenuItem = New ToolStripMenuItem("Hide/show injections")
+            menu.Items.Add(_hideShowCurveEventsMenuItem)
         Catch ex As Exception
             OnException(ex)
         End Try

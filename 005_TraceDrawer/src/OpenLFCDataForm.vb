@@ -56,7 +56,7 @@ Public Class OpenLFCDataForm
         _initiating = False
     End Sub
 
-    Private WithEvents _zoomToExtentsMenuItem As MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
     Private _coords As TextObj
     Private _relativeCoords As Boolean
     Private _startX As Double
@@ -1233,12 +1233,12 @@ Public Class OpenLFCDataForm
 
     ' Handle new "Zoom to Extents" context-menu command and tweak the standard
     ' context menu a little bit.
-    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, ByVal menu As System.Windows.Forms.ContextMenu, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
-        Dim item As MenuItem
+    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, ByVal menu As ContextMenuStrip, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
+        Dim item As ToolStripItem
         Dim removeList As New ArrayList
 
         Try
-            For Each item In menu.MenuItems
+            For Each item In menu.Items
                 If Not item Is Nothing Then
                     Select Case item.Text
                         Case "Copy"
@@ -1258,12 +1258,12 @@ Public Class OpenLFCDataForm
             Next
 
             For Each item In removeList
-                menu.MenuItems.Remove(item)
+                menu.Items.Remove(item)
             Next
 
             ' Add our own zoom-to-extents handler
-            _zoomToExtentsMenuItem = New MenuItem("Zoom to extents")
-            menu.MenuItems.Add(_zoomToExtentsMenuItem)
+            _zoomToExtentsMenuItem = New ToolStripMenuItem("Zoom to extents")
+            menu.Items.Add(_zoomToExtentsMenuItem)
 
         Catch exp As Exception
             OnException(exp)

@@ -405,7 +405,7 @@ Partial Public Class OpenLTDataForm
                 Try
                     _lt2NuclideCorr = CType([Enum].Parse(GetType(Nuclide), attribute.Value), Nuclide)
                 Catch ex As Exception
-                    _log.ExceptionLog(ex, "Unknown nuclide: " & attribute.Value)
+                    _log.ExceptionLog(ex, New String(0) {"Unknown nuclide: " & attribute.Value})
                     _lt2NuclideCorr = Nuclide.None
                 End Try
             End If

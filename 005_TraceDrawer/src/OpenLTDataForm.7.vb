@@ -286,14 +286,14 @@ Partial Public Class OpenLTDataForm
     End Sub
 
 
-    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, ByVal menu As ContextMenu, ByVal mousePt As Point, ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
+    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, ByVal menu As ContextMenuStrip, ByVal mousePt As Point, ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
         Try
 
             ' Items to remove are gathered first, because removing from MenuItems inside its own
             ' For Each would break the enumeration.
             Dim arr As New ArrayList
-            Dim item As MenuItem
-            For Each item In menu.MenuItems
+            Dim item As ToolStripItem
+            For Each item In menu.Items
                 If Not item Is Nothing Then
                     Select Case item.Text
                         Case "Copy", "Page Setup...", "Print...", "Save Image As...", "Set Scale to Default", "Show Point Values"
@@ -302,13 +302,13 @@ Partial Public Class OpenLTDataForm
                 End If
             Next
 
-            Dim menuItem As MenuItem
+            Dim menuItem As ToolStripItem
             For Each menuItem In arr
-                menu.MenuItems.Remove(menuItem)
+                menu.Items.Remove(menuItem)
             Next
 
-            _zoomToExtentsMenuItem = New MenuItem("Zoom to extents")
-            menu.MenuItems.Add(_zoomToExtentsMenuItem)
+            _zoomToExtentsMenuItem = New ToolStripMenuItem("Zoom to extents")
+            menu.Items.Add(_zoomToExtentsMenuItem)
 
         Catch ex As Exception
             OnException(ex)

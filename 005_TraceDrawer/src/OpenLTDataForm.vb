@@ -5,7 +5,6 @@ Imports System.ComponentModel
 Imports System.IO
 Imports ZedGraph
 Imports System.Xml
-Imports Run = Lanlerix.Instruments.LigandTracer.Green.Run
 Imports XmlSerializer = Util.XmlSerializer
 
 #End Region
@@ -249,7 +248,7 @@ Partial Public Class OpenLTDataForm
     ''' WithEvents lets Handles clauses attach to this item's events, and assigning a new instance
     ''' to the field moves those handlers to it.
     ''' </summary>
-    Private WithEvents _zoomToExtentsMenuItem As MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
     ''' <summary>
     ''' A ZedGraph TextObj is a text item drawn inside the chart pane.
     ''' </summary>
@@ -269,19 +268,19 @@ Partial Public Class OpenLTDataForm
     Friend WithEvents _lt2NuclideCorrComboBox As ComboBox
 
     Friend WithEvents Panel1 As Panel
-    Friend WithEvents Label10 As Label
-    Friend WithEvents Label12 As Label
-    Friend WithEvents Label13 As Label
-    Friend WithEvents Label14 As Label
-    Friend WithEvents _lt2NuclideCorrLabel As Label
+    Friend WithEvents Label10 As System.Windows.Forms.Label
+    Friend WithEvents Label12 As System.Windows.Forms.Label
+    Friend WithEvents Label13 As System.Windows.Forms.Label
+    Friend WithEvents Label14 As System.Windows.Forms.Label
+    Friend WithEvents _lt2NuclideCorrLabel As System.Windows.Forms.Label
     Friend WithEvents _lt2AddButton As Button
     Friend WithEvents _lt2AveragingComboBox As ComboBox
-    Friend WithEvents Label2 As Label
+    Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents _lt2FluoCorrectonCheckBox As CheckBox
-    Friend WithEvents _lt2NuclideHalfTimeLabel As Label
+    Friend WithEvents _lt2NuclideHalfTimeLabel As System.Windows.Forms.Label
     Friend WithEvents _lt2Separator As MenuItem
     Friend WithEvents _lt2RemoveSelectedMenuItem As MenuItem
-    Friend WithEvents Label11 As Label
+    Friend WithEvents Label11 As System.Windows.Forms.Label
     Friend WithEvents _lt2PosPlateControl As LTPlateControl
     ''' <summary>
     ''' The active and reference list views sit beside _activeListBox and _referenceComboBox
@@ -293,7 +292,7 @@ Partial Public Class OpenLTDataForm
     Friend WithEvents _lt2ReferenceListView As ListView
     Friend WithEvents ColumnHeader13 As ColumnHeader
     Friend WithEvents ColumnHeader14 As ColumnHeader
-    Friend WithEvents _noPositionsLabel As Label
+    Friend WithEvents _noPositionsLabel As System.Windows.Forms.Label
 
 #End Region
 
@@ -329,12 +328,12 @@ Partial Public Class OpenLTDataForm
     Friend WithEvents _chart As ZedGraph.ZedGraphControl
     Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
     Friend WithEvents Label1 As System.Windows.Forms.Label
-    Friend WithEvents _nameTextbox As Lanlerix.TextBoxEx
+    Friend WithEvents _nameTextbox As TextBoxEx
     Friend WithEvents _axisPropertiesGroupbox As System.Windows.Forms.GroupBox
     Friend WithEvents Label4 As System.Windows.Forms.Label
     Friend WithEvents Label5 As System.Windows.Forms.Label
-    Friend WithEvents _yAxisUnitTextBox As Lanlerix.TextBoxEx
-    Friend WithEvents _descriptionTextBox As Lanlerix.TextBoxEx
+    Friend WithEvents _yAxisUnitTextBox As TextBoxEx
+    Friend WithEvents _descriptionTextBox As TextBoxEx
     Friend WithEvents Label8 As System.Windows.Forms.Label
     Friend WithEvents _runPropertyGrid As System.Windows.Forms.PropertyGrid
     Friend WithEvents _xAxisUnitComboBox As System.Windows.Forms.ComboBox
@@ -353,7 +352,7 @@ Partial Public Class OpenLTDataForm
     ''' <summary>
     ''' This edit text box is the in-place editor paired with _editedColumn.
     ''' </summary>
-    Friend WithEvents _listViewEditTextbox As Lanlerix.TextBoxEx
+    Friend WithEvents _listViewEditTextbox As TextBoxEx
     ''' <summary>
     ''' The fill menu item shares the curve list context menu with the check and uncheck items.
     ''' </summary>
@@ -364,7 +363,7 @@ Partial Public Class OpenLTDataForm
     Friend WithEvents _chartPanel As System.Windows.Forms.Panel
     Friend WithEvents _continousCheckBox As System.Windows.Forms.CheckBox
     Friend WithEvents _blockGapCheckBox As System.Windows.Forms.CheckBox
-    Friend WithEvents _curvesListViewEx As Lanlerix.ListViewEx
+    Friend WithEvents _curvesListViewEx As ListViewEx
     Friend WithEvents _reloadLabel As System.Windows.Forms.Label
     Friend WithEvents _invertCheckStateMenuItem As System.Windows.Forms.MenuItem
     Friend WithEvents _checkSelectedMenuItem As System.Windows.Forms.MenuItem

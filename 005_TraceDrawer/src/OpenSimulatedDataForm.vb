@@ -95,7 +95,7 @@ Public Class OpenSimulatedDataForm
     ' Progress dialog
     Private _progressForm As ProgressForm
     ' Zoom to extents menu item in chart context menu
-    Private WithEvents _zoomToExtentsMenuItem As System.Windows.Forms.MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
     ' Coordinate text in chart
     Private _coords As TextObj
     ' Flag indicates if coordinates are shown relative to first click position
@@ -447,7 +447,7 @@ Public Class OpenSimulatedDataForm
         _descriptionTextBox.Text = _run.Description
         _yAxisUnitTextBox.Text = _run.YAxisLabel
         _xAxisUnitComboBox.SelectedItem = _run.XAxisUnit
-        _runPropertyGrid.SelectedObject = _run.GetPropertyCollection
+        _runPropertyGrid.SelectedObject = _run.GetPropertyCollection(False)
         _runPropertyGrid.Refresh()
     End Sub
 
@@ -829,16 +829,16 @@ Public Class OpenSimulatedDataForm
         ' curves. The helpers receive the count including any zero-concentration curve.
         Select Case model
             Case KineticSimulationModel.OneToOne
-                AutoFitTarget = targetfcn.target1to1
+                AutoFitTarget = targetfcn.KineticsOneOne
                 AutoFitArgs = FitArgumentsOneToOne(curveCount)
             Case KineticSimulationModel.OneToOneDiffusionCorrected
-                AutoFitTarget = targetfcn.targetFinalDC1to1
+                AutoFitTarget = targetfcn.KineticsOneOneDL
                 AutoFitArgs = FitArgumentsOneToOneDiffusion(curveCount)
             Case KineticSimulationModel.OneToOneDepletionCorrected
-                AutoFitTarget = targetfcn.targetFinalDep1to1
+                AutoFitTarget = targetfcn.KineticsOneOneDP
                 AutoFitArgs = FitArgumentsOneToOneDepletion(curveCount)
             Case KineticSimulationModel.DissociationRate
-                AutoFitTarget = targetfcn.dissociationRate
+                AutoFitTarget = targetfcn.KineticsOneOneDissociationOnly
                 AutoFitArgs = FitArgumentsDissociation(curveCount)
         End Select
 
@@ -1176,9 +1176,9 @@ Public Class OpenSimulatedDataForm
         Catch ex As rmathif.RMathException
             ' A FitFail whose inner exception is an ArgsProcessing RMathException gets its own
             ' message and is only logged. Every other RMath error goes to the general handler.
-            If (ex.Type = rmathif.RMathException.ExceptionType.FitFail) AndAlso (Not ex.InnerException Is Nothing) AndAlso (TypeOf (ex.InnerException) Is rmathif.RMathException) Then
+            If (ex.Type = rmathif.RMathException.ExceptionType.SimulationFailed) AndAlso (Not ex.InnerException Is Nothing) AndAlso (TypeOf (ex.InnerException) Is rmathif.RMathException) Then
                 Dim ex2 As rmathif.RMathException = CType(ex.InnerException, rmathif.RMathException)
-                If ex2.Type = rmathif.RMathException.ExceptionType.ArgsProcessing Then
+                If ex2.Type = rmathif.RMathException.ExceptionType.FailedToInterpretArgument Then
                     MsgBox("Failed to interpret an argument." + ControlChars.NewLine + "There is a known issue concerning zero concentration curves and the current kinetic model." + ControlChars.NewLine + "Please remove the zero concentration curve and retry.", MsgBoxStyle.Exclamation, "TraceDrawer")
                     _log.ExceptionLog(ex)
                     Return
@@ -1961,9 +1961,9 @@ Public Class OpenSimulatedDataForm
     ''' <param name="menu">The zedgraph pop-up menu</param>
     ''' <param name="mousePt">The mouse click position</param>
     ''' <param name="objState">Zedgraph object state</param>
-    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, ByVal menu As System.Windows.Forms.ContextMenu, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
+    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, ByVal menu As ContextMenuStrip, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
         ' Store menu items to remove from menu
-        Dim item As System.Windows.Forms.MenuItem
+        Dim item As ToolStripItem
         Dim removeMenuItemList As New ArrayList
 
         ' ZedGraph builds its standard menu before raising this event. Matching items by their
@@ -1972,7 +1972,7 @@ Public Class OpenSimulatedDataForm
         ' cannot change while it is being enumerated.
         Try
             ' Find menu items to base removal on
-            For Each item In menu.MenuItems
+            For Each item In menu.Items
                 If Not item Is Nothing Then
                     ' Select item for deletion or rename
                     Select Case item.Text
@@ -2001,15 +2001,15 @@ Public Class OpenSimulatedDataForm
 
             ' Remove items not to display in menu
             For Each item In removeMenuItemList
-                menu.MenuItems.Remove(item)
+                menu.Items.Remove(item)
             Next
 
             ' Add zoom to extents menu item
-            _zoomToExtentsMenuItem = New MenuItem("Zoom to extents")
+            _zoomToExtentsMenuItem = New ToolStripMenuItem("Zoom to extents")
             ' A new item is created every time the menu opens. Because _zoomToExtentsMenuItem is
             ' declared WithEvents, assigning it attaches _zoomToExtentsMenuItem_Click to the new
             ' item.
-            menu.MenuItems.Add(_zoomToExtentsMenuItem)
+            menu.Items.Add(_zoomToExtentsMenuItem)
 
         Catch ex As Exception
             Global.OnException(ex)

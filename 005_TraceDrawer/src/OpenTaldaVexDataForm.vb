@@ -110,7 +110,7 @@ Public Class OpenTaldaVexDataForm
     ''' The progress form instance.
     ''' </summary>
     Private _progressForm As ProgressForm
-    Private WithEvents _zoomToExtentsMenuItem As System.Windows.Forms.MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
     Private _coords As ZedGraph.TextObj
     Private _relativeCoords As Boolean
     Private _startX As Double
@@ -924,7 +924,7 @@ Public Class OpenTaldaVexDataForm
 
         _xAxisUnitComboBox.SelectedItem = _run.XAxisUnit
 
-        _runPropertyGrid.SelectedObject = _run.GetPropertyCollection
+        _runPropertyGrid.SelectedObject = _run.GetPropertyCollection(False)
         _runPropertyGrid.Refresh()
 
     End Sub
@@ -1558,14 +1558,14 @@ Public Class OpenTaldaVexDataForm
     ''' <summary>
     ''' Updates the context menu.
     ''' </summary>
-    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal chartMenu As ContextMenu, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
-        Dim item As MenuItem
+    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal chartMenu As ContextMenuStrip, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
+        Dim item As ToolStripItem
         Dim menuText As String
         Dim removeMenuItems As New ArrayList
 
         Try
 
-            For Each item In chartMenu.MenuItems
+            For Each item In chartMenu.Items
 
                 If Not item Is Nothing Then
                     menuText = item.Text
@@ -1589,11 +1589,11 @@ Public Class OpenTaldaVexDataForm
             Next
 
             For Each item In removeMenuItems
-                chartMenu.MenuItems.Remove(item)
+                chartMenu.Items.Remove(item)
             Next
 
-            _zoomToExtentsMenuItem = New MenuItem("Zoom to extents")
-            chartMenu.MenuItems.Add(_zoomToExtentsMenuItem)
+            _zoomToExtentsMenuItem = New ToolStripMenuItem("Zoom to extents")
+            chartMenu.Items.Add(_zoomToExtentsMenuItem)
 
         Catch ex As Exception
 

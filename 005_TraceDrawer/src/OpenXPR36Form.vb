@@ -94,7 +94,7 @@ Public Class OpenXPR36Form
     ''' so that only the ligand concentration column gets numeric input checks.
     ''' </summary>
     Private _editedColumn As Integer
-    Private _listViewColumnSorter As New ui.ListViewColumnSorter
+    Private _listViewColumnSorter As New ListViewColumnSorter
     ''' <summary>
     ''' Shown while the file is read. The parsers write ProgressMax and Progress on it, so it must
     ''' exist before OpenData is called.
@@ -104,7 +104,7 @@ Public Class OpenXPR36Form
     ''' Recreated each time the chart's context menu is built. WithEvents moves the Click handler
     ''' along to the newest item.
     ''' </summary>
-    Private WithEvents _zoomToExtentsMenuItem As System.Windows.Forms.MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
     ''' <summary>
     ''' Text object for the pointer position in chart coordinates. UpdateCoords rewrites its text.
     ''' </summary>
@@ -1544,7 +1544,7 @@ Public Class OpenXPR36Form
         _descriptionTextBox.Text = _run.Description
         _yAxisUnitTextBox.Text = _run.YAxisLabel
         _xAxisUnitComboBox.SelectedItem = _run.XAxisUnit
-        _runPropertyGrid.SelectedObject = _run.GetPropertyCollection()
+        _runPropertyGrid.SelectedObject = _run.GetPropertyCollection(False)
         _runPropertyGrid.Refresh()
     End Sub
 
@@ -2132,11 +2132,11 @@ Public Class OpenXPR36Form
     ''' Trims ZedGraph's default chart menu by matching item captions, then adds a "Zoom to extents"
     ''' item. The matching relies on the captions being exactly these strings.
     ''' </summary>
-    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, ByVal menu As System.Windows.Forms.ContextMenu, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
-        Dim menuItem As MenuItem
+    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraph.ZedGraphControl, ByVal menu As ContextMenuStrip, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraph.ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
+        Dim menuItem As ToolStripItem
         Dim itemsToRemove As New ArrayList()
         Try
-            For Each menuItem In menu.MenuItems
+            For Each menuItem In menu.Items
                 If menuItem IsNot Nothing Then
                     Select Case menuItem.Text
                         Case "Copy"
@@ -2161,13 +2161,13 @@ Public Class OpenXPR36Form
 
             'remove selected menuitems.
             For Each menuItem In itemsToRemove
-                menu.MenuItems.Remove(menuItem)
+                menu.Items.Remove(menuItem)
             Next
 
             ' A new item is created for each menu, and assigning it to the WithEvents field hooks
             ' the Click handler to it.
-            _zoomToExtentsMenuItem = New MenuItem("Zoom to extents")
-            menu.MenuItems.Add(_zoomToExtentsMenuItem)
+            _zoomToExtentsMenuItem = New ToolStripMenuItem("Zoom to extents")
+            menu.Items.Add(_zoomToExtentsMenuItem)
 
         Catch ex As Exception
             Global.OnException(ex)

@@ -823,7 +823,7 @@ Public Class ReversedConcentrationForm
     ''' WithEvents lets a new item be assigned on each context menu build and still reach the Click
     ''' handler.
     ''' </summary>
-    Private WithEvents _zoomToExtentsMenuItem As MenuItem
+    Private WithEvents _zoomToExtentsMenuItem As ToolStripMenuItem
 
     ''' <summary>
     ''' The single movable time cursor. Its X, in axis units, is the time used by the add button.
@@ -1004,15 +1004,15 @@ Public Class ReversedConcentrationForm
     ''' Trims ZedGraph's built-in context menu and adds a zoom-to-extents item. Items are matched by
     ''' their exact menu text, so a differently worded item stays in the menu.
     ''' </summary>
-    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal menu As System.Windows.Forms.ContextMenu, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
+    Private Sub _chart_ContextMenuBuilder(ByVal sender As ZedGraphControl, ByVal menu As ContextMenuStrip, ByVal mousePt As System.Drawing.Point, ByVal objState As ZedGraphControl.ContextMenuObjectState) Handles _chart.ContextMenuBuilder
 
         ' Build a new contextmenu 
-        Dim uZoom As MenuItem = Nothing
+        Dim uZoom As ToolStripItem = Nothing
         Dim removeItems As New ArrayList
-        Dim mnu As MenuItem
+        Dim mnu As ToolStripItem
 
         Try
-            For Each mnu In menu.MenuItems
+            For Each mnu In menu.Items
                 If Not mnu Is Nothing Then
                     ' Items are first collected and then removed in a second loop, because
                     ' removing them from the collection while iterating it would break the loop.
@@ -1040,20 +1040,20 @@ Public Class ReversedConcentrationForm
 
             ' Remove the menuitems choosen for removal
             For Each mnu In removeItems
-                menu.MenuItems.Remove(mnu)
+                menu.Items.Remove(mnu)
             Next
 
             ' Add undo zoom to the bottom of the list
             If Not uZoom Is Nothing Then
                 ' Un-Zoom is kept, only moved to the end of the menu.
-                menu.MenuItems.Add(uZoom)
+                menu.Items.Add(uZoom)
             End If
 
             ' Add the zoom selection menu
-            _zoomToExtentsMenuItem = New MenuItem("&Zoom to extents")
+            _zoomToExtentsMenuItem = New ToolStripMenuItem("&Zoom to extents")
             ' A new item is made on every build. Assigning it to the WithEvents field moves the
             ' Click handler to that new item.
-            menu.MenuItems.Add(_zoomToExtentsMenuItem)
+            menu.Items.Add(_zoomToExtentsMenuItem)
 
         Catch exc As Exception
             Global.OnException(exc)

@@ -415,7 +415,7 @@ Partial Public Class ReversedKinetics
     ''' <summary>
     ''' Result tables for print.
     ''' </summary>
-    Public ReadOnly Property PrintTablesRTF() As String
+    Public ReadOnly Property PrintTablesRTF() As String Implements IEvaluationTool.PrintTablesRTF
         Get
             ' Every read rebuilds the result DataTable from the current fit results and the
             ' current ShowErrors setting, then converts it with PrintTools.BuildTableRTF. The text
@@ -427,7 +427,7 @@ Partial Public Class ReversedKinetics
     ''' <summary>
     ''' Result tables for print.
     ''' </summary>
-    Public ReadOnly Property PrintTablesStampaXML() As ArrayList
+    Public ReadOnly Property PrintTablesStampaXML() As ArrayList Implements IEvaluationTool.PrintTablesStampaXML
         Get
             ' Every read rebuilds the result table and splits its result columns into several
             ' print tables. The split happens where the summed column widths would exceed the
@@ -439,7 +439,7 @@ Partial Public Class ReversedKinetics
     ''' <summary>
     ''' All values that are shown in the tables
     ''' </summary>
-    Public ReadOnly Property PrintTablesValuesStampa() As System.Collections.ArrayList
+    Public ReadOnly Property PrintTablesValuesStampa() As System.Collections.ArrayList Implements IEvaluationTool.PrintTablesValuesStampa
         Get
             ' The list holds one DataTable with all rows and columns. The tables from
             ' PrintTablesStampaXML split those same columns into width-limited groups.
@@ -793,7 +793,7 @@ Partial Public Class ReversedKinetics
     ''' <param name="mainGUI">Pointer to the MainGUI class</param>
     ''' <param name="tabPageSize">Size of the Tab page of the Evaluate tab.</param>
     ''' <returns>TabPage to included in the GUI</returns>
-    Public ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As System.Drawing.Size) As TabPage
+    Public ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As System.Drawing.Size) As TabPage Implements IEvaluationTool.TabPage
         Get
             ' The main GUI reference is replaced on every read. FitCurves and SetAsFinalized call
             ' methods on it, so they need TabPage to have been read at least once. The form is
@@ -1573,13 +1573,13 @@ Partial Public Class ReversedKinetics
         ' throws UnknownFitModel.
         Select Case _reversedKineticModel
             Case ReversedKineticFitModel.ReversedKineticsOneToOne
-                fitModel = rmathif.RMath.targetfcn.ReversedKineticsOneToOne
+                fitModel = rmathif.RMath.targetfcn.ReverseKineticsOneOne
             Case ReversedKineticFitModel.ReversedKineticsOneToOneFlexT
-                fitModel = rmathif.RMath.targetfcn.ReversedKineticsOneToOneFlexT
+                fitModel = rmathif.RMath.targetfcn.ReverseKineticsOneOneFlexT
             Case ReversedKineticFitModel.ReversedKineticsOneToTwo
-                fitModel = rmathif.RMath.targetfcn.ReversedKineticsOneToTwo
+                fitModel = rmathif.RMath.targetfcn.ReverseKineticsOneTwo
             Case ReversedKineticFitModel.ReversedKineticsOneToTwoFlexT
-                fitModel = rmathif.RMath.targetfcn.ReversedKineticsOneToTwoFlexT
+                fitModel = rmathif.RMath.targetfcn.ReverseKineticsOneTwoFlexT
             Case Else
                 Throw New ReversedKineticException(ReversedKineticException.KineticExceptionType.UnknownFitModel)
         End Select
@@ -1652,11 +1652,11 @@ Partial Public Class ReversedKinetics
                     ' curve's fit.
                     variableCounter = 0
                     Select Case fa.argumentType
-                        Case rmathif.FitArgument.FitArgumentType.DataSet
+                        Case rmathif.FitArgument.FitArgumentType.Global
                             ' Suppose ka started at 2E+05. Then scale is 2E+05, so a fitted value
                             ' of 1.5 is reported as 3E+05 and an error of 0.1 as 2E+04.
                             fitResult = New Result(fa.name, fa.fitVariable(0) * fa.scale, fa.unit, fa.errorMeasures(0) * fa.scale, Result.Scope.Global)
-                        Case rmathif.FitArgument.FitArgumentType.PerCurve
+                        Case rmathif.FitArgument.FitArgumentType.Local
                             fitResult = New Result(fa.name, fa.fitVariable(variableCounter) * fa.scale, fa.unit, fa.errorMeasures(variableCounter) * fa.scale, Result.Scope.Local)
                             variableCounter += 1
                         ' Constant arguments are reported with error 0 and HasErrorMeasure False.
@@ -2166,7 +2166,7 @@ Partial Public Class ReversedKinetics
         Select Case scope
             ' A data-set argument gets one start value from the bounds of all base curves. A
             ' negative value becomes its absolute value unless negatives are allowed.
-            Case rmathif.FitArgument.FitArgumentType.DataSet
+            Case rmathif.FitArgument.FitArgumentType.Global
                 values = New Double(0) {}
                 values(0) = GetNumericalValue(valueType)
                 If values(0) < 0 AndAlso Not allowNeg Then
@@ -2175,7 +2175,7 @@ Partial Public Class ReversedKinetics
             ' Per-curve and constant arguments get one value per visible base curve, in
             ' VisibleCurves order. This matches the curve counter FitCurves uses as the index into
             ' these arrays.
-            Case rmathif.FitArgument.FitArgumentType.PerCurve, rmathif.FitArgument.FitArgumentType.Constant
+            Case rmathif.FitArgument.FitArgumentType.Local, rmathif.FitArgument.FitArgumentType.Constant
                 ' get default value for data set or per set
                 values = New Double(VisibleCurves(True).Count - 1) {}
                 i = 0

@@ -801,9 +801,9 @@ Partial Public Class ReversedKineticsTabPageForm
         ' A checked Fit BI box makes BI a fitted argument starting at 0.1. Unchecked, BI is held
         ' constant at 0.
         If Me._fitBICheckBox.Checked Then
-            Me._reversedKineticsItem.UpdateFitArgument("BI", FitArgument.FitArgumentType.ftFit, 0.1)
+            Me._reversedKineticsItem.UpdateFitArgument("BI", FitArgument.FitArgumentType.Local, 0.1)
         Else
-            Me._reversedKineticsItem.UpdateFitArgument("BI", FitArgument.FitArgumentType.ftConstant, 0)
+            Me._reversedKineticsItem.UpdateFitArgument("BI", FitArgument.FitArgumentType.Constant, 0)
         End If
 
         Select Case Me._reversedKineticsItem.FitModel
@@ -1656,19 +1656,19 @@ Partial Public Class ReversedKineticsTabPageForm
             _reversedKineticsItem.IMainGUI.EnableGUI(True)
             ' Only a matrix inversion error whose inner exception is an RMathException of one of
             ' these types gets a specific message.
-            If exp.Type = RMathException.ExceptionType.MatrixInversionError Then
+            If exp.Type = RMathException.ExceptionType.InitiationFailed Then
                 If Not exp.InnerException Is Nothing Then
                     If TypeOf exp.InnerException Is RMathException Then
                         Dim innerExp As RMathException = CType(exp.InnerException, RMathException)
                         Select Case innerExp.Type
-                            Case RMathException.ExceptionType.SolutionForStartedValueInvolvedNegativeValue
+                            Case RMathException.ExceptionType.FailedToInterpretArgument
                                 MsgBox("Failed to interpret an argument." & vbCrLf & "There is a known issue concerning zero concentration curves and the current kinetic model." & vbCrLf & _
                                         "Please remove the zero concentration curve and retry.", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "TraceDrawer")
                                 Call Global._log.ExceptionLog(exp)
-                            Case RMathException.ExceptionType.DegreeOfFreedomMustBeOneOrBigger
+                            Case RMathException.ExceptionType.TooFewDegreesOfFreedom
                                 MsgBox("There are too few degress of freedom in the system." & vbCrLf & "Please add a degree and retry.", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "TraceDrawer")
                                 Call Global._log.ExceptionLog(exp)
-                            Case RMathException.ExceptionType.NoRealPartForScaledFunction
+                            Case RMathException.ExceptionType.TooShortCurve
                                 MsgBox("One or more curves in the fit have too few data points.", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "TraceDrawer")
                                 Call Global._log.ExceptionLog(exp)
                             Case Else

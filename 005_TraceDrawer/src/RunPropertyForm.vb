@@ -386,7 +386,7 @@ Public Class RunPropertyForm
             ' from the global run collection, or the raw RunID when that run is not found. A
             ' single run shows its own file path.
             If _overlayMode Then
-                run = Global._runCollection.Item(curve.RunID)
+                run = Global._runCollection(curve.RunID)
                 If run IsNot Nothing Then
                     item.SubItems.Add(run.DisplayName)
                 Else

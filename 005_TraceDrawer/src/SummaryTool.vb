@@ -338,7 +338,7 @@ Public Class SummaryTool
     ''' <remarks>
     ''' This return the title not the values
     ''' </remarks>
-    ReadOnly Property PrintTablesStampaXML() As ArrayList
+    ReadOnly Property PrintTablesStampaXML() As ArrayList Implements IEvaluationTool.PrintTablesStampaXML
         Get
             ' Gives the column-layout XML elements for the printed report: the table is split into
             ' page-wide pieces, each one repeating the first column.
@@ -353,7 +353,7 @@ Public Class SummaryTool
     ''' <remarks>
     ''' This returns the values not the title.
     ''' </remarks>
-    ReadOnly Property PrintTablesValuesStampa() As ArrayList
+    ReadOnly Property PrintTablesValuesStampa() As ArrayList Implements IEvaluationTool.PrintTablesValuesStampa
         Get
             ' Gives a single table with the print formatting applied: multi-value cells are split
             ' onto separate lines and the user rate points are appended.
@@ -367,7 +367,7 @@ Public Class SummaryTool
     ''' <remarks>
     ''' This returns the values and not the title.
     ''' </remarks>
-    ReadOnly Property PrintTablesRTF() As String
+    ReadOnly Property PrintTablesRTF() As String Implements IEvaluationTool.PrintTablesRTF
         Get
             ' The RTF table is built with printing False, so it has neither the line-feed
             ' splitting nor the user-entered rate rows.
@@ -651,7 +651,7 @@ Public Class SummaryTool
     ''' If the tab page has been created return it, else 
     ''' create the user control.
     ''' </summary>
-    ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As Size) As TabPage
+    ReadOnly Property TabPage(ByVal mainGUI As IMainGUI, ByVal tabPageSize As Size) As TabPage Implements IEvaluationTool.TabPage
         Get
             ' The main GUI reference is replaced on every read; the form is created only once, but
             ' the result table is refilled on every access.

@@ -22,7 +22,7 @@ Partial Public Class RMath
     ''' Relative perturbation for forward differences: a parameter x is probed at
     ''' x*(1+0.004*_stepModifyerPw), or at x*1.004 for raw derivatives.
     ''' </summary>
-    Private Const DERFRACSTEP As Double = 0.004
+    ' DERFRACSTEP (0.004) is declared once, in RMath.12.vb.
 
     ''' <summary>
     ''' Share of the previous gradient mixed into each line-search direction: 1.5% old against 98.5%

@@ -12,12 +12,12 @@ Partial Public Class RMath
     ''' Smallest magnitude a parameter may keep before each iteration; smaller values are pushed out
     ''' to plus or minus this value with their sign kept, and exact zeros become positive.
     ''' </summary>
-    Private Const ISZERO As Double = 1.0E-14
+    ' ISZERO (1.0E-14) is declared once, in RMath.2.vb.
     ''' <summary>
     ''' Passed to every odeMakeDOEstep call; PreFitDLLeap also multiplies relative changes by it, so
     ''' its stop test of below 2 means a change under 2 percent.
     ''' </summary>
-    Private Const MAXSTEPMODIFYER As Double = 100.0
+    ' MAXSTEPMODIFYER (100.0) is declared once, in RMath.3.vb.
 
     Public Event Finished As FinishedEventHandler
 

@@ -7,7 +7,7 @@ Partial Public Class RMath
   ''' Floor for tiny jacobian entries, so a parameter with no measurable effect still gives a
   ''' non-zero row before inversion.
   ''' </summary>
-  Private Const ISZERO As Double = 1.0E-14
+  ' ISZERO (1.0E-14) is declared once, in RMath.2.vb.
   ''' <summary>
   ''' Stop threshold on the absolute change of chi2 between the last two progress entries.
   ''' </summary>
@@ -17,12 +17,12 @@ Partial Public Class RMath
   ''' Together with SMALLGROWSTEP this gives the follow-step growth (1.1 + k/100)^k, capped at 3:
   ''' k=1 gives 1.11, k=6 about 2.44, and from k=7 (1.17^7 ≈ 3.001) the cap applies.
   ''' </summary>
-  Private Const MAXSTEPMODIFYER As Double = 100.0
+  ' MAXSTEPMODIFYER (100.0) is declared once, in RMath.3.vb.
   ''' <summary>
   ''' After a failed follow step in odeFollowDerivative the step multiplier is divided by this, so
   ''' later rounds start twenty times smaller.
   ''' </summary>
-  Private Const LOCALSTEPMODDIVISOR As Double = 20.0
+  ' LOCALSTEPMODDIVISOR (20.0) is declared once, in RMath.3.vb.
 
   ''' <summary>
   ''' Gets the jacobian at the best point, builds a square matrix from it with ArrayCross, halves

@@ -1,7 +1,7 @@
 Option Explicit On
 Option Strict On
 
-Imports rmathmc.RMath.FitArgument
+Imports rmathif.FitArgument
 Imports rmathmc.Translation
 Partial Public Class RMath
 

@@ -6,8 +6,8 @@ Imports Microsoft.Win32
 
 Partial Public Class RMath
 
-    Private Const MAXSTEPMODIFYER As Double = 100.0
-    Private Const DERFRACSTEP_INCFAC As Double = 30.0
+    ' MAXSTEPMODIFYER (100.0) is declared once, in RMath.3.vb.
+    ' DERFRACSTEP_INCFAC (30.0) is declared once, in RMath.8.vb.
 
     ''' <summary>
     ''' Runs up to N outer iterations. Each one probes the sum of squares with every triple and pair

@@ -1,0 +1,210 @@
+Imports System.IO
+Imports System.Linq
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports System.Xml
+Imports Xunit
+Imports ZedGraph
+
+' The tests share Global's state and one X display, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Starts TraceDrawer behind the licence check (with the state a Gartelor key leaves) and runs the
+''' project-file jobs through MainForm's own menus. A timer answers the modal dialogs they open.
+''' </summary>
+Public Class ProjectFileTests
+    Implements IDisposable
+
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Private ReadOnly _sample As String = Path.Combine(AppContext.BaseDirectory, "data", "project.ltv")
+    Private ReadOnly _messages As New List(Of String)
+    Private _form As MainForm
+
+    Public Sub New()
+        Directory.CreateDirectory(_dir)
+        ' Session state and preferences live in the application-data folder: keep them in _dir.
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _form IsNot Nothing Then _form.Dispose()
+    End Sub
+
+    ''' <summary>What Global.main does once the licence check has passed.</summary>
+    Private Sub Start(Optional file As String = Nothing)
+        [Global]._companyIds.Clear()
+        [Global]._companyIds.Add(LicenseCheck.CompanyIdentification.Gartelor)
+        [Global]._preferences = New Preferences(False)
+        [Global]._runCollection = Nothing
+        FindAllOpenAndEvaluateItems()
+        _form = New MainForm(Screen.PrimaryScreen)
+        _form.Show()
+        If file IsNot Nothing Then _form.LoadFile(file)
+    End Sub
+
+    Private Function Copy(name As String) As String
+        Dim file As String = Path.Combine(_dir, name)
+        IO.File.Copy(_sample, file)
+        Return file
+    End Function
+
+    ''' <summary>
+    ''' Clicks the menu item. Each modal dialog it opens takes the next answer: a file dialog gets
+    ''' the path typed in (or "Cancel"), a message box has its text kept in _messages and the named
+    ''' button clicked, an Action gets the dialog. Without answers left, the dialog is cancelled.
+    ''' </summary>
+    Private Sub Click(item As MenuItem, ParamArray answers() As Object)
+        Dim queue As New Queue(Of Object)(answers)
+        Dim answered As Form = Nothing
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick,
+            Sub()
+                Dim dialog As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal AndAlso f.Visible)
+                If dialog Is answered Then Return
+                answered = dialog
+                If dialog Is Nothing Then Return
+                Dim answer As Object = If(queue.Count > 0, queue.Dequeue(), "Cancel")
+                Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                If text IsNot Nothing Then _messages.Add(CStr(text.GetValue(dialog)))
+                If TypeOf answer Is Action(Of Form) Then
+                    DirectCast(answer, Action(Of Form))(dialog)
+                    Return
+                End If
+                Dim buttons = dialog.Controls.OfType(Of Button)()
+                Dim fileName As ComboBox = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+                If fileName IsNot Nothing AndAlso CStr(answer) <> "Cancel" Then
+                    fileName.Text = CStr(answer)
+                    buttons.First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
+                Else
+                    If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
+                    buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
+                End If
+            End Sub
+        timer.Start()
+        item.PerformClick()
+        timer.Dispose()
+    End Sub
+
+    Private Shared Function RunsXml(collection As RunCollection) As String
+        Return collection.CreateRunCollectionElement(New XmlDocument, False, New ProgressForm("test"))("Runs").OuterXml
+    End Function
+
+    Private Shared Function RunIds() As String()
+        Return [Global]._runCollection.GetRuns.Cast(Of Run).Select(Function(r) r.ID).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub StartBehindTheCheckOpensTheMainWindowWithTheFirstArgument()
+        Start(_sample)
+
+        Dim menus = _form.Menu.MenuItems.Cast(Of MenuItem).Select(Function(m) m.Text.Replace("&", "")).ToArray()
+        Assert.Contains("File", menus)
+        Assert.Contains("Edit", menus)
+        Assert.True(_form._toolBar.Buttons.Count >= 7)
+        Assert.Equal({"A", "B"}, RunIds())
+        Assert.Equal("TraceDrawer - " & _sample, _form.Text)
+        Dim chart = DirectCast(GetType(MainForm).GetProperty("_chart", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(_form), ZedGraphControl)
+        Assert.Equal({"A1", "A2"}, chart.GraphPane.CurveList.Select(Function(c) c.Label.Text).ToArray())
+        Assert.Contains(chart.GraphPane.GraphObjList, Function(o) TypeOf o Is TextObj AndAlso DirectCast(o, TextObj).Text = "Start")
+        Assert.Contains(chart.GraphPane.GraphObjList, Function(o) TypeOf o Is ArrowObj)
+    End Sub
+
+    <Fact>
+    Public Sub NewGivesAnEmptyProject()
+        Start(_sample)
+        Click(_form._newMenuItem)
+        Assert.Equal(0, [Global]._runCollection.Count)
+        Assert.Equal("New", [Global]._runCollection.FileName)
+    End Sub
+
+    <Fact>
+    Public Sub SaveAsWritesEncryptedAndOpenReadsItBack()
+        Start(_sample)
+        Dim saved As String = Path.Combine(_dir, "saved.ltv")
+        Dim before As String = RunsXml([Global]._runCollection)
+
+        Click(_form._saveAsMenuItem, saved)
+        Assert.NotEqual(AscW("<"c), File.ReadAllBytes(saved)(0))
+        Click(_form._newMenuItem)
+        Click(_form._openMenuItem, saved)
+
+        Assert.Equal(saved, [Global]._runCollection.FileName)
+        Assert.Equal({"A", "B"}, RunIds())
+        Dim runA As Run = [Global]._runCollection("A")
+        Assert.Equal(2, runA.Curves.Count)
+        Assert.Single(runA.TextBoxes)
+        Assert.Single(runA.Arrows)
+        Assert.Equal(before, RunsXml([Global]._runCollection))
+    End Sub
+
+    <Fact>
+    Public Sub OpenOfABrokenFileNamesTheFile()
+        Start()
+        Dim broken As String = Path.Combine(_dir, "broken.ltv")
+        File.WriteAllText(broken, "<RunCollection><Runs>")
+        Click(_form._openMenuItem, broken, "OK")
+        Assert.Contains("broken.ltv", Assert.Single(_messages))
+    End Sub
+
+    <Fact>
+    Public Sub MergeRenamesClashingRunsRefusesItselfAndUndoes()
+        Start(_sample)
+        Dim other As String = Copy("other.ltv")
+
+        Click(_form._openAndMergeMenuItem, _sample, "OK", other)
+
+        Assert.Equal({"Cannot merge file with itself."}, _messages)
+        Assert.Equal({"A", "B", "A(1)", "B(1)"}, RunIds())
+        Assert.Equal("Run A(2)", [Global]._runCollection("A(1)").DisplayName)
+        Assert.Equal("&Undo 'Merge file " & other & "'", _form._undoMenuItem.Text)
+        Click(_form._undoMenuItem)
+        Assert.Equal({"A", "B"}, RunIds())
+        Click(_form._redoMenuItem)
+        Assert.Equal(4, [Global]._runCollection.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ReadOnlyFileBlocksAPlainSave()
+        Dim file As String = Copy("readonly.ltv")
+        IO.File.SetAttributes(file, FileAttributes.ReadOnly)
+        Start(file)
+        Click(_form._saveMenuItem, "OK")
+        Assert.Contains("read only", Assert.Single(_messages))
+        Assert.Equal(IO.File.ReadAllText(_sample), IO.File.ReadAllText(file))
+    End Sub
+
+    <Fact>
+    Public Sub ExitChecksDirtyThenSavesTheSessionForTheNextStart()
+        Start()
+        _form._leftPanel.Width = 321
+        [Global]._workingDirectory = _dir
+        [Global]._runCollection.Description = "changed"
+
+        Click(_form._exitMenuItem, "Cancel")
+        Assert.False(_form.IsDisposed)
+        Click(_form._exitMenuItem, "No")
+        Assert.True(_form.IsDisposed)
+
+        [Global]._workingDirectory = Nothing
+        Start()
+        Assert.Equal(321, _form._leftPanel.Width)
+        Assert.Equal(_dir, [Global]._workingDirectory)
+    End Sub
+
+    <Fact>
+    Public Sub UndoStackSizeOneKeepsOnlyTheLastPoint()
+        Start(_sample)
+        _form.AddUndoPoint("First")
+        _form.AddUndoPoint("Second")
+        Assert.Equal("&Undo 'Second'", _form._undoMenuItem.Text)
+
+        Click(_form._preferencesMenuItem,
+              New Action(Of Form)(Sub(d)
+                                      DirectCast(d, PreferencesDialog)._undoStackComboBox.SelectedIndex = 1
+                                      DirectCast(d, PreferencesDialog)._okButton.PerformClick()
+                                  End Sub))
+        Click(_form._undoMenuItem)
+        Assert.Equal("", [Global]._runCollection.NextUndoStateId)
+    End Sub
+End Class
