@@ -1011,19 +1011,19 @@ Public Class ConcentrationForm
             helpFile = IO.Path.Combine(Application.StartupPath, "Help\ConcentrationWizardHelp.pdf")
             If IO.File.Exists(helpFile) Then
                 isPdf = True
-                System.Diagnostics.Process.Start(helpFile)
+                OpenDocument(helpFile)
                 Return
             End If
             helpFile = IO.Path.Combine(Application.StartupPath, "Help\ConcentrationWizardHelp.html")
             If IO.File.Exists(helpFile) Then
                 isPdf = False
-                System.Diagnostics.Process.Start(helpFile)
+                OpenDocument(helpFile)
                 Return
             End If
             helpFile = IO.Path.Combine(Application.StartupPath, "Help\ConcentrationWizardHelp.htm")
             If IO.File.Exists(helpFile) Then
                 isPdf = False
-                System.Diagnostics.Process.Start(helpFile)
+                OpenDocument(helpFile)
                 Return
             End If
             MsgBox("Unable to find the help file.", vbExclamation, "TraceDrawer")

@@ -111,7 +111,7 @@ Public Class EvaluationToolHandler
         ' Replaces the template with a new instance created from its ClassName in the executing
         ' assembly, so each call returns a separate object and the template in _items stays
         ' untouched.
-        item = AppDomain.CurrentDomain.CreateInstanceAndUnwrap(Reflection.Assembly.GetExecutingAssembly.FullName, item.ClassName)
+        item = AppDomain.CurrentDomain.CreateInstanceAndUnwrap(Reflection.Assembly.GetExecutingAssembly.FullName, item.GetType().FullName)
 
         ' For example, "Kinetics" gives the prefix "Kinetics.EvalItem", from which the run
         ' collection derives a unique file name; the display name is made unique from the new
@@ -128,7 +128,7 @@ Public Class EvaluationToolHandler
         If item IsNot Nothing Then
             ' Unlike CreateEvaluationToolByName, the new instance is not initiated here; an
             ' unknown type returns Nothing rather than throwing.
-            item = AppDomain.CurrentDomain.CreateInstanceAndUnwrap(Reflection.Assembly.GetExecutingAssembly.FullName, item.ClassName)
+            item = AppDomain.CurrentDomain.CreateInstanceAndUnwrap(Reflection.Assembly.GetExecutingAssembly.FullName, item.GetType().FullName)
         End If
         Return item
     End Function

@@ -483,7 +483,7 @@ Module [Global]
     ''' </summary>
     Public Sub SetLicenseString(ByVal license As String)
         Dim regKey As Microsoft.Win32.RegistryKey
-        regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(REGISTY_KEY_SOFTWARE, True)
+        regKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(REGISTY_KEY_SOFTWARE)
         regKey = regKey.CreateSubKey("Gartelor Instruments AB\TraceDrawer")
         regKey.SetValue(REGISTY_KEY_LICENSE, license)
     End Sub
@@ -704,6 +704,20 @@ Module [Global]
             MsgBox(ex.ToString, MsgBoxStyle.Critical, APPLICATION_NAME)
         Else
             MsgBox("Exception is nothing", MsgBoxStyle.Critical, APPLICATION_NAME)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Hands a document, such as a help file, to the system's opener. On Windows that is
+    ''' Process.Start of the path. Elsewhere Mono does not start the opener for a document, so
+    ''' xdg-open is started with the quoted path, its backslashes turned into "/". A missing opener
+    ''' raises Win32Exception as Process.Start does.
+    ''' </summary>
+    Public Sub OpenDocument(ByVal path As String)
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            Process.Start(path)
+        Else
+            Process.Start("xdg-open", """" & path.Replace("\", "/") & """")
         End If
     End Sub
 

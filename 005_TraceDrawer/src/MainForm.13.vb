@@ -413,6 +413,10 @@ Partial Friend Class MainForm
       'Reset cursor
       _chart.Cursor = Cursors.Default
 
+      ' ZedGraph 5.2.1 draws its zoom frame through gdi32, which Mono lacks: a plain left drag (a
+      ' zoom) is kept from ZedGraph, which still zooms to the mouse-up point
+      If e.Button = MouseButtons.Left AndAlso Control.ModifierKeys = Keys.None Then Return True
+
       ' With nothing under the pointer, the cursor is reset and False lets ZedGraph handle the
       ' move as usual.
       Return False

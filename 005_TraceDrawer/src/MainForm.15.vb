@@ -709,7 +709,7 @@ Partial Friend Class MainForm
     ''' </summary>
     Private Function OpenPdfHtmlFile(ByVal filename As String) As Boolean
         If IO.File.Exists(filename) Then
-            Process.Start(filename)
+            OpenDocument(filename)
             Return True
         End If
         Return False
@@ -723,7 +723,7 @@ Partial Friend Class MainForm
             ' Only the PDF shortcut sheet is tried; there is no HTML fallback as with the main
             ' help file.
             If IO.File.Exists(IO.Path.Combine(Application.StartupPath, "Help\ShortCuts.pdf")) Then
-                Process.Start(IO.Path.Combine(Application.StartupPath, "Help\ShortCuts.pdf"))
+                OpenDocument(IO.Path.Combine(Application.StartupPath, "Help\ShortCuts.pdf"))
                 Return
             End If
             MsgBox("Unable to find the short cuts.", MsgBoxStyle.Exclamation, "TraceDrawer")

@@ -2190,7 +2190,7 @@ NextCurve:
             filename = IO.Path.Combine(Application.StartupPath, _HELP_FILE_NAME & ".pdf")
             If IO.File.Exists(filename) Then
                 pdf = True
-                Process.Start(filename)
+                OpenDocument(filename)
                 Exit Try
             End If
 
@@ -2198,14 +2198,14 @@ NextCurve:
             filename = IO.Path.Combine(Application.StartupPath, _HELP_FILE_NAME & ".html")
             If IO.File.Exists(filename) Then
                 pdf = False
-                Process.Start(filename)
+                OpenDocument(filename)
                 Exit Try
             End If
 
             filename = IO.Path.Combine(Application.StartupPath, _HELP_FILE_NAME & ".htm")
             If IO.File.Exists(filename) Then
                 pdf = False
-                Process.Start(filename)
+                OpenDocument(filename)
                 Exit Try
             End If
 

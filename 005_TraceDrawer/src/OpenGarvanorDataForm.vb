@@ -1242,21 +1242,21 @@ Public Class OpenGarvanorDataForm
             path = Combine(Application.StartupPath, _HELP_FILE_NAME & ".pdf")
             If File.Exists(path) Then
                 pdfFile = True
-                System.Diagnostics.Process.Start(path)
+                OpenDocument(path)
                 Exit Sub
             End If
 
             path = Combine(Application.StartupPath, _HELP_FILE_NAME & ".html")
             If File.Exists(path) Then
                 pdfFile = False
-                System.Diagnostics.Process.Start(path)
+                OpenDocument(path)
                 Exit Sub
             End If
 
             path = Combine(Application.StartupPath, _HELP_FILE_NAME & ".htm")
             If File.Exists(path) Then
                 pdfFile = False
-                System.Diagnostics.Process.Start(path)
+                OpenDocument(path)
                 Exit Sub
             End If
 

@@ -1928,21 +1928,21 @@ Public Class OpenIxsaNiaDataForm
             helpFileName = Path.Combine(Application.StartupPath, _HELP_FILE_NAME & ".pdf")
             If File.Exists(helpFileName) Then
                 filenameIsAPDF = True
-                Process.Start(helpFileName)
+                OpenDocument(helpFileName)
                 Exit Sub
             End If
 
             helpFileName = Path.Combine(Application.StartupPath, _HELP_FILE_NAME & ".html")
             If File.Exists(helpFileName) Then
                 filenameIsAPDF = False
-                Process.Start(helpFileName)
+                OpenDocument(helpFileName)
                 Exit Sub
             End If
 
             helpFileName = Path.Combine(Application.StartupPath, _HELP_FILE_NAME & ".htm")
             If File.Exists(helpFileName) Then
                 filenameIsAPDF = False
-                Process.Start(helpFileName)
+                OpenDocument(helpFileName)
                 Exit Sub
             End If
 

@@ -891,17 +891,17 @@ Public Class OpenLFCDataForm
             filename = System.IO.Path.Combine(Application.StartupPath, "Open_LFC.pdf")
             If System.IO.File.Exists(filename) Then
                 pdfFile = True
-                System.Diagnostics.Process.Start(filename)
+                OpenDocument(filename)
             Else
                 filename = System.IO.Path.Combine(Application.StartupPath, "Open_LFC.html")
                 If System.IO.File.Exists(filename) Then
                     pdfFile = False
-                    System.Diagnostics.Process.Start(filename)
+                    OpenDocument(filename)
                 Else
                     filename = System.IO.Path.Combine(Application.StartupPath, "Open_LFC.htm")
                     If System.IO.File.Exists(filename) Then
                         pdfFile = False
-                        System.Diagnostics.Process.Start(filename)
+                        OpenDocument(filename)
                     Else
                         MsgBox("Unable to find the help file.", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "TraceDrawer")
                     End If

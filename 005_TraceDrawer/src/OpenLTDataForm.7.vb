@@ -424,17 +424,17 @@ Partial Public Class OpenLTDataForm
                 pdf = True
                 ' Process.Start opens the file with its associated program; without one it throws
                 ' Win32Exception, and the pdf flag then picks the message.
-                System.Diagnostics.Process.Start(filePathPdf)
+                OpenDocument(filePathPdf)
             Else
                 filePathPdf = helpFileBase & ".html"
                 If File.Exists(filePathPdf) Then
                     pdf = False
-                    System.Diagnostics.Process.Start(filePathPdf)
+                    OpenDocument(filePathPdf)
                 Else
                     filePathPdf = helpFileBase & ".htm"
                     If File.Exists(filePathPdf) Then
                         pdf = False
-                        System.Diagnostics.Process.Start(filePathPdf)
+                        OpenDocument(filePathPdf)
                     Else
                         MsgBox("Unable to find the help file.", vbExclamation, "TraceDrawer")
                     End If

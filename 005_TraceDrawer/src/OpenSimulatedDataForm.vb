@@ -2227,7 +2227,7 @@ Public Class OpenSimulatedDataForm
                 ' Set pdf flag
                 pdf = True
                 ' Open help file with default pdf reader
-                Diagnostics.Process.Start(helpFileName)
+                OpenDocument(helpFileName)
                 Exit Sub
             End If
 
@@ -2237,7 +2237,7 @@ Public Class OpenSimulatedDataForm
                 ' Clear pdf flag
                 pdf = False
                 ' Open help file with default html reader
-                Diagnostics.Process.Start(helpFileName)
+                OpenDocument(helpFileName)
                 Exit Sub
             End If
 
@@ -2247,7 +2247,7 @@ Public Class OpenSimulatedDataForm
                 ' Clear pdf flag
                 pdf = False
                 ' Open help file with default html reader
-                Diagnostics.Process.Start(helpFileName)
+                OpenDocument(helpFileName)
                 Exit Sub
             End If
 

@@ -1760,7 +1760,7 @@ Public Class OpenTaldaVexDataForm
 
             If File.Exists(helpFile) Then
                 isPdf = True
-                Process.Start(helpFile)
+                OpenDocument(helpFile)
                 Return
             End If
 
@@ -1768,7 +1768,7 @@ Public Class OpenTaldaVexDataForm
 
             If File.Exists(helpFile) Then
                 isPdf = False
-                Process.Start(helpFile)
+                OpenDocument(helpFile)
                 Return
             End If
 
@@ -1776,7 +1776,7 @@ Public Class OpenTaldaVexDataForm
 
             If File.Exists(helpFile) Then
                 isPdf = False
-                Process.Start(helpFile)
+                OpenDocument(helpFile)
                 Return
             End If
 

@@ -2308,21 +2308,21 @@ Public Class OpenXPR36Form
             helpFilePath = IO.Path.Combine(Application.StartupPath, _HELP_FILE_NAME & ".pdf")
             If File.Exists(helpFilePath) Then
                 isPdf = True
-                Process.Start(helpFilePath)
+                OpenDocument(helpFilePath)
                 Exit Sub
             End If
 
             helpFilePath = IO.Path.Combine(Application.StartupPath, _HELP_FILE_NAME & ".html")
             If File.Exists(helpFilePath) Then
                 isPdf = False
-                Process.Start(helpFilePath)
+                OpenDocument(helpFilePath)
                 Exit Sub
             End If
 
             helpFilePath = IO.Path.Combine(Application.StartupPath, _HELP_FILE_NAME & ".htm")
             If File.Exists(helpFilePath) Then
                 isPdf = False
-                Process.Start(helpFilePath)
+                OpenDocument(helpFilePath)
                 Exit Sub
             End If
 

@@ -28,8 +28,10 @@ Public Class Preferences
     Private _encryptData As Boolean = True
     ''' <summary>
     ''' The default logo path is built from the executable's folder, not the working directory.
+    ''' Its parts are combined one by one, so it holds the system's separator: the image loaders
+    ''' (Image.FromFile, New Bitmap) pass it to GDI+, which does not map backslashes under Mono.
     ''' </summary>
-    Private _printLogo As String = System.IO.Path.Combine(Application.StartupPath, "ApplicationData\logo.bmp")
+    Private _printLogo As String = System.IO.Path.Combine(Application.StartupPath, "ApplicationData", "logo.bmp")
     Private _addRunNameToCurve As Boolean = False
     ''' <summary>
     ''' Has no initializer; the private constructor sets it from the application settings.

@@ -877,7 +877,8 @@ Public Class ReportForm
             ' Measurement graphics come from default printer settings so text widths match the
             ' printer's output rather than the screen.
             _report.PrinterSettings = New PrinterSettings
-            _reportGraphics = _report.PrinterSettings.CreateMeasurementGraphics
+            ' Mono's PrinterSettings.CreateMeasurementGraphics is not implemented; a bitmap's graphics measure the same text.
+            _reportGraphics = Graphics.FromImage(New Bitmap(1, 1))
             ' Every Create*Table call derives its bold and regular fonts from this base font.
             _reportFont = New Font("Tahoma", 8)
 
@@ -2267,7 +2268,8 @@ Public Class ReportForm
             ' The measurement graphics come from the printer, as in CreateReport, so the table
             ' builders measure the same way for both outputs.
             _report.PrinterSettings = New PrinterSettings
-            _reportGraphics = _report.PrinterSettings.CreateMeasurementGraphics
+            ' Mono's PrinterSettings.CreateMeasurementGraphics is not implemented; a bitmap's graphics measure the same text.
+            _reportGraphics = Graphics.FromImage(New Bitmap(1, 1))
             _reportFont = New Font("Tahoma", 8)
 
             'Create document header
@@ -2557,10 +2559,11 @@ Public Class ReportForm
                 MsgBox("The selected report is not found.", MsgBoxStyle.Information, "TraceDrawer")
             Else
                 'Get preview toolbar
-                _previewToolbar = CType(_printPreviewDialog.Controls(1), ToolStrip)
+                ' Mono's preview has an old-style ToolBar instead: its print button then prints the document as it is.
+                _previewToolbar = TryCast(_printPreviewDialog.Controls(1), ToolStrip)
 
                 'Get printbutton 
-                _previewPrintButton = CType(_previewToolbar.Items(0), ToolStripButton)
+                If _previewToolbar IsNot Nothing Then _previewPrintButton = CType(_previewToolbar.Items(0), ToolStripButton)
 
                 ' display the document using the PrintPreviewDialog 
                 _printPreviewDialog.Document = _report

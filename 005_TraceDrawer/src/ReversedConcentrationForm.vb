@@ -1465,19 +1465,19 @@ Public Class ReversedConcentrationForm
             ' exists.
             If File.Exists(helpFile) Then
                 IsPDF = True
-                Process.Start(helpFile)
+                OpenDocument(helpFile)
                 Return
             Else
                 helpFile = Path.Combine(Application.StartupPath, "Help\ConcentrationWizardHelp.html")
                 If File.Exists(helpFile) Then
                     IsPDF = False
-                    Process.Start(helpFile)
+                    OpenDocument(helpFile)
                     Return
                 Else
                     helpFile = Path.Combine(Application.StartupPath, "Help\ConcentrationWizardHelp.htm")
                     If File.Exists(helpFile) Then
                         IsPDF = False
-                        Process.Start(helpFile)
+                        OpenDocument(helpFile)
                         Return
                     End If
                 End If

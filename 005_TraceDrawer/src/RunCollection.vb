@@ -198,7 +198,7 @@ Public Class RunCollection
                         Dim evaluation As IEvaluationTool
                         itemType = className  'Easier to understand for the user on error msg....
 
-                        evaluation = CType(AppDomain.CurrentDomain.CreateInstanceAndUnwrap(assembly, className), IEvaluationTool)
+                        evaluation = CType(AppDomain.CurrentDomain.CreateInstanceAndUnwrap(assembly, GetType(RunCollection).Namespace & "." & className), IEvaluationTool)
                         evaluation.LoadXML(runNode, progressForm)
                         _runs.Add(evaluation)
                 End Select

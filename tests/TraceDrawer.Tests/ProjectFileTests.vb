@@ -29,6 +29,7 @@ Public Class ProjectFileTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If _form IsNot Nothing Then _form.Dispose()
+        Directory.Delete(_dir, True)
     End Sub
 
     ''' <summary>What Global.main does once the licence check has passed.</summary>
@@ -40,6 +41,8 @@ Public Class ProjectFileTests
         FindAllOpenAndEvaluateItems()
         _form = New MainForm(Screen.PrimaryScreen)
         _form.Show()
+        ' Without a session the working folder is "C:\"; Mono's file dialog needs one that exists.
+        If [Global]._workingDirectory = "C:\" Then [Global]._workingDirectory = _dir
         If file IsNot Nothing Then _form.LoadFile(file)
     End Sub
 
@@ -60,30 +63,35 @@ Public Class ProjectFileTests
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick,
             Sub()
-                Dim dialog As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal AndAlso f.Visible)
+                Dim dialog As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
                 If dialog Is answered Then Return
                 answered = dialog
                 If dialog Is Nothing Then Return
                 Dim answer As Object = If(queue.Count > 0, queue.Dequeue(), "Cancel")
                 Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 If text IsNot Nothing Then _messages.Add(CStr(text.GetValue(dialog)))
-                If TypeOf answer Is Action(Of Form) Then
-                    DirectCast(answer, Action(Of Form))(dialog)
-                    Return
-                End If
-                Dim buttons = dialog.Controls.OfType(Of Button)()
-                Dim fileName As ComboBox = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-                If fileName IsNot Nothing AndAlso CStr(answer) <> "Cancel" Then
-                    fileName.Text = CStr(answer)
-                    buttons.First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
-                Else
-                    If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
-                    buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
-                End If
+                ' Answered after the tick, so a dialog that the answer opens gets ticks of its own.
+                dialog.BeginInvoke(New MethodInvoker(Sub() Reply(dialog, answer)))
             End Sub
         timer.Start()
         item.PerformClick()
         timer.Dispose()
+    End Sub
+
+    Private Shared Sub Reply(dialog As Form, answer As Object)
+        If TypeOf answer Is Action(Of Form) Then
+            DirectCast(answer, Action(Of Form))(dialog)
+            Return
+        End If
+        Dim buttons = dialog.Controls.OfType(Of Button)()
+        Dim fileName As ComboBox = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+        If fileName IsNot Nothing AndAlso CStr(answer) <> "Cancel" Then
+            fileName.Text = CStr(answer)
+            buttons.First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
+        Else
+            If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
+            buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
+        End If
     End Sub
 
     Private Shared Function RunsXml(collection As RunCollection) As String
@@ -178,7 +186,7 @@ Public Class ProjectFileTests
     Public Sub ExitChecksDirtyThenSavesTheSessionForTheNextStart()
         Start()
         _form._leftPanel.Width = 321
-        [Global]._workingDirectory = _dir
+        [Global]._workingDirectory = Path.GetTempPath()
         [Global]._runCollection.Description = "changed"
 
         Click(_form._exitMenuItem, "Cancel")
@@ -186,10 +194,9 @@ Public Class ProjectFileTests
         Click(_form._exitMenuItem, "No")
         Assert.True(_form.IsDisposed)
 
-        [Global]._workingDirectory = Nothing
         Start()
         Assert.Equal(321, _form._leftPanel.Width)
-        Assert.Equal(_dir, [Global]._workingDirectory)
+        Assert.Equal(Path.GetTempPath(), [Global]._workingDirectory)
     End Sub
 
     <Fact>
@@ -203,7 +210,7 @@ Public Class ProjectFileTests
               New Action(Of Form)(Sub(d)
                                       DirectCast(d, PreferencesDialog)._undoStackComboBox.SelectedIndex = 1
                                       DirectCast(d, PreferencesDialog)._okButton.PerformClick()
-                                  End Sub))
+                                  End Sub), "No")
         Click(_form._undoMenuItem)
         Assert.Equal("", [Global]._runCollection.NextUndoStateId)
     End Sub

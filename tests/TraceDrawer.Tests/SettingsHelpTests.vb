@@ -1,0 +1,272 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Linq
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports Xunit
+Imports ZedGraph
+
+''' <summary>
+''' Preferences, help, licence key and factory menus, behind the licence check. The help documents
+''' are looked up beside the executable (Application.StartupPath), which for the test host is the
+''' SDK's folder: those tests run this assembly as a program from the output folder (Launcher) and
+''' read what the opener's stand-in (stubs/bin/xdg-open) logged.
+''' </summary>
+Public Class SettingsHelpTests
+    Implements IDisposable
+
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Private ReadOnly _sample As String = Path.Combine(AppContext.BaseDirectory, "data", "project.ltv")
+    Private ReadOnly _messages As New List(Of String)
+    Private _form As MainForm
+
+    Public Sub New()
+        Directory.CreateDirectory(_dir)
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _form IsNot Nothing Then _form.Dispose()
+        [Global]._factoryMode = False
+    End Sub
+
+    ''' <summary>What Global.main does once the licence check has passed.</summary>
+    Private Sub Start(Optional file As String = Nothing)
+        [Global]._companyIds.Clear()
+        [Global]._companyIds.Add(LicenseCheck.CompanyIdentification.Gartelor)
+        [Global]._preferences = New Preferences(False)
+        [Global]._runCollection = Nothing
+        FindAllOpenAndEvaluateItems()
+        _form = New MainForm(Screen.PrimaryScreen)
+        _form.Show()
+        If file IsNot Nothing Then _form.LoadFile(file)
+    End Sub
+
+    Private Sub Click(item As MenuItem, ParamArray answers() As Object)
+        Answer(AddressOf item.PerformClick, answers)
+    End Sub
+
+    ''' <summary>
+    ''' Does the action. Each modal dialog it opens takes the next answer: a file dialog gets the
+    ''' path typed in, a message box has its text kept in _messages and the named button clicked,
+    ''' an Action gets the dialog. Without answers left, the dialog is cancelled.
+    ''' </summary>
+    Private Sub Answer(action As Action, ParamArray answers() As Object)
+        Dim queue As New Queue(Of Object)(answers)
+        Dim answered As Form = Nothing
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick,
+            Sub()
+                Dim dialog As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal AndAlso f.Visible)
+                If dialog Is answered OrElse dialog Is Nothing Then Return
+                answered = dialog
+                Dim answer As Object = If(queue.Count > 0, queue.Dequeue(), "Cancel")
+                Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                If text IsNot Nothing Then _messages.Add(CStr(text.GetValue(dialog)))
+                If TypeOf answer Is Action(Of Form) Then
+                    DirectCast(answer, Action(Of Form))(dialog)
+                    Return
+                End If
+                Dim buttons = dialog.Controls.OfType(Of Button)()
+                Dim fileName As ComboBox = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+                If fileName IsNot Nothing AndAlso CStr(answer) <> "Cancel" Then
+                    fileName.Text = CStr(answer)
+                    buttons.First(Function(b) b.Text = "Open").PerformClick()
+                Else
+                    If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
+                    buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
+                End If
+            End Sub
+        timer.Start()
+        action()
+        timer.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' Runs this assembly as a program from the output folder with the arguments (see Launcher),
+    ''' with the repository's stubs/bin on the PATH after the system's folders, and returns what
+    ''' the opener's stand-in logged.
+    ''' </summary>
+    Private Function RunBesideTheDocuments(ParamArray args() As String) As String
+        Dim start As New ProcessStartInfo("mono", String.Join(" ", {Assembly.GetExecutingAssembly().Location}.Concat(args).Select(Function(a) """" & a & """")))
+        start.UseShellExecute = False
+        start.EnvironmentVariables("PATH") &= ":" & Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../../stubs/bin"))
+        start.EnvironmentVariables("XDG_CACHE_HOME") = _dir
+        start.RedirectStandardError = True
+        Dim errors As String
+        Using launcher As Process = Process.Start(start)
+            errors = launcher.StandardError.ReadToEnd()
+            launcher.WaitForExit()
+        End Using
+        Dim log As String = Path.Combine(_dir, "xdg-open.log")
+        ' The opener runs on its own after the hand-over.
+        For i As Integer = 1 To 50
+            If File.Exists(log) Then Return File.ReadAllText(log)
+            Threading.Thread.Sleep(100)
+        Next
+        Return "DEBUG " & errors
+    End Function
+
+    <Fact>
+    Public Sub PreferencesOkSavesTheFileTheNextStartReadsItAndTheChartAndOpenDialogFollow()
+        Start(_sample)
+        Click(_form._preferencesMenuItem,
+              New Action(Of Form)(Sub(d)
+                                      Dim preferencesD = DirectCast(d, PreferencesDialog)
+                                      preferencesD._numberFormatTextbox.Text = "4"
+                                      preferencesD._maximizeOpenDialogCheckBox.Checked = True
+                                      preferencesD._xLogCheckBox.Checked = True
+                                      preferencesD._okButton.PerformClick()
+                                  End Sub), "Yes")
+
+        Assert.Equal({"These preferences will apply to all new items." & vbNewLine & "Update all current items with these preferences as well?"}, _messages)
+        Assert.True(File.Exists(Path.Combine(_dir, "Gartelor Instruments AB", "TraceDrawer", "TraceDrawer.preferences")))
+        Dim chart = DirectCast(GetType(MainForm).GetProperty("_chart", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(_form), ZedGraphControl)
+        Assert.Equal(AxisType.Log, chart.GraphPane.XAxis.Type)
+        Dim openDialogState As FormWindowState
+        Click(_form._newMenuItem, "No")
+        Answer(Sub() _form.LoadFile(Path.Combine(AppContext.BaseDirectory, "data", "generic.txt")),
+               New Action(Of Form)(Sub(d)
+                                       openDialogState = d.WindowState
+                                       d.DialogResult = DialogResult.Cancel
+                                   End Sub))
+        Assert.Equal(FormWindowState.Maximized, openDialogState)
+
+        Dim nextStart As New Preferences(False)
+        Assert.Equal(4, nextStart.NumberOfDecimals)
+        Assert.True(nextStart.MaximizedOpenDialog)
+        Assert.True(nextStart.ChartAxisInfo.XAxisInfo.LogScale)
+    End Sub
+
+    <Fact>
+    Public Sub HelpHandsHelpHtmlToTheOpener()
+        Assert.Matches("xdg-open: .*/Help/Help\.html \(exists\)", RunBesideTheDocuments("_helpDocumentMenuItem"))
+    End Sub
+
+    <Fact>
+    Public Sub RegionalHelpListsTheFolderAndHandsTheFileToTheOpener()
+        Dim folder As String = Path.Combine(AppContext.BaseDirectory, "Regional Help")
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "Guide.html"), "<html></html>")
+        File.WriteAllText(Path.Combine(folder, "notes.txt"), "")
+        Try
+            Assert.Matches("xdg-open: .*/Regional Help/Guide\.html \(exists\)", RunBesideTheDocuments("_regionalHelpMenuItem", "0"))
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ImportDialogHelpHandsItsDocumentToTheOpener()
+        Assert.Matches("xdg-open: .*/Open_LigandTracer\.html \(exists\)", RunBesideTheDocuments(Path.Combine(AppContext.BaseDirectory, "data", "legacy.rml")))
+    End Sub
+
+    <Fact>
+    Public Sub AboutShowsTheConfiguredCompany()
+        Start()
+        [Global].COMPANY_NAME = "Other Instruments AB"
+        [Global].COMPANY_LINK = "www.other.example"
+        [Global].CONFIG_VERSION = "7"
+        Click(_form._aboutMenuItem)
+        Dim about As AboutForm2 = Application.OpenForms.OfType(Of AboutForm2).Single()
+        Dim shown = about.Controls.Cast(Of Control).Where(Function(c) c.Visible).Select(Function(c) c.Text).ToArray()
+        about.Close()
+        Assert.Contains("Other Instruments AB", shown)
+        Assert.Contains("www.other.example", shown)
+        Assert.Contains("7", shown)
+    End Sub
+
+    <Fact>
+    Public Sub LicenseKeyRebuildsTheReadersOnOkAndOnlyInformsWithRunsLoaded()
+        Start()
+        Dim braverix As String = Path.Combine(AppContext.BaseDirectory, "data", "braverix.att")
+        Click(_form._licenseKeyMenuItem, "Cancel")
+        Assert.False([Global]._applicationFormats.ValidExtension(braverix))
+
+        ' OK with the state an accepted Braverix key would leave, set behind the check.
+        Click(_form._licenseKeyMenuItem,
+              New Action(Of Form)(Sub(d)
+                                      Assert.IsType(Of LicenseForm)(d)
+                                      [Global]._companyIds.Add(LicenseCheck.CompanyIdentification.Braverix)
+                                      [Global]._factoryMode = True
+                                      d.DialogResult = DialogResult.OK
+                                  End Sub))
+        Assert.True([Global]._applicationFormats.ValidExtension(braverix), "DEBUG " & String.Join("|", _messages))
+        Assert.True(_form._factoryMenuItem.Visible)
+
+        _form.LoadFile(_sample)
+        Click(_form._licenseKeyMenuItem, "OK")
+        Assert.Equal({"To enable a license key change, create a new empty project."}, _messages)
+    End Sub
+
+    ''' <summary>
+    ''' The sample project with a NaN in curve A1 and an event on it, for the factory tools, opened
+    ''' in factory mode.
+    ''' </summary>
+    Private Sub StartInFactoryMode()
+        Dim file As String = Path.Combine(_dir, "factory.ltv")
+        Dim xml As String = IO.File.ReadAllText(_sample).Replace("20" & vbTab & "3.5", "20" & vbTab & "NaN")
+        Dim at As Integer = xml.IndexOf("<CurveEvents/>")
+        IO.File.WriteAllText(file, xml.Substring(0, at) & "<CurveEvents><CurveEvent Name=""Ligand added"" Time=""12.345"" Curve=""A1""/></CurveEvents>" & xml.Substring(at + 14))
+        [Global]._factoryMode = True
+        Start(file)
+        Assert.True(_form._factoryMenuItem.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub ImapChecksumShowsTheChecksumOfTheExport()
+        StartInFactoryMode()
+        Click(_form._imapChecksumMenuItem, Path.Combine(AppContext.BaseDirectory, "data", "imap_export.imp"), "OK")
+        Assert.Contains("Checksum: 224599 (Added to clipboard)", Assert.Single(_messages))
+    End Sub
+
+    <Fact>
+    Public Sub ViewCurveEventsListsTheEventsOfTheCurrentRun()
+        StartInFactoryMode()
+        _form._viewEventsMenuItem.PerformClick()
+        Dim dialog As CurveEventDialog = Application.OpenForms.OfType(Of CurveEventDialog).Single()
+        Dim row = dialog._eventDataGridView.Rows(0)
+        Assert.Equal({"A1", "12.35", "Ligand added"}, {row.Cells(0).FormattedValue, row.Cells(1).FormattedValue, row.Cells(2).FormattedValue})
+        dialog.Close()
+    End Sub
+
+    <Fact>
+    Public Sub CheckForInvalidCurveDataNamesTheNaN()
+        StartInFactoryMode()
+        Click(_form._checkForInvalidCurveDataMenuItem, "OK")
+        Assert.Equal("A1: NaN found at , 2" & Environment.NewLine, Assert.Single(_messages))
+    End Sub
+End Class
+
+''' <summary>
+''' This assembly run as a program (SettingsHelpTests.RunBesideTheDocuments): starts behind the
+''' check, then clicks MainForm's menu item named args(0) (its sub item number args(1) when given),
+''' or, when args(0) is a file, opens it and clicks the import dialog's Help button before
+''' cancelling the dialog. Message boxes are closed.
+''' </summary>
+Public Module Launcher
+    Public Sub Main(args() As String)
+        [Global]._companyIds.Add(LicenseCheck.CompanyIdentification.Gartelor)
+        [Global]._preferences = New Preferences(False)
+        FindAllOpenAndEvaluateItems()
+        Dim form As New MainForm(Screen.PrimaryScreen)
+        form.Show()
+        Dim timer As New Timer With {.Interval = 100, .Enabled = True}
+        AddHandler timer.Tick,
+            Sub()
+                For Each dialog As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal AndAlso f.Visible).ToArray()
+                    Dim help As PropertyInfo = dialog.GetType().GetProperty("_helpButton", BindingFlags.NonPublic Or BindingFlags.Instance)
+                    If help IsNot Nothing Then DirectCast(help.GetValue(dialog), Button).PerformClick()
+                    dialog.DialogResult = DialogResult.Cancel
+                Next
+            End Sub
+        If File.Exists(args(0)) Then
+            form.LoadFile(args(0))
+        Else
+            Dim item = DirectCast(GetType(MainForm).GetProperty(args(0), BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(form), MenuItem)
+            If args.Length > 1 Then item = item.MenuItems(CInt(args(1)))
+            item.PerformClick()
+        End If
+        form.Dispose()
+    End Sub
+End Module
