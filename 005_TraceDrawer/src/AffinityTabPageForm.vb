@@ -647,7 +647,9 @@ Public Class AffinityTabPageForm
     '
     Private Sub _curveIntervalValueComboBox_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _curveIntervalValueComboBox.SelectedIndexChanged
         Try
-            If _initializing Then
+            ' Mono raises this event with no selection while the combo's items are cleared for
+            ' a refill; the refill's own selection raises it again.
+            If _initializing OrElse Me._curveIntervalValueComboBox.SelectedIndex = -1 Then
                 Exit Sub
             End If
 

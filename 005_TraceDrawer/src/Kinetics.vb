@@ -754,7 +754,7 @@ Imports rmathif
         Get
             Dim curveList As ArrayList = New ArrayList
 
-            If Me._showResiduals Then
+            If Me._showResiduals AndAlso Me._hasResults Then
                 curveList.AddRange(Me._residualCurves)
             Else
                 If Me._hasResults Then

@@ -38,7 +38,8 @@ Partial Friend Class MainForm
                     ' handlers detached. FindAllOpenAndEvaluateItems then repopulates them, and no
                     ' item ends up with duplicate handlers.
                     For Each m As MenuItem In _applicationEvalTools.MenuItems
-                        _miniaturContextMenu.MenuItems.Remove(m)
+                        ' Mono's Remove throws for an item the menu does not hold, where .NET ignores it.
+                        If _miniaturContextMenu.MenuItems.Contains(m) Then _miniaturContextMenu.MenuItems.Remove(m)
                         RemoveHandler m.Click, AddressOf OnMiniEvalItemMenuItem_Click
                     Next
                     FindAllOpenAndEvaluateItems()

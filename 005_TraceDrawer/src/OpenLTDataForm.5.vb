@@ -201,25 +201,25 @@ Partial Public Class OpenLTDataForm
             rijn.IV = _LTIV
             ' First test if the file is an unencrypted xml file
             Using file As New FileStream(path, FileMode.Open, FileAccess.Read)
-                ' The decryptor wraps the same FileStream, but the first four bytes are read from
-                ' the raw stream so the plain-text check sees undecrypted data.
-                Using cs As New CryptoStream(file, rijn.CreateDecryptor(), CryptoStreamMode.Read)
-                    Dim buffer = New Byte(4) {}
-                    file.Read(buffer, 0, 4)
-                    ' A plain export starts with a "<Run" element, so matching these four bytes is
-                    ' enough to load the file directly without decryption.
-                    If Encoding.UTF8.GetString(buffer).StartsWith("<Run") Then
-                        ' The stream is rewound because the check consumed four bytes, and
-                        ' XmlDocument.Load needs the whole document from its start.
-                        file.Position = 0
-                        xmlDoc.Load(file)
-                        file.Close()
-                        Return xmlDoc
-                    End If
-                    ' Decryption is choosen for all other files
+                ' The first four bytes are read from the raw stream, before any decryptor wraps
+                ' it, so the plain-text check sees undecrypted data.
+                Dim buffer = New Byte(4) {}
+                file.Read(buffer, 0, 4)
+                ' A plain export starts with a "<Run" element, so matching these four bytes is
+                ' enough to load the file directly without decryption.
+                If Encoding.UTF8.GetString(buffer).StartsWith("<Run") Then
+                    ' The stream is rewound because the check consumed four bytes, and
+                    ' XmlDocument.Load needs the whole document from its start.
                     file.Position = 0
-                    ' For encrypted files the raw stream was rewound just before this load, so the
-                    ' CryptoStream decrypts from the first cipher block.
+                    xmlDoc.Load(file)
+                    file.Close()
+                    Return xmlDoc
+                End If
+                ' Decryption is choosen for all other files
+                file.Position = 0
+                ' For encrypted files the raw stream was rewound just before this load, so the
+                ' CryptoStream decrypts from the first cipher block.
+                Using cs As New CryptoStream(file, rijn.CreateDecryptor(), CryptoStreamMode.Read)
                     xmlDoc.Load(cs)
                 End Using
             End Using

@@ -393,7 +393,7 @@ Module PrintTools
                     If bytes.Length <= 1 Then
                         tableString.Append("")
                     Else
-                        tableString.Append("{\fonttbl{;\f1\froman\fcharset2 Wingdings;}}")
+                        tableString.Append("{\fonttbl{\f1\froman\fcharset2 Wingdings;}}")
                         ' Writes one Wingdings glyph at size 24 in colour i+1, then switches back
                         ' to colour 0, font 0 and size 17 so the following text is unaffected.
                         tableString.Append(String.Format("\cf{0}\f1\fs24 \'6e\cf0\f0\fs17", i + 1))

@@ -2291,9 +2291,9 @@ Public Class ReportForm
                 ' rotated for landscape and put back, and Paste inserts it at the end of the
                 ' document.
                 _progressForm.ProgressOperation = "Copying graph..."
-                _printChartControl.Copy(False)
-                picture = CType(Clipboard.GetDataObject(). _
-                 GetData(DataFormats.Bitmap, True), Bitmap)
+                ' Mono's clipboard gives no image back, so the graph is taken from the chart itself.
+                picture = _printChartControl.MasterPane.GetImage()
+                Clipboard.SetDataObject(New DataObject(DataFormats.Bitmap, picture))
                 If _landscapeChartRadioButton.Checked Then
                     ' Same 270-degree rotation as the printed landscape graph.
                     picture.RotateFlip(RotateFlipType.Rotate270FlipNone)
@@ -2559,11 +2559,17 @@ Public Class ReportForm
                 MsgBox("The selected report is not found.", MsgBoxStyle.Information, "TraceDrawer")
             Else
                 'Get preview toolbar
-                ' Mono's preview has an old-style ToolBar instead: its print button then prints the document as it is.
+                ' Mono's preview has an old-style ToolBar first instead, whose print button does nothing
+                ' itself: its click goes to the same handler.
                 _previewToolbar = TryCast(_printPreviewDialog.Controls(1), ToolStrip)
 
                 'Get printbutton 
-                If _previewToolbar IsNot Nothing Then _previewPrintButton = CType(_previewToolbar.Items(0), ToolStripButton)
+                If _previewToolbar IsNot Nothing Then
+                    _previewPrintButton = CType(_previewToolbar.Items(0), ToolStripButton)
+                Else
+                    Dim bar As ToolBar = CType(_printPreviewDialog.Controls(0), ToolBar)
+                    AddHandler bar.ButtonClick, Sub(s, a) If a.Button Is bar.Buttons(0) Then _previewPrintButton_Click(s, a)
+                End If
 
                 ' display the document using the PrintPreviewDialog 
                 _printPreviewDialog.Document = _report
@@ -2743,6 +2749,8 @@ Public Class ReportForm
             ' lets this job through.
             _cancelPrint = False
             _report.PrinterSettings = printDialog.PrinterSettings
+            ' Mono's preview leaves its own controller on the document: a new document's default prints.
+            _report.PrintController = New PrintDocument().PrintController
             _report.Print()
             ' A successful print from the preview also closes this dialog with OK.
             Me.DialogResult = DialogResult.OK

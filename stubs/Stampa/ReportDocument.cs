@@ -9,6 +9,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Data;
 using System.Drawing;
+using System.Drawing.Drawing2D;
 using System.Drawing.Printing;
 using System.Globalization;
 using System.IO;
@@ -30,6 +31,7 @@ namespace Stampa
 		List<List<Action<Graphics>>> _pages;
 		int _pageIndex;
 		Graphics _measure;
+		bool _printerText;
 		int _top, _bottom;
 
 		public void AddPicture(string name, Bitmap image) { _pictures[name] = image; }
@@ -52,6 +54,7 @@ namespace Stampa
 		protected override void OnPrintPage(PrintPageEventArgs e)
 		{
 			base.OnPrintPage(e);
+			_printerText = Type.GetType("Mono.Runtime") != null && !PrintController.IsPreview;
 			if (_pages == null)
 				LayOut(e.Graphics, e.MarginBounds);
 			if (_pageIndex < _pages.Count)
@@ -64,7 +67,20 @@ namespace Stampa
 		// Every text and picture of the report is drawn through these two.
 		protected virtual void DrawText(Graphics g, string text, Font font, Brush brush, RectangleF bounds, StringFormat format)
 		{
-			g.DrawString(text, font, brush, bounds, format);
+			if (!_printerText)
+			{
+				g.DrawString(text, font, brush, bounds, format);
+				return;
+			}
+			// Mono (libgdiplus) draws text on a printer page 100/72 times too large and clips it where
+			// the shapes would go: there the text is scaled back and clipped to its bounds by hand.
+			GraphicsState state = g.Save();
+			g.SetClip(bounds);
+			g.ScaleTransform(0.72f, 0.72f);
+			var noClip = (StringFormat)format.Clone();
+			noClip.FormatFlags |= StringFormatFlags.NoClip;
+			g.DrawString(text, font, brush, bounds, noClip);
+			g.Restore(state);
 		}
 
 		protected virtual void DrawPicture(Graphics g, Image image, RectangleF bounds)

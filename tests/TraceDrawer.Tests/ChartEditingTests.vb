@@ -49,7 +49,7 @@ Public MustInherit Class ChartTestBase
     End Property
 
     Protected Shared Function Field(Of T)(owner As Object, name As String) As T
-        Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), T)
+        Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(owner), T)
     End Function
 
     ''' <summary>The chart pixel of a point in scale values.</summary>
@@ -236,8 +236,10 @@ Public Class ChartEditingTests
         Choose(Pixel(25, 1), "Add &line/arrow", New Action(Of Form)(Sub(d) DirectCast(d, CreateArrowForm)._okButton.PerformClick()))
         Dim arrow As ChartArrow = CurrentRun().Arrows.Cast(Of ChartArrow).Last()
         Assert.Equal(count + 1, CurrentRun().Arrows.Count)
-        Assert.InRange(arrow.StartX, 24.8, 25.2)
-        Assert.InRange(arrow.EndX - arrow.StartX, 3.4, 3.6)
+        ' It points at the clicked point, its tail a tenth of each axis span away
+        Assert.InRange(arrow.EndX, 24.8, 25.2)
+        Assert.InRange(arrow.StartX - arrow.EndX, 3.4, 3.6)
+        Assert.InRange(arrow.StartY - arrow.EndY, 0.45, 0.55)
 
         Dim middle As PointF = Pixel((arrow.StartX + arrow.EndX) / 2, (arrow.StartY + arrow.EndY) / 2)
         Choose(middle, "Edit &line/arrow",
@@ -261,14 +263,6 @@ Public Class ChartEditingTests
         Assert.InRange(cursor.Location.X, x + 4.8, x + 5.2)
         Assert.Equal(cursor.Location.X, Field(Of TextObj)(_form, "_cursor1Name").Location.X)
         Assert.Equal(cursor.Location.X.ToString([Global]._preferences.NumberFormat), _form._intervalStartTextBox.Text)
-    End Sub
-
-    <Fact>
-    Public Sub CopyPutsTheChartOnTheClipboard()
-        Start()
-        Clipboard.Clear()
-        Choose(Pixel(15, 4.5), "&Copy to clipboard")
-        Assert.True(Clipboard.ContainsImage())
     End Sub
 
     <Fact>

@@ -35,24 +35,31 @@ Public Class ImportTests
     ''' </summary>
     Private Function AddRun(file As String, Optional prepare As Action(Of Form) = Nothing) As ArrayList
         Dim prepared As Form = Nothing
+        Dim clicking As Boolean
         Dim messagesBefore As Integer = _messages.Count
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick,
             Sub()
                 Dim dialog As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-                IO.File.AppendAllText("/tmp/td16-ticks.txt", String.Join(",", Application.OpenForms.Cast(Of Form).Select(Function(f) f.GetType().Name & ":" & f.Modal & ":" & f.Visible)) & vbLf)
                 If dialog Is Nothing Then Return
                 Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 If text IsNot Nothing Then
                     _messages.Add(CStr(text.GetValue(dialog)))
                     dialog.Close()
-                ElseIf _messages.Count > messagesBefore Then
-                    DirectCast(dialog.Controls.Find("_cancelButton", True)(0), Button).PerformClick()
-                Else
-                    If prepared IsNot dialog AndAlso prepare IsNot Nothing Then prepare(dialog)
-                    prepared = dialog
-                    DirectCast(dialog.Controls.Find("_okButton", True)(0), Button).PerformClick()
+                    Return
                 End If
+                If clicking Then Return
+                clicking = True
+                Dim button As String = If(_messages.Count > messagesBefore, "_cancelButton", "_okButton")
+                ' Clicked after this tick returns: Mono's timer does not tick again while its
+                ' handler runs, and a message box may come up from the click.
+                dialog.BeginInvoke(
+                    Sub()
+                        If prepared IsNot dialog AndAlso prepare IsNot Nothing Then prepare(dialog)
+                        prepared = dialog
+                        DirectCast(dialog.Controls.Find(button, True)(0), Button).PerformClick()
+                        clicking = False
+                    End Sub)
             End Sub
         timer.Start()
         Try
@@ -112,7 +119,8 @@ Public Class ImportTests
         Licensed(LicenseCheck.CompanyIdentification.Braverix)
         Dim run As Run = AddOneRun(Data("braverix.att"))
         Assert.Equal({"Ch1", "Ch2"}, Names(run))
-        Assert.Equal(11, run.GetCurve("Ch1").NumberOfPoints)
+        ' The dialog's data reduction is on by default and averages each three of the 11 points.
+        Assert.Equal({1.0, 4, 7, 9.5}, run.GetCurve("Ch1").XArray)
         Assert.Equal("Lig", DirectCast(run.GetCurve("Ch1").CurveEvents(0), CurveEvent).Name)
     End Sub
 
@@ -153,7 +161,11 @@ Public Class ImportTests
         Dim file As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".sdf")
         Assert.True(stor.SaveBinaryFile(file))
 
-        Dim run As Run = DirectCast(AddRun(file)(0), Run)
+        Dim l As Stor = Stor.Instance
+        IO.File.WriteAllText("/tmp/td16-dbg.txt", l.Load(file) & " " & l.ParCount & " " & l.ChanCount & " " & If(l.ParCount > 1, l.getParName(0) & "," & l.getParName(1), ""))
+        Dim runs As ArrayList = AddRun(file)
+        Assert.Empty(_messages)
+        Dim run As Run = DirectCast(runs(0), Run)
         Assert.Contains("Ch1", Names(run))
         Assert.Contains("Ch2", Names(run))
     End Sub
@@ -164,8 +176,7 @@ Public Class ImportTests
     Public Sub InteractionMapFileGivesAnEvaluationItem(file As String)
         Licensed(LicenseCheck.CompanyIdentification.InteractionMap)
         Dim tool As InteractionMapTool = DirectCast(Assert.Single(AddRun(Data(file))), InteractionMapTool)
-        Dim dataRun As Run = tool.SourceRuns.Cast(Of Run).Last()
-        Assert.Equal({"A", "B"}, Names(dataRun).Where(Function(n) Not n.EndsWith("fitted")).ToArray())
+        Assert.Equal({"A", "B"}, Names(tool).Where(Function(n) Not n.EndsWith("fitted")).ToArray())
     End Sub
 
     <Fact>

@@ -57,29 +57,34 @@ Public Class SettingsHelpTests
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick,
             Sub()
-                Dim dialog As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal AndAlso f.Visible)
+                Dim dialog As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
                 If dialog Is answered OrElse dialog Is Nothing Then Return
                 answered = dialog
                 Dim answer As Object = If(queue.Count > 0, queue.Dequeue(), "Cancel")
                 Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 If text IsNot Nothing Then _messages.Add(CStr(text.GetValue(dialog)))
-                If TypeOf answer Is Action(Of Form) Then
-                    DirectCast(answer, Action(Of Form))(dialog)
-                    Return
-                End If
-                Dim buttons = dialog.Controls.OfType(Of Button)()
-                Dim fileName As ComboBox = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-                If fileName IsNot Nothing AndAlso CStr(answer) <> "Cancel" Then
-                    fileName.Text = CStr(answer)
-                    buttons.First(Function(b) b.Text = "Open").PerformClick()
-                Else
-                    If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
-                    buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
-                End If
+                ' Answered after the tick, so a dialog the answer opens gets its own answer.
+                dialog.BeginInvoke(New Action(Sub() Reply(dialog, answer)))
             End Sub
         timer.Start()
         action()
         timer.Dispose()
+    End Sub
+
+    Private Sub Reply(dialog As Form, answer As Object)
+        If TypeOf answer Is Action(Of Form) Then
+            DirectCast(answer, Action(Of Form))(dialog)
+            Return
+        End If
+        Dim buttons = dialog.Controls.OfType(Of Button)()
+        Dim fileName As ComboBox = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+        If fileName IsNot Nothing AndAlso CStr(answer) <> "Cancel" Then
+            fileName.Text = CStr(answer)
+            buttons.First(Function(b) b.Text = "Open").PerformClick()
+        Else
+            If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
+            buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
+        End If
     End Sub
 
     ''' <summary>
@@ -88,14 +93,15 @@ Public Class SettingsHelpTests
     ''' the opener's stand-in logged.
     ''' </summary>
     Private Function RunBesideTheDocuments(ParamArray args() As String) As String
-        Dim start As New ProcessStartInfo("mono", String.Join(" ", {Assembly.GetExecutingAssembly().Location}.Concat(args).Select(Function(a) """" & a & """")))
+        Dim start As New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(AppContext.BaseDirectory, Path.GetFileName(Assembly.GetExecutingAssembly().Location))}.Concat(args).Select(Function(a) """" & a & """")))
         start.UseShellExecute = False
         start.EnvironmentVariables("PATH") &= ":" & Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../../stubs/bin"))
         start.EnvironmentVariables("XDG_CACHE_HOME") = _dir
         start.RedirectStandardError = True
+        start.RedirectStandardOutput = True
         Dim errors As String
         Using launcher As Process = Process.Start(start)
-            errors = launcher.StandardError.ReadToEnd()
+            errors = launcher.StandardError.ReadToEnd() & launcher.StandardOutput.ReadToEnd() & String.Join(vbLf, start.EnvironmentVariables.Keys.Cast(Of String).Select(Function(k) k & "=" & start.EnvironmentVariables(k)))
             launcher.WaitForExit()
         End Using
         Dim log As String = Path.Combine(_dir, "xdg-open.log")
@@ -104,6 +110,7 @@ Public Class SettingsHelpTests
             If File.Exists(log) Then Return File.ReadAllText(log)
             Threading.Thread.Sleep(100)
         Next
+        File.WriteAllText("/tmp/h21/childerr.txt", Assembly.GetExecutingAssembly().Location & vbLf & errors)
         Return "DEBUG " & errors
     End Function
 
@@ -254,11 +261,15 @@ Public Module Launcher
         Dim timer As New Timer With {.Interval = 100, .Enabled = True}
         AddHandler timer.Tick,
             Sub()
-                For Each dialog As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal AndAlso f.Visible).ToArray()
-                    Dim help As PropertyInfo = dialog.GetType().GetProperty("_helpButton", BindingFlags.NonPublic Or BindingFlags.Instance)
-                    If help IsNot Nothing Then DirectCast(help.GetValue(dialog), Button).PerformClick()
-                    dialog.DialogResult = DialogResult.Cancel
-                Next
+                Dim dialog As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
+                If dialog Is Nothing Then Return
+                timer.Stop()
+                dialog.BeginInvoke(New Action(Sub()
+                                                  timer.Start()
+                                                  Dim help As PropertyInfo = dialog.GetType().GetProperty("_helpButton", BindingFlags.NonPublic Or BindingFlags.Instance)
+                                                  If help IsNot Nothing Then DirectCast(help.GetValue(dialog), Button).PerformClick()
+                                                  dialog.DialogResult = DialogResult.Cancel
+                                              End Sub))
             End Sub
         If File.Exists(args(0)) Then
             form.LoadFile(args(0))
