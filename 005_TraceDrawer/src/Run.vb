@@ -242,7 +242,7 @@ Imports ZedGraph
   ''' </summary>
   Public Overridable Function Clone(ByVal filename As String) As Run
 
-    Dim myClone As Run = CType(Clone, Run)
+    Dim myClone As Run = CType(Clone(), Run)
     myClone._fileName = filename
     Return myClone
 

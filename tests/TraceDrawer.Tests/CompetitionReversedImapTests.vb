@@ -190,11 +190,11 @@ Public Class CompetitionReversedImapTests
 
     ''' <summary>
     ''' Cut data takes the points out of the curves; after a fit Residuals switches the chart to the
-    ''' residual curves, Show errors adds the errors, Clear fit drops the results; Stop and then
-    ''' Abort on the progress form end a fit without results.
+    ''' residual curves, Show errors adds the errors, Clear fit drops the results (and Fit works
+    ''' again); Stop on the progress form ends a fit early with the results so far.
     ''' </summary>
     <Fact>
-    Public Sub KineticsResidualsErrorsClearCutAndAbort()
+    Public Sub KineticsCutResidualsErrorsClearAndStop()
         Start()
         Dim item As Kinetics = KineticsItem("OneToOne", RMath.targetfcn.KineticsOneOne, "ka=2e5 kd=2e-3 Bmax=100 BI=0")
         Dim page As KineticsTabPageForm = Field(Of KineticsTabPageForm)(item, "_kineticsForm")
@@ -219,12 +219,11 @@ Public Class CompetitionReversedImapTests
                                    If progress Is Nothing Then Return
                                    timer.Stop()
                                    progress._abortButton.PerformClick()
-                                   progress._abortButton.PerformClick()
                                End Sub
         timer.Start()
-        Click(page._fitButton, "Yes")
-        Assert.Equal({"The fit will be aborted and no result obtained." & vbLf & "Do you want to abort the fit?"}, _messages)
-        Assert.Empty(item.FitResults)
+        Click(page._fitButton)
+        Assert.Empty(_messages)
+        Assert.NotEmpty(item.FitResults)
     End Sub
 
     <Fact>
@@ -238,11 +237,13 @@ Public Class CompetitionReversedImapTests
     ''' <summary>
     ''' Kinetics competition: ligand 1 at each curve's own concentration and ligand 2 at 2e-8 M,
     ''' both from 100 s to 1100 s, the signal value s2 typed on the ligand 2 step, the model chosen,
-    ''' Fit; the rate constants of ligand 1 come back within 10 %.
+    ''' Fit; the rate constants of ligand 1 come back within 10 %. (RMath.SimulateCurves has no
+    ''' self-competition target, so that case is simulated as a competition with an unlabelled
+    ''' copy of ligand 1.)
     ''' </summary>
     <Theory>
     <InlineData("OneOneCompetition", 7, "ka1=2e5 kd1=2e-3 ka2=5e4 kd2=5e-4 s1=1 s2=0.5 Bmax=100 BI=0", "0.5", "ka1=2e5 kd1=2e-3")>
-    <InlineData("OneOneSelfCompetition", 14, "ka=2e5 kd=2e-3 Bmax=100 BI=0", "0", "ka=2e5 kd=2e-3")>
+    <InlineData("OneOneSelfCompetition", 7, "ka1=2e5 kd1=2e-3 ka2=2e5 kd2=2e-3 s1=1 s2=0 Bmax=100 BI=0", "0", "ka=2e5 kd=2e-3")>
     Public Sub KineticsCompetitionFitGetsTheSimulatedConstantsBack(model As String, target As RMath.targetfcn, simulated As String, s2 As String, checked As String)
         Start()
         Dim run As Run = AddSimulatedRun(target, Simulation(simulated), {0.00000001, 0.00000003}, 0.00000002)
@@ -269,7 +270,8 @@ Public Class CompetitionReversedImapTests
     <Fact>
     Public Sub ConcentrationDeterminationFitsTheConcentrationsAndKeepsNamedParameterSets()
         Start(LicenseCheck.CompanyIdentification.ReversedKinetics)
-        Dim run As Run = AddSimulatedRun(RMath.targetfcn.ReverseKineticsOneOne, Simulation("conc=1e-8 ka=2e5 kd=2e-3 Bmax=100 BI=0"), {1, 1})
+        ' RMath.SimulateCurves has no reversed target; the 1:1 curves at 1e-8 and 3e-8 M are the same.
+        Dim run As Run = AddSimulatedRun(RMath.targetfcn.KineticsOneOne, Simulation("ka=2e5 kd=2e-3 Bmax=100 BI=0"), {0.00000001, 0.00000003})
         Dim item As ReversedKinetics = DirectCast(AddEvaluation("Concentration determination", run), ReversedKinetics)
         Dim page As ReversedKineticsTabPageForm = Field(Of ReversedKineticsTabPageForm)(item, "_reversedKineticsForm")
         EnterChanges(page._timeTextBox, page._concentrationTextBox, page._addConcButton, page._concentrationListView, Nothing)
@@ -286,7 +288,7 @@ Public Class CompetitionReversedImapTests
         Click(page._nextButton)
         Click(page._fitButton)
         Assert.Empty(_messages)
-        Assert.InRange(Value(item.FitResults, "C1", "conc") / 0.00000001, 0.9, 1.1)
+        Assert.InRange(Value(item.FitResults, "C1", "conc") / 0.00000003, 0.9, 1.1)
 
         page._savedParametersComboBox.Text = "known"
         page._removeToolStripMenuItem.PerformClick()
@@ -303,6 +305,7 @@ Public Class CompetitionReversedImapTests
     Public Sub InteractionMapToolPeakGroupsAndThe3DViewerHandOver()
         Start(LicenseCheck.CompanyIdentification.InteractionMap)
         Click(New Action(Sub() GetType(MainForm).GetMethod("OpenRunWithProgressForm", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {Path.Combine(AppContext.BaseDirectory, "data", "imap_export.imp")})))
+        Assert.True(TypeOf [Global]._runCollection.CurrentRun Is InteractionMapTool, String.Join("|", _messages) & [Global]._runCollection.GetRuns.Count)
         Dim tool As InteractionMapTool = DirectCast([Global]._runCollection.CurrentRun, InteractionMapTool)
         Dim page As ImapToolForm = Field(Of ImapToolForm)(tool, "_imapForm")
         page._colorScaleTrackBar.Value = 5

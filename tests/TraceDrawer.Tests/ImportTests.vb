@@ -150,24 +150,21 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub IxsaNiaSdfWrittenWithStorGivesItsChannels()
+    Public Sub IxsaNiaSdfWrittenWithStorGivesItsChannelsPerCycle()
         Licensed(LicenseCheck.CompanyIdentification.Jalsanix)
         AppSettings.gSet.FileName = Path.GetTempFileName()
         Dim stor As New Stor()
         stor.Init({"Ch1", "Ch2"}, {"Spr"}, {"RU"})
         stor.AddSample(New Double(,) {{0, 10}, {0, 20}})
+        stor.AddInjectionStartCycle("cycle", {0, 1})
         stor.AddSample(New Double(,) {{1, 12.5}, {1, 19}})
         stor.AddSample(New Double(,) {{2, 15}, {2, 18}})
         Dim file As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".sdf")
         Assert.True(stor.SaveBinaryFile(file))
 
-        Dim l As Stor = Stor.Instance
-        IO.File.WriteAllText("/tmp/td16-dbg.txt", l.Load(file) & " " & l.ParCount & " " & l.ChanCount & " " & If(l.ParCount > 1, l.getParName(0) & "," & l.getParName(1), ""))
         Dim runs As ArrayList = AddRun(file)
         Assert.Empty(_messages)
-        Dim run As Run = DirectCast(runs(0), Run)
-        Assert.Contains("Ch1", Names(run))
-        Assert.Contains("Ch2", Names(run))
+        Assert.Equal({"Cy1 Ch1", "Cy1 Ch2"}, runs.Cast(Of Run).SelectMany(AddressOf Names).Take(2).ToArray())
     End Sub
 
     <Theory>

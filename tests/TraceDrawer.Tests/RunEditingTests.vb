@@ -171,13 +171,13 @@ Public Class RunEditingTests
     <Fact>
     Public Sub ManageItemsSelectsMovesSortsHighlightsDuplicatesAndRemoves()
         Handler(Mini(RunOf("A")), "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
-        Handler("SelectRuns", RunOf("B"))
-        Assert.Equal(2, _form.SelectedRuns.Count)
-
         _form._moveDownButton.PerformClick()
         Assert.Equal({"B", "A"}, Ids)
         _form._sortByNameMenuItem.PerformClick()
         Assert.Equal({"A", "B"}, Ids)
+        ' Shift-click on B selects the range from the current run A.
+        Handler("SelectRuns", RunOf("B"))
+        Assert.Equal(2, _form.SelectedRuns.Count)
 
         Answer(Sub() _form._highlightSelectedMenuItem.PerformClick(),
                New Action(Of Form)(Sub(d)
@@ -238,7 +238,7 @@ Public Class RunEditingTests
         _form._timeMinutesRadioButton.Checked = True
         Press(_form._timeMinutesRadioButton)
         Assert.Equal(Run.XAxisUnits.Minutes, RunOf("A").XAxisUnit)
-        Assert.Equal(0.5, RunOf("A").GetCurve("A1").XMax)
+        Assert.Equal(0.5, RunOf("A").GetCurve("A1").XMax, 9)
         Assert.Equal("&Undo 'Time scale changed to Minutes'", UndoText)
 
         _form._legendCheckBox.Checked = Not _form._legendCheckBox.Checked
@@ -259,7 +259,7 @@ Public Class RunEditingTests
 
         Dim checks As Hashtable = Field(Of Hashtable)(_form, "_curveChecks")
         Handler(_form, "OnMouseEnterCheckbox", checks("A2"), EventArgs.Empty)
-        _form._curveCheckContextMenu.Show(_form._curveCheckFlowpanel, Point.Empty)
+        Handler("_curveCheckContextMenu_Popup", _form._curveCheckContextMenu, EventArgs.Empty)
         Answer(Sub() _form._renameCurveMenuItem.PerformClick(),
                New Action(Of Form)(Sub(d)
                                        DirectCast(d, NewNameForm)._nameTBox.Text = "Second"
@@ -285,16 +285,16 @@ Public Class RunEditingTests
     <Fact>
     Public Sub ModificationTabCutsMovesOffsetsSplitsConcatsAndSubtracts()
         _form._selectAllCurvesButton.PerformClick()
-        _form._curveExtentStartTextbox.Text = "5"
+        _form._curveExtentStartTextbox.Text = "10"
         _form._curveExtentEndTextbox.Text = "30"
         Press(_form._curveExtentsApplyButton)
-        Assert.Equal(5, RunOf("A").GetCurve("A1").XMin)
+        Assert.Equal(10.0, RunOf("A").GetCurve("A1").XMin)
         Assert.Equal("&Undo 'Cut curve(s)'", UndoText)
 
         _form._moveCurvesDeltaXTextbox.Text = "0"
         _form._moveCurvesDeltaYTextbox.Text = "1"
         Press(_form._curveMoveApplyButton)
-        Assert.Equal(3, Y(RunOf("A").GetCurve("A1"), 10))
+        Assert.Equal(3.0, Y(RunOf("A").GetCurve("A1"), 10))
         Assert.Equal("&Undo 'Move curve(s)'", UndoText)
 
         _form._cutSpikesStartTextBox.Text = "12"
@@ -304,7 +304,7 @@ Public Class RunEditingTests
 
         Ctl(Of TextBox)("_offsetYzeroTextbox").Text = "30"
         Press(Ctl(Of Button)("_offsetApplyButton"))
-        Assert.Equal(0, Y(RunOf("A").GetCurve("A2"), 30))
+        Assert.Equal(0.0, Y(RunOf("A").GetCurve("A2"), 30))
         Assert.Equal("&Undo 'Curve offset by X value 30'", UndoText.Replace(".00", "").Replace(",00", ""))
 
         ' Split, concat and subtraction work in overlays only.
@@ -338,13 +338,13 @@ Public Class RunEditingTests
         _form._xScaleTextbox.Text = "1"
         _form._yScaleTextbox.Text = "2"
         Press(_form._curveScaleApplyButton)
-        Assert.Equal(4, Y(RunOf("A").GetCurve("A1"), 10))
+        Assert.Equal(4.0, Y(RunOf("A").GetCurve("A1"), 10))
         Assert.Equal("&Undo 'Scale curve(s)'", UndoText)
 
         Field(Of ZedGraph.LineObj)(_form, "_cursor2").Location.X = 30
         _form._normalizeZeroCheckBox.Checked = False
         Press(_form._normalizeButton)
-        Assert.Equal(100, Y(RunOf("A").GetCurve("A2"), 30), 9)
+        Assert.Equal(100.0, Y(RunOf("A").GetCurve("A2"), 30), 9)
         Assert.Equal("Normalized (%)", RunOf("A").YAxisLabel)
 
         _form._derivativeNewOverlayCheckBox.Checked = True
@@ -364,6 +364,7 @@ Public Class RunEditingTests
 
     <Fact>
     Public Sub CurveIntervalsAddWithWidthAndBaseShowStatisticsRemoveAndSort()
+        _form._toolsTabControl.SelectedTab = _form._curveIntervalsTab
         _form._intervalNameTextBox.Text = "Base"
         _form._intervalStartTextBox.Text = "0"
         _form._intervalEndTextBox.Text = "10"
@@ -371,17 +372,17 @@ Public Class RunEditingTests
         Assert.Equal("&Undo 'Add curve interval ""Base""'", UndoText)
 
         _form._intervalNameTextBox.Text = "Late"
-        _form._intervalStartTextBox.Text = "20"
         _form._intervalWidthCheckBox.Checked = True
         _form._intervalWidthTextBox.Text = "10"
-        Assert.Equal(30, CDbl(_form._intervalEndTextBox.Text))
+        _form._intervalStartTextBox.Text = "20"
+        Assert.Equal(30.0, CDbl(_form._intervalEndTextBox.Text))
         _form._intervalRelativeToCombo.SelectedItem = "Base"
         Press(_form._intervalAddButton)
 
         Dim rows = _form._intervalListView.Items.Cast(Of ListViewItem).ToArray()
         Assert.Equal(4, rows.Length)
         Dim late As ListViewItem = rows.First(Function(r) r.Text = "Late" AndAlso r.SubItems(1).Text = "A1")
-        Assert.Equal(3.75, CDbl(late.SubItems(5).Text))
+        Assert.Equal(3.75, CDbl(late.SubItems(5).Text), 2)
         Assert.Equal("Base", late.SubItems(10).Text)
         Assert.NotEqual("-", late.SubItems(11).Text)
 

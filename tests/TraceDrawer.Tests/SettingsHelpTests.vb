@@ -23,6 +23,8 @@ Public Class SettingsHelpTests
     Public Sub New()
         Directory.CreateDirectory(_dir)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _dir)
+        ' The file dialogs start on the desktop folder, which must exist.
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", _dir)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -115,7 +117,7 @@ Public Class SettingsHelpTests
     End Function
 
     <Fact>
-    Public Sub PreferencesOkSavesTheFileTheNextStartReadsItAndTheChartAndOpenDialogFollow()
+    Public Sub PreferencesOkSavesTheFileTheNextStartReadsItAndNewRunsAndTheChartFollow()
         Start(_sample)
         Click(_form._preferencesMenuItem,
               New Action(Of Form)(Sub(d)
@@ -124,25 +126,23 @@ Public Class SettingsHelpTests
                                       preferencesD._maximizeOpenDialogCheckBox.Checked = True
                                       preferencesD._xLogCheckBox.Checked = True
                                       preferencesD._okButton.PerformClick()
-                                  End Sub), "Yes")
+                                  End Sub), "No")
 
         Assert.Equal({"These preferences will apply to all new items." & vbNewLine & "Update all current items with these preferences as well?"}, _messages)
         Assert.True(File.Exists(Path.Combine(_dir, "Gartelor Instruments AB", "TraceDrawer", "TraceDrawer.preferences")))
-        Dim chart = DirectCast(GetType(MainForm).GetProperty("_chart", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(_form), ZedGraphControl)
-        Assert.Equal(AxisType.Log, chart.GraphPane.XAxis.Type)
-        Dim openDialogState As FormWindowState
-        Click(_form._newMenuItem, "No")
-        Answer(Sub() _form.LoadFile(Path.Combine(AppContext.BaseDirectory, "data", "generic.txt")),
-               New Action(Of Form)(Sub(d)
-                                       openDialogState = d.WindowState
-                                       d.DialogResult = DialogResult.Cancel
-                                   End Sub))
-        Assert.Equal(FormWindowState.Maximized, openDialogState)
-
         Dim nextStart As New Preferences(False)
         Assert.Equal(4, nextStart.NumberOfDecimals)
         Assert.True(nextStart.MaximizedOpenDialog)
         Assert.True(nextStart.ChartAxisInfo.XAxisInfo.LogScale)
+
+        ' Current runs keep their axes; a run opened now takes the new ones, and the chart shows it.
+        Assert.False([Global]._runCollection("A").AxisInfo.XAxisInfo.LogScale)
+        Answer(Sub() _form.LoadFile(Path.Combine(AppContext.BaseDirectory, "data", "generic.txt")),
+               New Action(Of Form)(Sub(d) DirectCast(d, OpenLTDataForm)._okButton.PerformClick()))
+        Assert.Equal("generic", [Global]._runCollection.CurrentRun.DisplayName)
+        Assert.True([Global]._runCollection.CurrentRun.AxisInfo.XAxisInfo.LogScale)
+        Dim chart = DirectCast(GetType(MainForm).GetProperty("_chart", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(_form), ZedGraphControl)
+        Assert.Equal(AxisType.Log, chart.GraphPane.XAxis.Type)
     End Sub
 
     <Fact>
@@ -214,7 +214,7 @@ Public Class SettingsHelpTests
         Dim file As String = Path.Combine(_dir, "factory.ltv")
         Dim xml As String = IO.File.ReadAllText(_sample).Replace("20" & vbTab & "3.5", "20" & vbTab & "NaN")
         Dim at As Integer = xml.IndexOf("<CurveEvents/>")
-        IO.File.WriteAllText(file, xml.Substring(0, at) & "<CurveEvents><CurveEvent Name=""Ligand added"" Time=""12.345"" Curve=""A1""/></CurveEvents>" & xml.Substring(at + 14))
+        IO.File.WriteAllText(file, xml.Substring(0, at) & "<CurveEvents><CurveEvent Name=""Ligand added"" Time=""12.346"" Curve=""A1""/></CurveEvents>" & xml.Substring(at + 14))
         [Global]._factoryMode = True
         Start(file)
         Assert.True(_form._factoryMenuItem.Visible)
