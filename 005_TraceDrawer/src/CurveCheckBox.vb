@@ -336,12 +336,12 @@ Public Class CurveCheckBox
         ' For several curves, three copies are drawn at offsets 10, 5 and 0 on a canvas 10 pixels
         ' larger each way, giving a stacked look with the last copy on top.
         If multipleDragObjects Then
-            bitmapImage = New Bitmap(scaledImage.Width + 10, scaledImage.Height + 10, Imaging.PixelFormat.Format64bppPArgb)
+            bitmapImage = New Bitmap(scaledImage.Width + 10, scaledImage.Height + 10, Imaging.PixelFormat.Format32bppPArgb)
             Graphics.FromImage(bitmapImage).DrawImage(scaledImage, New Point() {New Point(10, 10), New Point(scaledImage.Width + 10, 10), New Point(10, scaledImage.Height + 10)}, New Rectangle(0, 0, scaledImage.Width, scaledImage.Height), GraphicsUnit.Pixel, attributes)
             Graphics.FromImage(bitmapImage).DrawImage(scaledImage, New Point() {New Point(5, 5), New Point(scaledImage.Width + 5, 5), New Point(5, scaledImage.Height + 5)}, New Rectangle(0, 0, scaledImage.Width, scaledImage.Height), GraphicsUnit.Pixel, attributes)
             Graphics.FromImage(bitmapImage).DrawImage(scaledImage, New Point() {New Point(0, 0), New Point(scaledImage.Width, 0), New Point(0, scaledImage.Height)}, New Rectangle(0, 0, scaledImage.Width, scaledImage.Height), GraphicsUnit.Pixel, attributes)
         Else
-            bitmapImage = New Bitmap(scaledImage.Width, scaledImage.Height, Imaging.PixelFormat.Format64bppArgb)
+            bitmapImage = New Bitmap(scaledImage.Width, scaledImage.Height, Imaging.PixelFormat.Format32bppArgb)
             Graphics.FromImage(bitmapImage).DrawImage(scaledImage, New Point() {New Point(0, 0), New Point(bitmapImage.Width, 0), New Point(0, bitmapImage.Height)}, New Rectangle(0, 0, bitmapImage.Width, bitmapImage.Height), GraphicsUnit.Pixel, attributes)
         End If
 

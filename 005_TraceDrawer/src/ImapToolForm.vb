@@ -152,7 +152,8 @@ Public Class ImapToolForm
             _imapItem.ColorScale = 2
         End If
         _colorScaleTextBox.Text = _imapItem.ColorScale.ToString("0")
-        _colorScaleTrackBar.Value = _imapItem.ColorScale
+        ' A scale above the track bar's range stays in the text box only, as typed ones do.
+        If _imapItem.ColorScale <= _colorScaleTrackBar.Maximum Then _colorScaleTrackBar.Value = _imapItem.ColorScale
         InitializeGUI()
         InitMasterPaneChart()
         Me.CreateColorScaleBitmap()

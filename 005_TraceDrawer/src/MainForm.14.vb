@@ -740,7 +740,7 @@ Partial Friend Class MainForm
             ' so they are never duplicated or wired twice; a separator left at the top is removed
             ' as well.
             For Each evalMenuItem In [Global]._applicationEvalTools.MenuItems
-                _miniaturContextMenu.MenuItems.Remove(evalMenuItem)
+                If _miniaturContextMenu.MenuItems.Contains(evalMenuItem) Then _miniaturContextMenu.MenuItems.Remove(evalMenuItem)
                 RemoveHandler evalMenuItem.Click, AddressOf OnMiniEvalItemMenuItem_Click
             Next
             If _miniaturContextMenu.MenuItems(0).Text.Equals("-") Then

@@ -503,7 +503,7 @@ Public Class MiniatureChart
         pictureCursorAttributes.SetRemapTable(New Drawing.Imaging.ColorMap() {curColorMap, outsideColorMap})
 
         If multipleDragObjects Then
-            moveImg = New Bitmap(tmpImg.Width + 10, tmpImg.Height + 10, Drawing.Imaging.PixelFormat.Format64bppPArgb)
+            moveImg = New Bitmap(tmpImg.Width + 10, tmpImg.Height + 10, Drawing.Imaging.PixelFormat.Format32bppPArgb)
             Dim g As Graphics = Graphics.FromImage(moveImg)
             g.DrawImage(tmpImg, _
                 New Point() {New Point(10, 10), New Point(tmpImg.Width + 10, 10), New Point(10, tmpImg.Height + 10)}, _
@@ -517,7 +517,7 @@ Public Class MiniatureChart
                 New Point() {New Point(0, 0), New Point(tmpImg.Width, 0), New Point(0, tmpImg.Height)}, _
                 New Rectangle(0, 0, tmpImg.Width, tmpImg.Height), GraphicsUnit.Pixel, pictureCursorAttributes)
         Else
-            moveImg = New Bitmap(tmpImg.Width, tmpImg.Height, Drawing.Imaging.PixelFormat.Format64bppArgb)
+            moveImg = New Bitmap(tmpImg.Width, tmpImg.Height, Drawing.Imaging.PixelFormat.Format32bppArgb)
             Dim g As Graphics = Graphics.FromImage(moveImg)
             g.DrawImage(tmpImg, _
                 New Point() {New Point(0, 0), New Point(moveImg.Width, 0), New Point(0, moveImg.Height)}, _

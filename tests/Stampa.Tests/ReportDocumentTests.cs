@@ -28,6 +28,7 @@ namespace Stampa.Tests
 			public List<Bitmap> Render()
 			{
 				var pages = new List<Bitmap>();
+				PrintController = new PreviewPrintController();
 				OnBeginPrint(new PrintEventArgs());
 				PrintPageEventArgs e;
 				do

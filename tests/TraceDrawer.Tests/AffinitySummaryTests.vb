@@ -35,8 +35,9 @@ Public Class AffinitySummaryTests
     End Sub
 
     ''' <summary>
-    ''' Clicks the menu item or button. Each modal dialog it opens takes the next answer: a message
-    ''' box has its text kept in _messages and the named button clicked, an Action gets the dialog.
+    ''' Clicks the menu item or button, or runs the action. Each modal dialog it opens takes the next
+    ''' answer: a file dialog gets the path typed in, a message box has its text kept in _messages
+    ''' and the named button clicked, an Action gets the dialog.
     ''' </summary>
     Private Sub Click(item As Object, ParamArray answers() As Object)
         Dim queue As New Queue(Of Object)(answers)
@@ -56,11 +57,22 @@ Public Class AffinitySummaryTests
                     Return
                 End If
                 Dim buttons = dialog.Controls.OfType(Of Button)()
+                Dim fileName As ComboBox = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+                If fileName IsNot Nothing Then
+                    fileName.Text = CStr(answer)
+                    answer = If(buttons.Any(Function(b) b.Text = "Open"), "Open", "Save")
+                End If
                 If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
                 buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
             End Sub
         timer.Start()
-        If TypeOf item Is MenuItem Then DirectCast(item, MenuItem).PerformClick() Else DirectCast(item, Button).PerformClick()
+        If TypeOf item Is MenuItem Then
+            DirectCast(item, MenuItem).PerformClick()
+        ElseIf TypeOf item Is Button Then
+            DirectCast(item, Button).PerformClick()
+        Else
+            DirectCast(item, Action)()
+        End If
         timer.Dispose()
     End Sub
 
@@ -74,6 +86,11 @@ Public Class AffinitySummaryTests
     ''' end of the association, where each curve has reached its steady state.
     ''' </summary>
     Private Function AddSimulatedRun(ParamArray concentrations() As Double) As Run
+        Return AddSimulatedRun(False, concentrations)
+    End Function
+
+    ''' <summary>Falling gives 100 minus each signal, as from an inhibition assay.</summary>
+    Private Function AddSimulatedRun(falling As Boolean, ParamArray concentrations() As Double) As Run
         Dim curves As New ArrayList
         For Each c As Double In concentrations
             Dim xyc As New CurveXYC
@@ -96,7 +113,7 @@ Public Class AffinitySummaryTests
             Dim curve As New Curve("C" & i, "", run.ID, Drawing.Color.Blue)
             Dim xyc As CurveXYC = DirectCast(curves(i), CurveXYC)
             Dim kept = Enumerable.Range(0, xyc.x.Length).Where(Function(j) xyc.x(j) Mod 20 = 0).ToArray()
-            curve.AppendDataRange(kept.Select(Function(j) xyc.x(j)).ToArray(), kept.Select(Function(j) xyc.y(j)).ToArray())
+            curve.AppendDataRange(kept.Select(Function(j) xyc.x(j)).ToArray(), kept.Select(Function(j) If(falling, 100 - xyc.y(j), xyc.y(j))).ToArray())
             curve.LigandConcentration = concentrations(i)
             run.AddCurve(curve)
         Next
@@ -105,8 +122,12 @@ Public Class AffinitySummaryTests
         Return run
     End Function
 
-    ''' <summary>Tools › Add evaluation… with the tool chosen on the run; returns the new item.</summary>
+    ''' <summary>
+    ''' Tools › Add evaluation… with the tool chosen on the run, made current first as a click on
+    ''' its miniature does; returns the new item.
+    ''' </summary>
     Private Function AddEvaluation(tool As String, run As Run) As Run
+        GetType(MainForm).GetMethod("SetRunAsCurrentRun", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {run, True})
         Click(_form._addEvaluationMenuItem,
               New Action(Of Form)(Sub(d)
                                       Dim dialog As AddEvaluationForm = DirectCast(d, AddEvaluationForm)
@@ -119,34 +140,90 @@ Public Class AffinitySummaryTests
         Return [Global]._runCollection.CurrentRun
     End Function
 
-    <Theory>
-    <InlineData("Affinity")>
-    <InlineData("AffinityAggregation")>
-    <InlineData("AffinityOffset")>
-    <InlineData("AffinityOneToTwo")>
-    <InlineData("EC50HiLo")>
-    <InlineData("EC50LoHi")>
-    <InlineData("Linear")>
-    Public Sub EveryModelFits(model As String)
-        Dim run As Run = AddSimulatedRun(0.000000001, 0.000000003, 0.00000001, 0.00000003, 0.0000001, 0.0000003)
+    Private Function Chart() As ZedGraph.ZedGraphControl
+        Return DirectCast(GetType(MainForm).GetProperty("_chart", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(_form), ZedGraph.ZedGraphControl)
+    End Function
+
+    Private Shared Function Value(item As Affinity, name As String) As Double
+        Return Field(Of ArrayList)(item, "_affinityResults").Cast(Of Result)().First(Function(r) r.Name = name).Value
+    End Function
+
+    ''' <summary>
+    ''' Affinity tab: Next, Show plot of the interval value against concentration, the model, Fit.
+    ''' </summary>
+    Private Function FittedAffinity(run As Run, model As String, interval As String, valueType As String) As Affinity
         Dim item As Affinity = DirectCast(AddEvaluation("Affinity/EC50", run), Affinity)
         Dim page As AffinityTabPageForm = Field(Of AffinityTabPageForm)(item, "_affinityForm")
         Click(page._nextButton)
         Click(page._showPlotButton)
-        If model = "EC50HiLo" Then page._curveIntervalComboBox.SelectedItem = "Offrate" : page._curveIntervalValueComboBox.SelectedItem = "Slope"
+        page._curveIntervalComboBox.SelectedItem = interval
+        page._curveIntervalValueComboBox.SelectedItem = valueType
         page._modelComboBox.SelectedItem = model
         Click(page._fitButton)
-        Dim results = Field(Of ArrayList)(item, "_affinityResults").Cast(Of Result)().ToArray()
-        Assert.True(False, String.Join("|", _messages) & String.Join("|", results.Select(Function(r) r.Name & "=" & r.Value)) & " " & item.Curves.Count)
+        Return item
+    End Function
+
+    ''' <summary>
+    ''' Each model fits the steady-state levels (falling ones for EC50HiLo) and draws its fit on the
+    ''' concentration axis; the value named is the KD. Linear has no KD: its slope is positive.
+    ''' </summary>
+    <Theory>
+    <InlineData("Affinity", "KD")>
+    <InlineData("AffinityAggregation", "KD")>
+    <InlineData("AffinityOffset", "KD")>
+    <InlineData("AffinityOneToTwo", "KD1")>
+    <InlineData("EC50LoHi", "EC50")>
+    <InlineData("EC50HiLo", "EC50")>
+    <InlineData("Linear", "k")>
+    Public Sub AffinityModelsFitTheConcentrationPlot(model As String, argument As String)
+        Dim run As Run = AddSimulatedRun(model = "EC50HiLo", 0.000000001, 0.000000003, 0.00000001, 0.00000003, 0.0000001, 0.0000003)
+        Dim item As Affinity = FittedAffinity(run, model, "Equilibrium", "Average")
+        Assert.Empty(_messages)
+        If model = "Linear" Then
+            Assert.True(Value(item, argument) > 0)
+        Else
+            Assert.Equal(0.00000001, Value(item, argument), 0.0000000005)
+        End If
+        Dim pane As ZedGraph.GraphPane = Chart().GraphPane
+        Assert.Equal("Concentration (M)", pane.XAxis.Title.Text)
+        Assert.True(pane.CurveList.Any(Function(c) c.Label.Text = model & " fit" AndAlso c.Points.Count > 10))
+    End Sub
+
+    <Fact>
+    Public Sub AffinityFitOfOnePointSaysTooFewPoints()
+        Dim run As Run = AddSimulatedRun(0.00000001)
+        FittedAffinity(run, "Affinity", "Equilibrium", "Average")
+        Assert.Equal({"There are too few data points for a fit."}, _messages)
+    End Sub
+
+    <Fact>
+    Public Sub FinalizedAffinityRecordsItsUndoPointSavesAndOpensWithItsResults()
+        Dim run As Run = AddSimulatedRun(0.000000001, 0.000000003, 0.00000001, 0.00000003, 0.0000001, 0.0000003)
+        Dim item As Affinity = FittedAffinity(run, "Affinity", "Equilibrium", "Average")
+        Dim kd As Double = Value(item, "KD")
+        Click(Field(Of AffinityTabPageForm)(item, "_affinityForm")._finalizeButton)
+        Assert.True(item.Finalized)
+        Assert.Equal("&Undo 'Finalized " & item.DisplayName & "'", _form._undoMenuItem.Text)
+
+        Dim saved As String = Path.Combine(_dir, "affinity.ltv")
+        Click(_form._saveAsMenuItem, saved)
+        Click(_form._newMenuItem)
+        Click(_form._openMenuItem, saved)
+        Dim opened As Affinity = [Global]._runCollection.GetRuns.OfType(Of Affinity).Single()
+        Assert.True(opened.Finalized)
+        Assert.Equal(kd, Value(opened, "KD"), 0.000000000001)
+        Assert.Equal({"Affinity fit", "Concentration plot"}, opened.EvaluationCurves.Cast(Of Curve).Select(Function(c) c.Name))
+        Assert.Empty(_messages)
     End Sub
 
     ''' <summary>
     ''' Kinetics tab: a change at 100 s taking each curve's own concentration and back to zero at
-    ''' 1100 s, then Next, Fit and Finalize.
+    ''' 1100 s for all curves, then Next and Fit, and Finalize when asked.
     ''' </summary>
-    Private Function FinalizedKinetics(run As Run) As Kinetics
+    Private Function FittedKinetics(run As Run, finalize As Boolean) As Kinetics
         Dim item As Kinetics = DirectCast(AddEvaluation("Kinetics evaluation", run), Kinetics)
         Dim page As KineticsTabPageForm = Field(Of KineticsTabPageForm)(item, "_kineticsForm")
+        _form._selectAllCurvesButton.PerformClick()
         page._timeTextBox.Text = "100"
         page._concentrationTextBox.Text = "1"
         Click(page._addConcButton)
@@ -157,23 +234,61 @@ Public Class AffinitySummaryTests
         Click(page._addConcButton)
         Click(page._nextButton)
         Click(page._fitButton)
-        Click(page._finalizeButton)
-        Assert.True(item.Finalized, String.Join(vbLf, _messages))
+        If finalize Then Click(page._finalizeButton)
         Return item
     End Function
 
+    ''' <summary>Drops the item on the chart of the current (summary) item.</summary>
+    Private Sub Drop(item As Run)
+        Dim data As New DataObject(New Hashtable From {{item.ID, item}})
+        Click(New Action(Sub() GetType(MainForm).GetMethod("_chart_DragDrop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {Nothing, New DragEventArgs(data, 0, 0, 0, DragDropEffects.All, DragDropEffects.All)})))
+    End Sub
+
+    Private Shared Function Rows(page As SummaryForm) As String()
+        Return page._resultListView.Items.Cast(Of ListViewItem).Select(Function(r) r.Text).ToArray()
+    End Function
+
     <Fact>
-    Public Sub SummaryExplore()
+    Public Sub SummaryComparesFinalizedKineticsItemsAndTakesOnOffRateData()
         Dim run As Run = AddSimulatedRun(0.000000001, 0.00000001)
-        Dim sw = Diagnostics.Stopwatch.StartNew()
-        Dim k1 As Kinetics = FinalizedKinetics(run)
-        Dim t1 = sw.ElapsedMilliseconds
-        Dim k2 As Kinetics = FinalizedKinetics(run)
-        Dim summary As SummaryTool = DirectCast(AddEvaluation("Summary", k1), SummaryTool)
+        Dim first As Kinetics = FittedKinetics(run, True)
+        Dim second As Kinetics = FittedKinetics(run, True)
+        Dim open As Kinetics = FittedKinetics(run, False)
+        Dim affinity As Affinity = FittedAffinity(run, "Affinity", "Equilibrium", "Average")
+        Dim summary As SummaryTool = DirectCast(AddEvaluation("Summary", first), SummaryTool)
         Dim page As SummaryForm = Field(Of SummaryForm)(summary, "_summaryForm")
-        Dim drop As New DataObject(New Hashtable From {{k2.ID, k2}})
-        GetType(MainForm).GetMethod("_chart_DragDrop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {Nothing, New DragEventArgs(drop, 0, 0, 0, DragDropEffects.All, DragDropEffects.All)})
-        Dim rows = page._resultListView.Items.Cast(Of ListViewItem).Select(Function(r) String.Join(";", r.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(x) x.Text))).ToArray()
-        Assert.True(False, t1 & " " & sw.ElapsedMilliseconds & vbLf & String.Join(vbLf, _messages) & vbLf & String.Join(vbLf, rows))
+        Drop(second)
+        Drop(open)
+        Drop(affinity)
+        Assert.Equal({first.DisplayName, second.DisplayName}, Rows(page))
+        Assert.Equal(3, _messages.Count)
+        Assert.Contains(open.DisplayName & " - Only finalized evaluation items are allowed in a summary.", _messages(1))
+        Assert.Contains(affinity.DisplayName & " - Only the same type of evaluation items are allowed in a summary.", _messages(2))
+
+        Click(page._onOffRateMapButton)
+        Assert.True(summary.ShowOnOffRateMap)
+        Assert.Equal("Log kd", Chart().GraphPane.XAxis.Title.Text)
+        page._kaMaxComboBox.SelectedItem = "1e7"
+        Assert.Equal("1e7", summary.ScaleYMax)
+
+        Click(page._addRowButton,
+              New Action(Of Form)(Sub(d)
+                                      Dim dialog As AddOnOffDataForm = DirectCast(d, AddOnOffDataForm)
+                                      dialog._nameTextBox.Text = "Reference"
+                                      dialog._kaTextBox.Text = "2e5"
+                                      dialog._kdTextBox.Text = "1e-3"
+                                      dialog._okButton.PerformClick()
+                                  End Sub))
+        Assert.Equal({first.DisplayName, second.DisplayName, "Reference"}, Rows(page))
+        Assert.Equal("&Undo 'Add on/off rate data point'", _form._undoMenuItem.Text)
+
+        page._resultListView.Items(0).Selected = True
+        Click(page._removeRowButton)
+        Assert.Equal("It is only possible to remove user added rows.", _messages.Last())
+        page._resultListView.Items(0).Selected = False
+        page._resultListView.Items(2).Selected = True
+        Click(page._removeRowButton)
+        Assert.Equal({first.DisplayName, second.DisplayName}, Rows(page))
+        Assert.Equal(4, _messages.Count)
     End Sub
 End Class

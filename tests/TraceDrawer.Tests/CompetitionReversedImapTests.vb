@@ -285,7 +285,7 @@ Public Class CompetitionReversedImapTests
         Click(page._openButton)
         Assert.Equal(200000.0, StringToDouble(page._kaTextBoxEx.Text))
 
-        Click(page._nextButton)
+        Click(page._next2Button)
         Click(page._fitButton)
         Assert.Empty(_messages)
         Assert.InRange(Value(item.FitResults, "C1", "conc") / 0.00000003, 0.9, 1.1)
@@ -305,7 +305,8 @@ Public Class CompetitionReversedImapTests
     Public Sub InteractionMapToolPeakGroupsAndThe3DViewerHandOver()
         Start(LicenseCheck.CompanyIdentification.InteractionMap)
         Click(New Action(Sub() GetType(MainForm).GetMethod("OpenRunWithProgressForm", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {Path.Combine(AppContext.BaseDirectory, "data", "imap_export.imp")})))
-        Assert.True(TypeOf [Global]._runCollection.CurrentRun Is InteractionMapTool, String.Join("|", _messages) & [Global]._runCollection.GetRuns.Count)
+        ' Selecting the item in the overview shows its tab page.
+        GetType(MainForm).GetMethod("UpdateGUIForCurrentRunChange", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, Nothing)
         Dim tool As InteractionMapTool = DirectCast([Global]._runCollection.CurrentRun, InteractionMapTool)
         Dim page As ImapToolForm = Field(Of ImapToolForm)(tool, "_imapForm")
         page._colorScaleTrackBar.Value = 5
@@ -326,9 +327,17 @@ Public Class CompetitionReversedImapTests
         Click(page._pastePeakGroupsButton)
         Assert.Equal(2, tool.PeakGroups.Count)
 
-        Dim viewer As String = Field(Of String)(page, "_im3DViewerPath")
-        Assert.Equal("ImapViewer.exe", Path.GetFileName(viewer))
-        page._chart.ContextMenuStrip.Show(page._chart, Drawing.Point.Empty)
+        ' The setting names ImapViewer.exe beside the program; the test host runs a shadow copy of
+        ' TraceDrawer.exe, so the path is pointed back at the test folder, where the viewer is too.
+        Dim viewer As FieldInfo = GetType(ImapToolForm).GetField("_im3DViewerPath", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Assert.Equal("ImapViewer.exe", Path.GetFileName(CStr(viewer.GetValue(page))))
+        viewer.SetValue(page, Path.Combine(AppContext.BaseDirectory, "ImapViewer.exe"))
+        File.Delete(Path.Combine(Path.GetTempPath(), "IMAP.imp"))
+        For Each name As String In {"OnMouseDown", "OnMouseUp"}
+            GetType(Control).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(page._chart, {New MouseEventArgs(MouseButtons.Right, 1, 20, 20, 0)})
+        Next
+        Cursor.Position = page._chart.PointToScreen(New Drawing.Point(20, 20))
+        page._chart.ContextMenuStrip.Show(page._chart, New Drawing.Point(20, 20))
         Dim item As ToolStripItem = page._chart.ContextMenuStrip.Items.Cast(Of ToolStripItem).First(Function(i) i.Text = "&Open 3D viewer...")
         page._chart.ContextMenuStrip.Close()
         Click(item)

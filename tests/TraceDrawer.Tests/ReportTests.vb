@@ -53,7 +53,8 @@ Public Class ReportTests
         Try
             Answer(AddressOf _form._printMenuItem.PerformClick,
                    New Action(Of Form)(Sub(d)
-                                           Dim dialog = DirectCast(d, ReportForm)
+                                           Dim dialog = TryCast(d, ReportForm)
+                                           If dialog Is Nothing Then d.Close() : Return
                                            dialog._curveTableCheck.Checked = True
                                            GetType(ReportForm).GetMethod("CreateReport", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(dialog, Nothing)
                                            report = DirectCast(GetType(ReportForm).GetProperty("_report", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog), ReportDocument)
@@ -62,6 +63,7 @@ Public Class ReportTests
         Finally
             If made Then Directory.Delete(templates, True)
         End Try
+        Assert.Empty(_messages)
 
         ' The report the form built, printed through a copy that keeps its texts.
         Dim recorder As New RecordingReport

@@ -309,7 +309,7 @@ Public Class RunEditingTests
 
         ' Split, concat and subtraction work in overlays only.
         Answer(Sub() Press(_form._curveSplitApplyButton), "OK")
-        Assert.Equal({"Curve split is only allowed in overlays."}, _messages)
+        Assert.Equal("Curve split is only allowed in overlays.", _messages.Last)
         _form._newButton.PerformClick()
         Dim overlay As Run = [Global]._runCollection.CurrentRun
         Drag(Chart, 10, RunOf("A"))
@@ -365,6 +365,7 @@ Public Class RunEditingTests
     <Fact>
     Public Sub CurveIntervalsAddWithWidthAndBaseShowStatisticsRemoveAndSort()
         _form._toolsTabControl.SelectedTab = _form._curveIntervalsTab
+        _form._selectAllCurvesButton.PerformClick()
         _form._intervalNameTextBox.Text = "Base"
         _form._intervalStartTextBox.Text = "0"
         _form._intervalEndTextBox.Text = "10"

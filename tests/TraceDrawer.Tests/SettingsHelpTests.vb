@@ -99,11 +99,7 @@ Public Class SettingsHelpTests
         start.UseShellExecute = False
         start.EnvironmentVariables("PATH") &= ":" & Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../../stubs/bin"))
         start.EnvironmentVariables("XDG_CACHE_HOME") = _dir
-        start.RedirectStandardError = True
-        start.RedirectStandardOutput = True
-        Dim errors As String
         Using launcher As Process = Process.Start(start)
-            errors = launcher.StandardError.ReadToEnd() & launcher.StandardOutput.ReadToEnd() & String.Join(vbLf, start.EnvironmentVariables.Keys.Cast(Of String).Select(Function(k) k & "=" & start.EnvironmentVariables(k)))
             launcher.WaitForExit()
         End Using
         Dim log As String = Path.Combine(_dir, "xdg-open.log")
@@ -112,8 +108,7 @@ Public Class SettingsHelpTests
             If File.Exists(log) Then Return File.ReadAllText(log)
             Threading.Thread.Sleep(100)
         Next
-        File.WriteAllText("/tmp/h21/childerr.txt", Assembly.GetExecutingAssembly().Location & vbLf & errors)
-        Return "DEBUG " & errors
+        Return ""
     End Function
 
     <Fact>
@@ -171,6 +166,7 @@ Public Class SettingsHelpTests
     <Fact>
     Public Sub AboutShowsTheConfiguredCompany()
         Start()
+        Dim configured() As String = {[Global].COMPANY_NAME, [Global].COMPANY_LINK, [Global].CONFIG_VERSION}
         [Global].COMPANY_NAME = "Other Instruments AB"
         [Global].COMPANY_LINK = "www.other.example"
         [Global].CONFIG_VERSION = "7"
@@ -178,6 +174,7 @@ Public Class SettingsHelpTests
         Dim about As AboutForm2 = Application.OpenForms.OfType(Of AboutForm2).Single()
         Dim shown = about.Controls.Cast(Of Control).Where(Function(c) c.Visible).Select(Function(c) c.Text).ToArray()
         about.Close()
+        [Global].COMPANY_NAME = configured(0) : [Global].COMPANY_LINK = configured(1) : [Global].CONFIG_VERSION = configured(2)
         Assert.Contains("Other Instruments AB", shown)
         Assert.Contains("www.other.example", shown)
         Assert.Contains("7", shown)
@@ -198,7 +195,7 @@ Public Class SettingsHelpTests
                                       [Global]._factoryMode = True
                                       d.DialogResult = DialogResult.OK
                                   End Sub))
-        Assert.True([Global]._applicationFormats.ValidExtension(braverix), "DEBUG " & String.Join("|", _messages))
+        Assert.True([Global]._applicationFormats.ValidExtension(braverix))
         Assert.True(_form._factoryMenuItem.Visible)
 
         _form.LoadFile(_sample)
