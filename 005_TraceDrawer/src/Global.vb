@@ -880,7 +880,7 @@ Module [Global]
         Dim ns As String
 
         Try
-            asm = System.Reflection.Assembly.GetEntryAssembly()
+            asm = owner.GetType().Assembly
             ns = asm.GetName.Name.ToString()
             s = asm.GetManifestResourceStream(name)
 

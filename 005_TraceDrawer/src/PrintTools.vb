@@ -589,7 +589,7 @@ Module PrintTools
 
         printItem = GetPrintItem(sectionName, itemType, name, reportXML)
         If Not printItem Is Nothing Then
-            attNode = printItem.Attributes.Item(attribute)
+            attNode = printItem.Attributes(attribute)
             If Not attNode Is Nothing Then
                 value = attNode.Value
                 succes = True
@@ -677,7 +677,7 @@ Module PrintTools
 
         printItem = GetPrintItem(sectionName, itemType, name, reportXML)
         If Not printItem Is Nothing Then
-            attNode = printItem.Attributes.Item(attribute)
+            attNode = printItem.Attributes(attribute)
         End If
 
         Return attNode
@@ -692,7 +692,7 @@ Module PrintTools
 
         subItem = GetPrintItem(sectionName, itemType, name, subItemName, reportXML)
         If Not subItem Is Nothing Then
-            attNode = subItem.Attributes.Item(attribute)
+            attNode = subItem.Attributes(attribute)
         End If
 
         Return attNode
@@ -749,7 +749,7 @@ Module PrintTools
             ' Every child whose element name equals itemType must carry a name attribute, or
             ' reading its Value throws.
             If item.Name.Equals(itemType) Then
-                If item.Attributes.Item(_ATTRIBUTE_NAME).Value.Equals(name) Then
+                If item.Attributes(_ATTRIBUTE_NAME).Value.Equals(name) Then
                     found = True
                     Exit For
                 End If
@@ -821,7 +821,8 @@ Module PrintTools
 
         ' Measuring against the printer graphics makes the widths match printed output rather than
         ' the screen.
-        measureGraphics = settings.CreateMeasurementGraphics
+        ' Mono's PrinterSettings.CreateMeasurementGraphics is not implemented; a bitmap's graphics measure the same text.
+        measureGraphics = Drawing.Graphics.FromImage(New Bitmap(1, 1))
 
         'sets the initial column size to the length of the header
         printFont = New Font(printFont, FontStyle.Bold)

@@ -1122,7 +1122,7 @@ Public Class ReportForm
             xml = reportXML.ImportNode(_evaluation.PrintImageXML, True)
             node.AppendChild(xml)
             ' get result height
-            height = CInt(xml.Attributes.Item("height").Value)
+            height = CInt(xml.Attributes("height").Value)
 
             'move property table below result image
             PrintTools.GetPrintItemAttributeValue(sectionName, _TYPE_TABLE, _NAME_PROPERTY_TABLE, "y", reportXML, imgYPos)
@@ -1150,7 +1150,7 @@ Public Class ReportForm
             PrintTools.AddPrintParameter(_EVALUATION_TYPE_TEXTBOX_TEXT_VARIABLE_NAME, "", reportXML)
             node.AppendChild(reportXML.ImportNode(xml, True))
             ' get text height
-            height = CInt(xml.Attributes.Item("height").Value)
+            height = CInt(xml.Attributes("height").Value)
 
             'move property table below evaluation type text
             PrintTools.GetPrintItemAttributeValue(sectionName, _TYPE_TABLE, _NAME_PROPERTY_TABLE, "y", reportXML, imgYPos)
@@ -1167,7 +1167,7 @@ Public Class ReportForm
             ' is set by name, so every table needs a distinct name attribute.
             node.AppendChild(reportXML.ImportNode(xml, True))
             ' get result height
-            height = CInt(xml.Attributes.Item("height").Value)
+            height = CInt(xml.Attributes("height").Value)
 
             'move property table below result table
             PrintTools.GetPrintItemAttributeValue(sectionName, _TYPE_TABLE, _NAME_PROPERTY_TABLE, "y", reportXML, imgYPos)
