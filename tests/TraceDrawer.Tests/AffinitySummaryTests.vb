@@ -27,6 +27,8 @@ Public Class AffinitySummaryTests
         FindAllOpenAndEvaluateItems()
         _form = New MainForm(Screen.PrimaryScreen)
         _form.Show()
+        ' Without a session the working folder is "C:\"; Mono's file dialog needs one that exists.
+        [Global]._workingDirectory = _dir
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -223,7 +225,7 @@ Public Class AffinitySummaryTests
     Private Function FittedKinetics(run As Run, finalize As Boolean) As Kinetics
         Dim item As Kinetics = DirectCast(AddEvaluation("Kinetics evaluation", run), Kinetics)
         Dim page As KineticsTabPageForm = Field(Of KineticsTabPageForm)(item, "_kineticsForm")
-        _form._selectAllCurvesButton.PerformClick()
+        GetType(MainForm).GetMethod("SelectAllCurves", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, Nothing)
         page._timeTextBox.Text = "100"
         page._concentrationTextBox.Text = "1"
         Click(page._addConcButton)
