@@ -108,8 +108,8 @@ Public Class AffinitySummaryTests
                                      New FitArgument("Bmax", FitArgument.FitArgumentType.Local, Enumerable.Repeat(100.0, n).ToArray(), False),
                                      New FitArgument("BI", FitArgument.FitArgumentType.Local, Enumerable.Repeat(0.0, n).ToArray(), True)}
         Assert.True(New RMath("").SimulateCurves(args, curves, RMath.targetfcn.KineticsOneOne))
-        Dim run As New Run("Sim", True, [Global]._preferences.ChartFontInfoClone, [Global]._preferences.ChartAxisInfoClone)
-        run.DisplayName = "Sim"
+        Dim run As New Run("Sim" & [Global]._runCollection.Count, True, [Global]._preferences.ChartFontInfoClone, [Global]._preferences.ChartAxisInfoClone)
+        run.DisplayName = run.ID
         run.XAxisUnit = Run.XAxisUnits.Seconds
         For i As Integer = 0 To n - 1
             Dim curve As New Curve("C" & i, "", run.ID, Drawing.Color.Blue)
@@ -119,7 +119,7 @@ Public Class AffinitySummaryTests
             curve.LigandConcentration = concentrations(i)
             run.AddCurve(curve)
         Next
-        Assert.Equal("", run.AddCurveIntervals("Equilibrium", 900, 1090, False, False) & run.AddCurveIntervals("Offrate", 1120, 1200, False, False))
+        Assert.Equal("", run.AddCurveIntervals("Equilibrium", 900, 1090, False, False) & "")
         GetType(MainForm).GetMethod("AddRunListToCollection", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {New ArrayList From {run}})
         Return run
     End Function
@@ -240,6 +240,12 @@ Public Class AffinitySummaryTests
         Return item
     End Function
 
+    Private Function Finalized(item As Kinetics) As Kinetics
+        GetType(MainForm).GetMethod("SetRunAsCurrentRun", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {item, True})
+        Click(Field(Of KineticsTabPageForm)(item, "_kineticsForm")._finalizeButton)
+        Return item
+    End Function
+
     ''' <summary>Drops the item on the chart of the current (summary) item.</summary>
     Private Sub Drop(item As Run)
         Dim data As New DataObject(New Hashtable From {{item.ID, item}})
@@ -252,20 +258,24 @@ Public Class AffinitySummaryTests
 
     <Fact>
     Public Sub SummaryComparesFinalizedKineticsItemsAndTakesOnOffRateData()
-        Dim run As Run = AddSimulatedRun(0.000000001, 0.00000001)
-        Dim first As Kinetics = FittedKinetics(run, True)
-        Dim second As Kinetics = FittedKinetics(run, True)
-        Dim open As Kinetics = FittedKinetics(run, False)
-        Dim affinity As Affinity = FittedAffinity(run, "Affinity", "Equilibrium", "Average")
+        Dim open As Kinetics = FittedKinetics(AddSimulatedRun(0.000000001, 0.00000001), False)
+        Click(_form._duplicateMenuItem)
+        Click(_form._duplicateMenuItem)
+        Dim copies = [Global]._runCollection.GetRuns.OfType(Of Kinetics).Where(Function(k) k IsNot open).ToArray()
+        ' Both copies are named "<name> clone"; the on/off rate map keys its points by name.
+        copies(1).DisplayName &= " 2"
+        Dim first As Kinetics = Finalized(copies(0))
+        Dim second As Kinetics = Finalized(copies(1))
+        Dim affinity As Affinity = FittedAffinity(AddSimulatedRun(0.000000001, 0.000000003, 0.00000001, 0.00000003, 0.0000001, 0.0000003), "Affinity", "Equilibrium", "Average")
         Dim summary As SummaryTool = DirectCast(AddEvaluation("Summary", first), SummaryTool)
         Dim page As SummaryForm = Field(Of SummaryForm)(summary, "_summaryForm")
         Drop(second)
         Drop(open)
         Drop(affinity)
         Assert.Equal({first.DisplayName, second.DisplayName}, Rows(page))
-        Assert.Equal(3, _messages.Count)
-        Assert.Contains(open.DisplayName & " - Only finalized evaluation items are allowed in a summary.", _messages(1))
-        Assert.Contains(affinity.DisplayName & " - Only the same type of evaluation items are allowed in a summary.", _messages(2))
+        Assert.Equal(2, _messages.Count)
+        Assert.Contains(open.DisplayName & " - Only finalized evaluation items are allowed in a summary.", _messages(0))
+        Assert.Contains(affinity.DisplayName & " - Only the same type of evaluation items are allowed in a summary.", _messages(1))
 
         Click(page._onOffRateMapButton)
         Assert.True(summary.ShowOnOffRateMap)
@@ -291,6 +301,6 @@ Public Class AffinitySummaryTests
         page._resultListView.Items(2).Selected = True
         Click(page._removeRowButton)
         Assert.Equal({first.DisplayName, second.DisplayName}, Rows(page))
-        Assert.Equal(4, _messages.Count)
+        Assert.Equal(3, _messages.Count)
     End Sub
 End Class

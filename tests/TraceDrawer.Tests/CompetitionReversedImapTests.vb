@@ -12,75 +12,7 @@ Imports Xunit
 ''' modal dialogs they open.
 ''' </summary>
 Public Class CompetitionReversedImapTests
-    Implements IDisposable
-
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-    Private ReadOnly _messages As New List(Of String)
-    Private _form As MainForm
-
-    Public Sub New()
-        Directory.CreateDirectory(_dir)
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If _form IsNot Nothing Then _form.Dispose()
-    End Sub
-
-    ''' <summary>What Global.main does once the licence check has passed.</summary>
-    Private Sub Start(ParamArray ids() As LicenseCheck.CompanyIdentification)
-        [Global]._companyIds.Clear()
-        [Global]._companyIds.Add(LicenseCheck.CompanyIdentification.Gartelor)
-        [Global]._companyIds.AddRange(ids)
-        [Global]._preferences = New Preferences(False)
-        [Global]._runCollection = Nothing
-        FindAllOpenAndEvaluateItems()
-        _form = New MainForm(Screen.PrimaryScreen)
-        _form.Show()
-    End Sub
-
-    ''' <summary>
-    ''' Clicks the menu item or button (or runs the action). Each modal dialog it opens takes the next answer: a message
-    ''' box has its text kept in _messages and the named button clicked, an Action gets the dialog.
-    ''' Without answers left, the dialog gets its first button.
-    ''' </summary>
-    Private Sub Click(item As Object, ParamArray answers() As Object)
-        Dim queue As New Queue(Of Object)(answers)
-        Dim answered As Form = Nothing
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick,
-            Sub()
-                Dim dialog As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-                If dialog Is answered Then Return
-                answered = dialog
-                If dialog Is Nothing Then Return
-                Dim answer As Object = If(queue.Count > 0, queue.Dequeue(), "")
-                Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                If text IsNot Nothing Then _messages.Add(CStr(text.GetValue(dialog)))
-                If TypeOf answer Is Action(Of Form) Then
-                    DirectCast(answer, Action(Of Form))(dialog)
-                    Return
-                End If
-                Dim buttons = dialog.Controls.OfType(Of Button)()
-                If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
-                buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
-            End Sub
-        timer.Start()
-        If TypeOf item Is Action Then
-            DirectCast(item, Action)()
-        ElseIf TypeOf item Is ToolStripItem Then
-            DirectCast(item, ToolStripItem).PerformClick()
-        ElseIf TypeOf item Is MenuItem Then
-            DirectCast(item, MenuItem).PerformClick()
-        Else
-            DirectCast(item, Button).PerformClick()
-        End If
-        timer.Dispose()
-    End Sub
-
-    Private Shared Function Field(Of T)(owner As Object, name As String) As T
-        Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(owner), T)
-    End Function
+    Inherits TestStart
 
     ''' <summary>
     ''' A run of curves simulated by RMath: 100 s baseline, ligand (and ligand 2) from 100 s to

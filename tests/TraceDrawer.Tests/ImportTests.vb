@@ -11,21 +11,15 @@ Imports Xunit
 ''' The sample files in data/ are hand-made in the layout each reader parses.
 ''' </summary>
 Public Class ImportTests
-
-    Private ReadOnly _messages As New List(Of String)
+    Inherits TestStart
 
     Private Shared Function Data(name As String) As String
         Return Path.Combine(AppContext.BaseDirectory, "data", name)
     End Function
 
-    ''' <summary>The state Global.main leaves once the company's key has passed the check.</summary>
-    Private Shared Sub Licensed(id As LicenseCheck.CompanyIdentification)
-        [Global]._companyIds.Clear()
-        [Global]._companyIds.Add(id)
-        [Global]._factoryMode = False
-        [Global]._preferences = New Preferences(False)
+    Private Shared Overloads Sub Licensed(id As LicenseCheck.CompanyIdentification)
+        TestStart.Licensed(id)
         [Global]._runCollection = New RunCollection("New", "")
-        FindAllOpenAndEvaluateItems()
     End Sub
 
     ''' <summary>

@@ -6,93 +6,18 @@ Imports System.Xml
 Imports Xunit
 Imports ZedGraph
 
-' The tests share Global's state and one X display, so they run one at a time.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' Starts TraceDrawer behind the licence check (with the state a Gartelor key leaves) and runs the
 ''' project-file jobs through MainForm's own menus. A timer answers the modal dialogs they open.
 ''' </summary>
 Public Class ProjectFileTests
-    Implements IDisposable
-
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-    Private ReadOnly _sample As String = Path.Combine(AppContext.BaseDirectory, "data", "project.ltv")
-    Private ReadOnly _messages As New List(Of String)
-    Private _form As MainForm
-
-    Public Sub New()
-        Directory.CreateDirectory(_dir)
-        ' Session state and preferences live in the application-data folder: keep them in _dir.
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If _form IsNot Nothing Then _form.Dispose()
-        Directory.Delete(_dir, True)
-    End Sub
-
-    ''' <summary>What Global.main does once the licence check has passed.</summary>
-    Private Sub Start(Optional file As String = Nothing)
-        [Global]._companyIds.Clear()
-        [Global]._companyIds.Add(LicenseCheck.CompanyIdentification.Gartelor)
-        [Global]._preferences = New Preferences(False)
-        [Global]._runCollection = Nothing
-        FindAllOpenAndEvaluateItems()
-        _form = New MainForm(Screen.PrimaryScreen)
-        _form.Show()
-        ' Without a session the working folder is "C:\"; Mono's file dialog needs one that exists.
-        If [Global]._workingDirectory = "C:\" Then [Global]._workingDirectory = _dir
-        If file IsNot Nothing Then _form.LoadFile(file)
-    End Sub
+    Inherits TestStart
 
     Private Function Copy(name As String) As String
         Dim file As String = Path.Combine(_dir, name)
         IO.File.Copy(_sample, file)
         Return file
     End Function
-
-    ''' <summary>
-    ''' Clicks the menu item. Each modal dialog it opens takes the next answer: a file dialog gets
-    ''' the path typed in (or "Cancel"), a message box has its text kept in _messages and the named
-    ''' button clicked, an Action gets the dialog. Without answers left, the dialog is cancelled.
-    ''' </summary>
-    Private Sub Click(item As MenuItem, ParamArray answers() As Object)
-        Dim queue As New Queue(Of Object)(answers)
-        Dim answered As Form = Nothing
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick,
-            Sub()
-                Dim dialog As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-                If dialog Is answered Then Return
-                answered = dialog
-                If dialog Is Nothing Then Return
-                Dim answer As Object = If(queue.Count > 0, queue.Dequeue(), "Cancel")
-                Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                If text IsNot Nothing Then _messages.Add(CStr(text.GetValue(dialog)))
-                ' Answered after the tick, so a dialog that the answer opens gets ticks of its own.
-                dialog.BeginInvoke(New MethodInvoker(Sub() Reply(dialog, answer)))
-            End Sub
-        timer.Start()
-        item.PerformClick()
-        timer.Dispose()
-    End Sub
-
-    Private Shared Sub Reply(dialog As Form, answer As Object)
-        If TypeOf answer Is Action(Of Form) Then
-            DirectCast(answer, Action(Of Form))(dialog)
-            Return
-        End If
-        Dim buttons = dialog.Controls.OfType(Of Button)()
-        Dim fileName As ComboBox = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-        If fileName IsNot Nothing AndAlso CStr(answer) <> "Cancel" Then
-            fileName.Text = CStr(answer)
-            buttons.First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
-        Else
-            If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
-            buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
-        End If
-    End Sub
 
     Private Shared Function RunsXml(collection As RunCollection) As String
         Return collection.CreateRunCollectionElement(New XmlDocument, False, New ProgressForm("test"))("Runs").OuterXml

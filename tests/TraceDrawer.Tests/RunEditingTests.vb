@@ -10,62 +10,13 @@ Imports Xunit
 ''' and miniatures call), behind the licence check, on the two-run sample project.
 ''' </summary>
 Public Class RunEditingTests
-    Implements IDisposable
+    Inherits TestStart
 
     Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-    Private ReadOnly _messages As New List(Of String)
-    Private _form As MainForm
 
     Public Sub New()
-        Directory.CreateDirectory(_dir)
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _dir)
-        [Global]._companyIds.Clear()
-        [Global]._companyIds.Add(LicenseCheck.CompanyIdentification.Gartelor)
-        [Global]._preferences = New Preferences(False)
-        [Global]._runCollection = Nothing
-        FindAllOpenAndEvaluateItems()
-        _form = New MainForm(Screen.PrimaryScreen)
-        _form.Show()
-        _form.LoadFile(Path.Combine(AppContext.BaseDirectory, "data", "project.ltv"))
+        Start(_sample)
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _form.Dispose()
-    End Sub
-
-    ''' <summary>
-    ''' Does the action; each modal dialog it opens takes the next answer: a message box has its
-    ''' text kept in _messages and the named button clicked, an Action gets the dialog.
-    ''' </summary>
-    Private Sub Answer(action As Action, ParamArray answers() As Object)
-        Dim queue As New Queue(Of Object)(answers)
-        Dim answered As Form = Nothing
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick,
-            Sub()
-                Dim dialog As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal AndAlso f.Visible)
-                If dialog Is answered OrElse dialog Is Nothing Then Return
-                answered = dialog
-                Dim answer As Object = If(queue.Count > 0, queue.Dequeue(), "Cancel")
-                Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", Flags)
-                If text IsNot Nothing Then _messages.Add(CStr(text.GetValue(dialog)))
-                If TypeOf answer Is Action(Of Form) Then
-                    DirectCast(answer, Action(Of Form))(dialog)
-                    Return
-                End If
-                Dim buttons = dialog.Controls.OfType(Of Button)()
-                If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
-                buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
-            End Sub
-        timer.Start()
-        action()
-        timer.Dispose()
-    End Sub
-
-    Private Function Field(Of T)(target As Object, name As String) As T
-        Return DirectCast(target.GetType().GetField(name, Flags).GetValue(target), T)
-    End Function
 
     ''' <summary>Calls a handler of MainForm (or another object) by name.</summary>
     Private Sub Handler(name As String, ParamArray args() As Object)

@@ -13,87 +13,8 @@ Imports ZedGraph
 ''' read what the opener's stand-in (stubs/bin/xdg-open) logged.
 ''' </summary>
 Public Class SettingsHelpTests
-    Implements IDisposable
+    Inherits TestStart
 
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-    Private ReadOnly _sample As String = Path.Combine(AppContext.BaseDirectory, "data", "project.ltv")
-    Private ReadOnly _messages As New List(Of String)
-    Private _form As MainForm
-
-    Public Sub New()
-        Directory.CreateDirectory(_dir)
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _dir)
-        ' The file dialogs start on the desktop folder, which must exist.
-        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", _dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If _form IsNot Nothing Then _form.Dispose()
-        [Global]._factoryMode = False
-    End Sub
-
-    ''' <summary>What Global.main does once the licence check has passed.</summary>
-    Private Sub Start(Optional file As String = Nothing)
-        [Global]._companyIds.Clear()
-        [Global]._companyIds.Add(LicenseCheck.CompanyIdentification.Gartelor)
-        [Global]._preferences = New Preferences(False)
-        [Global]._runCollection = Nothing
-        FindAllOpenAndEvaluateItems()
-        _form = New MainForm(Screen.PrimaryScreen)
-        _form.Show()
-        If file IsNot Nothing Then _form.LoadFile(file)
-    End Sub
-
-    Private Sub Click(item As MenuItem, ParamArray answers() As Object)
-        Answer(AddressOf item.PerformClick, answers)
-    End Sub
-
-    ''' <summary>
-    ''' Does the action. Each modal dialog it opens takes the next answer: a file dialog gets the
-    ''' path typed in, a message box has its text kept in _messages and the named button clicked,
-    ''' an Action gets the dialog. Without answers left, the dialog is cancelled.
-    ''' </summary>
-    Private Sub Answer(action As Action, ParamArray answers() As Object)
-        Dim queue As New Queue(Of Object)(answers)
-        Dim answered As Form = Nothing
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick,
-            Sub()
-                Dim dialog As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-                If dialog Is answered OrElse dialog Is Nothing Then Return
-                answered = dialog
-                Dim answer As Object = If(queue.Count > 0, queue.Dequeue(), "Cancel")
-                Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                If text IsNot Nothing Then _messages.Add(CStr(text.GetValue(dialog)))
-                ' Answered after the tick, so a dialog the answer opens gets its own answer.
-                dialog.BeginInvoke(New Action(Sub() Reply(dialog, answer)))
-            End Sub
-        timer.Start()
-        action()
-        timer.Dispose()
-    End Sub
-
-    Private Sub Reply(dialog As Form, answer As Object)
-        If TypeOf answer Is Action(Of Form) Then
-            DirectCast(answer, Action(Of Form))(dialog)
-            Return
-        End If
-        Dim buttons = dialog.Controls.OfType(Of Button)()
-        Dim fileName As ComboBox = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-        If fileName IsNot Nothing AndAlso CStr(answer) <> "Cancel" Then
-            fileName.Text = CStr(answer)
-            buttons.First(Function(b) b.Text = "Open").PerformClick()
-        Else
-            If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
-            buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
-        End If
-    End Sub
-
-    ''' <summary>
-    ''' Runs this assembly as a program from the output folder with the arguments (see Launcher),
-    ''' with the repository's stubs/bin on the PATH after the system's folders, and returns what
-    ''' the opener's stand-in logged.
-    ''' </summary>
     Private Function RunBesideTheDocuments(ParamArray args() As String) As String
         Dim start As New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(AppContext.BaseDirectory, Path.GetFileName(Assembly.GetExecutingAssembly().Location))}.Concat(args).Select(Function(a) """" & a & """")))
         start.UseShellExecute = False
