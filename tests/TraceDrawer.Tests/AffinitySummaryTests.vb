@@ -84,7 +84,7 @@ Public Class AffinitySummaryTests
 
     ''' <summary>
     ''' A run of 1:1 binding curves simulated by RMath (ka 1e6, kd 1e-2, so KD 10 nM; Bmax 100):
-    ''' ligand from 100 s to 1100 s, one point every 20 s, with the curve interval "Plateau" at the
+    ''' ligand from 100 s to 1100 s, one point every 20 s, with the curve interval "Equilibrium" at the
     ''' end of the association, where each curve has reached its steady state.
     ''' </summary>
     Private Function AddSimulatedRun(ParamArray concentrations() As Double) As Run
