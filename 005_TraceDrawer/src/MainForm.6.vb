@@ -944,6 +944,8 @@ Partial Friend Class MainForm
 
         'Define the cursor size
         cursorSize = baseCursor.Size
+        ' Mono reports 0 x 0 for the standard cursors; Windows gives them the system cursor size.
+        If cursorSize.IsEmpty Then cursorSize = SystemInformation.CursorSize
 
         'First create a bitmap exactly the size of your cursor
         srcImage = New Bitmap(cursorSize.Width, cursorSize.Height)

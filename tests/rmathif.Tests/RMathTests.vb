@@ -93,6 +93,20 @@ Public Class RMathTests
     End Sub
 
     <Fact>
+    Public Sub TwoStateFitRecoversSimulatedRates()
+        Dim curves As New ArrayList From {KineticCurve("c0", 0.00000001), KineticCurve("c1", 0.0000001)}
+        Dim twoState = Function(ka1 As Double, kd1 As Double, ka2 As Double, kd2 As Double) New FitArgument() { _
+            Arg("ka1", FitArgument.FitArgumentType.Global, ka1), Arg("kd1", FitArgument.FitArgumentType.Global, kd1), _
+            Arg("ka2", FitArgument.FitArgumentType.Global, ka2), Arg("kd2", FitArgument.FitArgumentType.Global, kd2), _
+            Arg("Bmax", FitArgument.FitArgumentType.Constant, 100.0, 2), Arg("BI", FitArgument.FitArgumentType.Constant, 0.0, 2)}
+        Assert.True(New RMath("test").SimulateCurves(twoState(100000.0, 0.001, 0.001, 0.0001), curves, RMath.targetfcn.KineticsOneOneMB))
+        Dim result = RunFit(New RMath("test"), twoState(70000.0, 0.0007, 0.0007, 0.00007), curves, RMath.targetfcn.KineticsOneOneMB, False)
+        Assert.True(_finished)
+        Assert.InRange(Value(result, "ka1"), 95000.0, 105000.0)
+        Assert.InRange(Value(result, "kd1"), 0.0009, 0.0011)
+    End Sub
+
+    <Fact>
     Public Sub AffinityFitRecoversKD()
         Dim crv As New CurveXYC
         For Each c In New Double() {0.000000001, 0.000000003, 0.00000001, 0.00000003, 0.0000001, 0.0000003}
