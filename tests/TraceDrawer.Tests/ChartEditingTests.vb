@@ -22,6 +22,8 @@ Public MustInherit Class ChartTestBase
     Public Sub New()
         Directory.CreateDirectory(_dir)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _dir)
+        ' The file dialogs start on the desktop folder, which must exist.
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", _dir)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

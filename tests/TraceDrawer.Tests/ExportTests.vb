@@ -19,7 +19,7 @@ Public Class ExportTests
         Return curves.Cast(Of Curve).Select(Function(c) String.Join(" ", c.Name, c.NumberOfPoints, c.XMin, c.XMax, c.YMin, c.YMax, c.LigandConcentration)).ToArray()
     End Function
 
-    <Fact(Skip:="Hangs in the test run under Mono; not yet found where (see the issue 19 report)")>
+    <Fact>
     Public Sub ExportGraphSavesEachFormatAtTheChosenSize()
         Start()
         Dim files = {"g.bmp", "g.png", "g.jpg", "g.tif"}.Select(Function(f) Path.Combine(_dir, f)).ToArray()
@@ -52,7 +52,7 @@ Public Class ExportTests
         Assert.Equal(Imaging.ImageFormat.Jpeg, Image.FromFile(files(2)).RawFormat)
     End Sub
 
-    <Fact(Skip:="Hangs in the test run under Mono; not yet found where (see the issue 19 report)")>
+    <Fact>
     Public Sub ExportCurvesWritesColumnsThatImportBackAsTheSameCurves()
         Start()
         Dim file As String = Path.Combine(_dir, "curves.txt")
@@ -85,7 +85,7 @@ Public Class ExportTests
         Return Field(Of KineticsTabPageForm)(CurrentRun(), "_kineticsForm")
     End Function
 
-    <Fact(Skip:="The button stays hidden with the InteractionMap id in this test; not yet found why (see the issue 19 report)")>
+    <Fact(Skip:="The button sits in _fitGroupBox, shown only after the concentrations step; this test does not take the Kinetics page past that step yet")>
     Public Sub InteractionMapDataButtonShowsWithTheLicenceAndStopsWithoutTheKeyText()
         Start()
         Dim page As KineticsTabPageForm = AddKinetics()
@@ -101,8 +101,8 @@ Public Class ExportTests
         Assert.StartsWith("No valid license key for the Interaction Map export", Assert.Single(_messages))
     End Sub
 
-    <Fact(Skip:="Hangs in the test run under Mono; not yet found where (see the issue 19 report)")>
-    Public Sub InteractionMapExportOfTheKineticsCurvesOpensInTheImpReader()
+    <Fact>
+    Public Sub InteractionMapExportHoldsTheKineticsCurves()
         Start(LicenseCheck.CompanyIdentification.InteractionMap)
         AddKinetics()
         Dim item As Kinetics = DirectCast(CurrentRun(), Kinetics)
@@ -112,7 +112,9 @@ Public Class ExportTests
         Dim file As String = Path.Combine(_dir, "im.txt")
         export.GetXML().Save(file)
 
-        Dim opened = DirectCast(New IImapFormat().OpenFile(_form, file, False)(0), InteractionMapTool)
-        Assert.Equal(item.GetXYCCurves().Length, opened.Curves(True).Count)
+        ' The file goes to the map calculation, not to the .imp reader: read it as the export it is
+        Dim xml As New XmlDocument()
+        xml.Load(file)
+        Assert.Equal(item.GetXYCCurves().Select(Function(c) c.id), New InteractionMapExportData(xml).Curves.Select(Function(c) c.id))
     End Sub
 End Class
