@@ -110,6 +110,7 @@ Public Class CompetitionReversedImapTests
     <InlineData("OneToOneDepletionCorrected", 6, "ka=2e5 kd=2e-3 Bmax=100 BI=0 nB=1 vol=1e-4", "ka=2e5 kd=2e-3 Bmax=100")>
     <InlineData("OneToTwo", 15, "ka1=2e5 kd1=2e-3 ka2=2e4 kd2=2e-4 Bmax1=60 Bmax2=40 BI=0", "ka2=2e5 kd2=2e-3 Bmax2=60")>
     <InlineData("DissociationRate", 8, "Bzero=100 kd=2e-3", "Bzero=100 kd=2e-3")>
+    <InlineData("OneToOneTwoState", 18, "ka1=2e5 kd1=2e-3 ka2=1e-3 kd2=1e-4 Bmax=100 BI=0", "ka1=2e5 kd1=2e-3")>
     Public Sub KineticsModelFitGetsTheSimulatedConstantsBack(model As String, target As RMath.targetfcn, simulated As String, checked As String)
         Start()
         Dim item As Kinetics = KineticsItem(model, target, simulated)
