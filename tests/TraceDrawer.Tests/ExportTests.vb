@@ -85,16 +85,18 @@ Public Class ExportTests
         Return Field(Of KineticsTabPageForm)(CurrentRun(), "_kineticsForm")
     End Function
 
-    <Fact(Skip:="The button sits in _fitGroupBox, shown only after the concentrations step; this test does not take the Kinetics page past that step yet")>
+    <Fact>
     Public Sub InteractionMapDataButtonShowsWithTheLicenceAndStopsWithoutTheKeyText()
         Start()
         Dim page As KineticsTabPageForm = AddKinetics()
         _form._toolsTabControl.SelectedTab = page._kineticsTabPage
+        page._nextButton.PerformClick()
         Assert.False(page._saveIMDataButton.Visible)
 
         Start(LicenseCheck.CompanyIdentification.InteractionMap)
         page = AddKinetics()
         _form._toolsTabControl.SelectedTab = page._kineticsTabPage
+        page._nextButton.PerformClick()
         Assert.True(page._saveIMDataButton.Visible)
         ' No licence text in the registry: the click stops before ImExportForm
         Answer(AddressOf page._saveIMDataButton.PerformClick, "OK")
