@@ -200,4 +200,14 @@ Public Class ImportTests
         Next
         Assert.Empty(_messages)
     End Sub
+
+    <Fact>
+    Public Sub OldRawXmlRmlGivesPeakMinusBackgroundPerBlock()
+        Licensed(LicenseCheck.CompanyIdentification.Gartelor)
+        Dim run As Run = AddOneRun(Data("lt_old.rml"))
+        Dim curve As Curve = DirectCast(Assert.Single(run.Curves), Curve)
+        Assert.Equal("Max-Min", curve.Name)
+        Assert.Equal({0.0, 10, 20}, curve.XArray)
+        Assert.Equal({90.0, 148, 180}, curve.YArray)
+    End Sub
 End Class
