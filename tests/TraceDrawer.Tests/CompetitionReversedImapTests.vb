@@ -46,20 +46,6 @@ Public Class CompetitionReversedImapTests
         Return run
     End Function
 
-    ''' <summary>Tools › Add evaluation… with the tool chosen on the run; returns the new item.</summary>
-    Private Function AddEvaluation(tool As String, run As Run) As Run
-        Click(_form._addEvaluationMenuItem,
-              New Action(Of Form)(Sub(d)
-                                      Dim dialog As AddEvaluationForm = DirectCast(d, AddEvaluationForm)
-                                      dialog._evalItemComboBox.SelectedItem = tool
-                                      Dim tree As TreeView = dialog._dataTreeView
-                                      tree.SelectedNode = tree.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Tag Is run)
-                                      dialog._okButton.PerformClick()
-                                  End Sub))
-        Assert.True(TypeOf [Global]._runCollection.CurrentRun Is IEvaluationTool, String.Join(vbLf, _messages))
-        Return [Global]._runCollection.CurrentRun
-    End Function
-
     Private Shared Function Value(results As Hashtable, curve As String, name As String) As Double
         Return DirectCast(results(curve & " fitted"), ArrayList).Cast(Of Result).First(Function(r) r.Name = name).Value
     End Function

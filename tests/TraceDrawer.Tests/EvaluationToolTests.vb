@@ -48,20 +48,6 @@ Public Class EvaluationToolTests
         Return New FitArgument(name, FitArgument.FitArgumentType.Local, Enumerable.Repeat(value, count).ToArray(), name = "BI")
     End Function
 
-    ''' <summary>Tools › Add evaluation… with the tool chosen on the run; returns the new item.</summary>
-    Private Function AddEvaluation(tool As String, run As Run) As Run
-        Click(_form._addEvaluationMenuItem,
-              New Action(Of Form)(Sub(d)
-                                      Dim dialog As AddEvaluationForm = DirectCast(d, AddEvaluationForm)
-                                      dialog._evalItemComboBox.SelectedItem = tool
-                                      Dim tree As TreeView = dialog._dataTreeView
-                                      tree.SelectedNode = tree.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Tag Is run)
-                                      dialog._okButton.PerformClick()
-                                  End Sub))
-        Assert.True(TypeOf [Global]._runCollection.CurrentRun Is IEvaluationTool, String.Join(vbLf, _messages))
-        Return [Global]._runCollection.CurrentRun
-    End Function
-
     ''' <summary>
     ''' Kinetics tab, concentrations step: a change at 100 s taking each curve's own concentration
     ''' ("Use curve property concentrations") and back to zero at 1100 s, then Next.

@@ -116,4 +116,18 @@ Public MustInherit Class TestStart
     Protected Shared Function Field(Of T)(owner As Object, name As String) As T
         Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(owner), T)
     End Function
+
+    ''' <summary>Tools › Add evaluation… with the tool chosen on the run; returns the new item.</summary>
+    Protected Function AddEvaluation(tool As String, run As Run) As Run
+        Click(_form._addEvaluationMenuItem,
+              New Action(Of Form)(Sub(d)
+                                      Dim dialog As AddEvaluationForm = DirectCast(d, AddEvaluationForm)
+                                      dialog._evalItemComboBox.SelectedItem = tool
+                                      Dim tree As TreeView = dialog._dataTreeView
+                                      tree.SelectedNode = tree.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Tag Is run)
+                                      dialog._okButton.PerformClick()
+                                  End Sub))
+        Assert.True(TypeOf [Global]._runCollection.CurrentRun Is IEvaluationTool, String.Join(vbLf, _messages))
+        Return [Global]._runCollection.CurrentRun
+    End Function
 End Class
