@@ -167,7 +167,8 @@ Public Class AffinitySummaryTests
 
     ''' <summary>
     ''' Each model fits the steady-state levels (falling ones for EC50HiLo) and draws its fit on the
-    ''' concentration axis; the value named is the KD. Linear has no KD: its slope is positive.
+    ''' concentration axis; the value named is the KD, and the EC50 models' Top comes back at 100.
+    ''' Linear has no KD: its slope is positive.
     ''' </summary>
     <Theory>
     <InlineData("Affinity", "KD")>
@@ -186,6 +187,7 @@ Public Class AffinitySummaryTests
         Else
             Assert.Equal(0.00000001, Value(item, argument), 0.0000000005)
         End If
+        If model.StartsWith("EC50") Then Assert.InRange(Value(item, "Top"), 99.0, 101.0)
         Dim pane As ZedGraph.GraphPane = Chart().GraphPane
         Assert.Equal("Concentration (M)", pane.XAxis.Title.Text)
         Assert.True(pane.CurveList.Any(Function(c) c.Label.Text = model & " fit" AndAlso c.Points.Count > 10))

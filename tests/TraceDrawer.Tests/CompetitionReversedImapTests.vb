@@ -54,8 +54,8 @@ Public Class CompetitionReversedImapTests
         Return text.Split(" "c).Select(Function(p) p.Split("="c)).ToDictionary(Function(p) p(0), Function(p) Double.Parse(p(1), Globalization.CultureInfo.InvariantCulture))
     End Function
 
-    Private Shared Function Simulation(text As String) As FitArgument()
-        Return Constants(text).Select(Function(k) New FitArgument(k.Key, FitArgument.FitArgumentType.Local, {k.Value, k.Value}, k.Key = "BI")).ToArray()
+    Private Shared Function Simulation(text As String, Optional curves As Integer = 2) As FitArgument()
+        Return Constants(text).Select(Function(k) New FitArgument(k.Key, FitArgument.FitArgumentType.Local, Enumerable.Repeat(k.Value, curves).ToArray(), k.Key = "BI")).ToArray()
     End Function
 
     ''' <summary>
@@ -76,7 +76,8 @@ Public Class CompetitionReversedImapTests
 
     Private Function KineticsItem(model As String, target As RMath.targetfcn, simulated As String, Optional keep As Double = 20) As Kinetics
         Dim dissociation As Boolean = model = "DissociationRate"
-        Dim run As Run = AddSimulatedRun(target, Simulation(simulated), If(dissociation, {0.0, 0.0}, {0.00000001, 0.00000003}), keep:=keep)
+        Dim concentrations As Double() = If(dissociation, {0.0, 0.0}, If(model = "BivalentInteraction", {0.00000001, 0.00000003, 0.0000001}, {0.00000001, 0.00000003}))
+        Dim run As Run = AddSimulatedRun(target, Simulation(simulated, concentrations.Length), concentrations, keep:=keep)
         Dim item As Kinetics = DirectCast(AddEvaluation("Kinetics evaluation", run), Kinetics)
         Dim page As KineticsTabPageForm = Field(Of KineticsTabPageForm)(item, "_kineticsForm")
         If Not dissociation Then EnterChanges(page._timeTextBox, page._concentrationTextBox, page._addConcButton, page._concentrationListView, page._enterCurveConMenuItem)
@@ -89,7 +90,8 @@ Public Class CompetitionReversedImapTests
     ''' Kinetics with each model besides OneToOne: two curves simulated with that model's target
     ''' function and known constants, the changes at 100 s (each curve's own concentration) and
     ''' 1100 s, the model chosen, Fit from the config's start values; the checked constants come
-    ''' back within 10 % (OneToTwo reports the fast pair as its second set).
+    ''' back within 10 % (OneToTwo reports the fast pair as its second set). Bivalent takes a third
+    ''' curve at 100 nM: two leave its second step undetermined.
     ''' </summary>
     <Theory>
     <InlineData("OneToOneDiffusionCorrected", 5, "ka=2e5 kd=2e-3 kt=1e8 Bmax=100 BI=0", "ka=2e5 kd=2e-3 Bmax=100")>
@@ -97,6 +99,7 @@ Public Class CompetitionReversedImapTests
     <InlineData("OneToTwo", 15, "ka1=2e5 kd1=2e-3 ka2=2e4 kd2=2e-4 Bmax1=60 Bmax2=40 BI=0", "ka2=2e5 kd2=2e-3 Bmax2=60")>
     <InlineData("DissociationRate", 8, "Bzero=100 kd=2e-3", "Bzero=100 kd=2e-3")>
     <InlineData("OneToOneTwoState", 18, "ka1=2e5 kd1=2e-3 ka2=1e-3 kd2=1e-4 Bmax=100 BI=0", "ka1=2e5 kd1=2e-3")>
+    <InlineData("BivalentInteraction", 11, "ka1=2e5 kd1=2e-3 ka2=1e-4 kd2=1e-2 Bmax=100 BI=0", "ka1=2e5 kd1=2e-3 ka2=1e-4 kd2=1e-2 Bmax=100")>
     Public Sub KineticsModelFitGetsTheSimulatedConstantsBack(model As String, target As RMath.targetfcn, simulated As String, checked As String)
         Start()
         Dim item As Kinetics = KineticsItem(model, target, simulated)
