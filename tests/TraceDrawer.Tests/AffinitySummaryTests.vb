@@ -167,26 +167,22 @@ Public Class AffinitySummaryTests
 
     ''' <summary>
     ''' Each model fits the steady-state levels (falling ones for EC50HiLo) and draws its fit on the
-    ''' concentration axis; the value named is the KD, and the EC50 models' Top comes back at 100.
-    ''' Linear has no KD: its slope is positive.
+    ''' concentration axis; the value named comes back within 5 %: the KD, and for Linear the slope
+    ''' of the least-squares line through the six levels. The EC50 models' Top comes back at 100.
     ''' </summary>
     <Theory>
-    <InlineData("Affinity", "KD")>
-    <InlineData("AffinityAggregation", "KD")>
-    <InlineData("AffinityOffset", "KD")>
-    <InlineData("AffinityOneToTwo", "KD1")>
-    <InlineData("EC50LoHi", "EC50")>
-    <InlineData("EC50HiLo", "EC50")>
-    <InlineData("Linear", "k")>
-    Public Sub AffinityModelsFitTheConcentrationPlot(model As String, argument As String)
+    <InlineData("Affinity", "KD", 0.00000001)>
+    <InlineData("AffinityAggregation", "KD", 0.00000001)>
+    <InlineData("AffinityOffset", "KD", 0.00000001)>
+    <InlineData("AffinityOneToTwo", "KD1", 0.00000001)>
+    <InlineData("EC50LoHi", "EC50", 0.00000001)>
+    <InlineData("EC50HiLo", "EC50", 0.00000001)>
+    <InlineData("Linear", "k", 226435800.0)>
+    Public Sub AffinityModelsFitTheConcentrationPlot(model As String, argument As String, expected As Double)
         Dim run As Run = AddSimulatedRun(model = "EC50HiLo", 0.000000001, 0.000000003, 0.00000001, 0.00000003, 0.0000001, 0.0000003)
         Dim item As Affinity = FittedAffinity(run, model, "Equilibrium", "Average")
         Assert.Empty(_messages)
-        If model = "Linear" Then
-            Assert.True(Value(item, argument) > 0)
-        Else
-            Assert.Equal(0.00000001, Value(item, argument), 0.0000000005)
-        End If
+        Assert.InRange(Value(item, argument) / expected, 0.95, 1.05)
         If model.StartsWith("EC50") Then Assert.InRange(Value(item, "Top"), 99.0, 101.0)
         Dim pane As ZedGraph.GraphPane = Chart().GraphPane
         Assert.Equal("Concentration (M)", pane.XAxis.Title.Text)
