@@ -19,6 +19,11 @@ Public Class AddEvaluationForm
   ''' </summary>
   Private _okClicked As Boolean
   ''' <summary>
+  ''' The run of the leaf accepted by the OK handler; Mono forgets the tree's selection once the
+  ''' dialog's handle is gone.
+  ''' </summary>
+  Private _selectedRun As Run
+  ''' <summary>
   ''' Category roots are created once per Initialize call and reused by each rebuild; the OK handler
   ''' compares against them by reference to reject a root as the target.
   ''' </summary>
@@ -50,7 +55,7 @@ Public Class AddEvaluationForm
 
       evalItemName = _evalItemComboBox.SelectedItem.ToString
       ' Every leaf's Tag holds a Run, and OK guarantees a leaf is selected.
-      runId = CType(_dataTreeView.SelectedNode.Tag, Run).ID
+      runId = _selectedRun.ID
 
       _sessionState.AddState(_EVAL_ITEM_NAME, evalItemName)
       _sessionState.Save()
@@ -256,6 +261,7 @@ Public Class AddEvaluationForm
       End If
 
       _okClicked = True
+      _selectedRun = CType(selectedNode.Tag, Run)
       ' Assigning DialogResult ends the modal loop in ShowDialog.
       DialogResult = System.Windows.Forms.DialogResult.OK
 

@@ -939,7 +939,9 @@ Partial Friend Class MainForm
 
         If activateTab Then
             ' The new evaluation tab is selected whenever one was created, replacing the previous
-            ' selection.
+            ' selection. Mono shows a page added at the selected index only when the index changes,
+            ' so the first tab (Appearance, which no tool hides) is selected on the way.
+            _toolsTabControl.SelectedIndex = 0
             _toolsTabControl.SelectedTab = evalTab
             'send another update now that the control layout is all done
             activeEvaluationTool.Update()

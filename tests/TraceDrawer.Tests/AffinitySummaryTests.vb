@@ -11,76 +11,11 @@ Imports Xunit
 ''' modal dialogs the buttons open.
 ''' </summary>
 Public Class AffinitySummaryTests
-    Implements IDisposable
-
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-    Private ReadOnly _messages As New List(Of String)
-    Private _form As MainForm
+    Inherits TestStart
 
     Public Sub New()
-        Directory.CreateDirectory(_dir)
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _dir)
-        [Global]._companyIds.Clear()
-        [Global]._companyIds.Add(LicenseCheck.CompanyIdentification.Gartelor)
-        [Global]._preferences = New Preferences(False)
-        [Global]._runCollection = Nothing
-        FindAllOpenAndEvaluateItems()
-        _form = New MainForm(Screen.PrimaryScreen)
-        _form.Show()
-        ' Without a session the working folder is "C:\"; Mono's file dialog needs one that exists.
-        [Global]._workingDirectory = _dir
+        Start()
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _form.Dispose()
-        Directory.Delete(_dir, True)
-    End Sub
-
-    ''' <summary>
-    ''' Clicks the menu item or button, or runs the action. Each modal dialog it opens takes the next
-    ''' answer: a file dialog gets the path typed in, a message box has its text kept in _messages
-    ''' and the named button clicked, an Action gets the dialog.
-    ''' </summary>
-    Private Sub Click(item As Object, ParamArray answers() As Object)
-        Dim queue As New Queue(Of Object)(answers)
-        Dim answered As Form = Nothing
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick,
-            Sub()
-                Dim dialog As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-                If dialog Is answered Then Return
-                answered = dialog
-                If dialog Is Nothing Then Return
-                Dim answer As Object = If(queue.Count > 0, queue.Dequeue(), "")
-                Dim text As FieldInfo = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                If text IsNot Nothing Then _messages.Add(CStr(text.GetValue(dialog)))
-                If TypeOf answer Is Action(Of Form) Then
-                    DirectCast(answer, Action(Of Form))(dialog)
-                    Return
-                End If
-                Dim buttons = dialog.Controls.OfType(Of Button)()
-                Dim fileName As ComboBox = dialog.Controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-                If fileName IsNot Nothing Then
-                    fileName.Text = CStr(answer)
-                    answer = If(buttons.Any(Function(b) b.Text = "Open"), "Open", "Save")
-                End If
-                If Not buttons.Any(Function(b) b.Text = CStr(answer)) Then answer = buttons.First().Text
-                buttons.First(Function(b) b.Text = CStr(answer)).PerformClick()
-            End Sub
-        timer.Start()
-        If TypeOf item Is MenuItem Then
-            DirectCast(item, MenuItem).PerformClick()
-        ElseIf TypeOf item Is Button Then
-            DirectCast(item, Button).PerformClick()
-        Else
-            DirectCast(item, Action)()
-        End If
-        timer.Dispose()
-    End Sub
-
-    Private Shared Function Field(Of T)(owner As Object, name As String) As T
-        Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), T)
-    End Function
 
     ''' <summary>
     ''' A run of 1:1 binding curves simulated by RMath (ka 1e6, kd 1e-2, so KD 10 nM; Bmax 100):
@@ -122,24 +57,6 @@ Public Class AffinitySummaryTests
         Assert.Equal("", run.AddCurveIntervals("Equilibrium", 900, 1090, False, False) & "")
         GetType(MainForm).GetMethod("AddRunListToCollection", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {New ArrayList From {run}})
         Return run
-    End Function
-
-    ''' <summary>
-    ''' Tools › Add evaluation… with the tool chosen on the run, made current first as a click on
-    ''' its miniature does; returns the new item.
-    ''' </summary>
-    Private Function AddEvaluation(tool As String, run As Run) As Run
-        GetType(MainForm).GetMethod("SetRunAsCurrentRun", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {run, True})
-        Click(_form._addEvaluationMenuItem,
-              New Action(Of Form)(Sub(d)
-                                      Dim dialog As AddEvaluationForm = DirectCast(d, AddEvaluationForm)
-                                      dialog._evalItemComboBox.SelectedItem = tool
-                                      Dim tree As TreeView = dialog._dataTreeView
-                                      tree.SelectedNode = tree.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Tag Is run)
-                                      dialog._okButton.PerformClick()
-                                  End Sub))
-        Assert.True(TypeOf [Global]._runCollection.CurrentRun Is IEvaluationTool, String.Join(vbLf, _messages))
-        Return [Global]._runCollection.CurrentRun
     End Function
 
     Private Function Chart() As ZedGraph.ZedGraphControl

@@ -132,4 +132,18 @@ Public Class EvaluationToolTests
         Assert.Equal(FitArgument.FitArgumentType.Local, item.FitArguments(1).argumentType)
         Assert.Equal(2, item.FitArguments(1).fitVariable.Length)
     End Sub
+
+    ''' <summary>
+    ''' With an evaluation item current, Add evaluation… opens on Summary; choosing Kinetics and the
+    ''' other run puts the new item on the run chosen.
+    ''' </summary>
+    <Fact>
+    Public Sub AddEvaluationWithAnItemCurrentUsesTheRunChosen()
+        Start(_sample)
+        Dim runs As Run() = [Global]._runCollection.GetRuns.Cast(Of Run).Where(Function(r) [Global]._runCollection.GetRunType(r) = RunCollection.DataType.Run).ToArray()
+        AddEvaluation("Affinity/EC50", runs(0))
+        Dim item As Run = AddEvaluation("Kinetics evaluation", runs(1))
+        Assert.Empty(_messages)
+        Assert.Equal("Kinetics evaluation: " & runs(1).DisplayName, item.DisplayName)
+    End Sub
 End Class
