@@ -134,9 +134,10 @@ Public Class CollapsiblePanel
     Private Function GetHeight( _
         Optional ByVal g As Graphics = Nothing) As Single
         If g Is Nothing Then
-            ' Without a Graphics from a paint event, one is created from the control just to
-            ' measure.
-            g = Me.CreateGraphics()
+            ' Without a Graphics from a paint event, the screen's is used just to measure: the
+            ' control's own would make its window while the form is built, before it has a parent,
+            ' and Mono never shows such a window inside a tab page.
+            g = Graphics.FromHwnd(IntPtr.Zero)
         End If
         Return g.MeasureString(_text, Me.Font).Height
     End Function
@@ -195,7 +196,7 @@ Public Class CollapsiblePanel
     Private Sub CalculateMinHeight()
         ' Sample text height plus one pixel, rounded up: a height of 13.6 gives 15, then raised to
         ' the floor of 20.
-        _minimizedHeight = Math.Ceiling(Me.CreateGraphics.MeasureString("AaWw", Me.Font).Height + 1)
+        _minimizedHeight = Math.Ceiling(Graphics.FromHwnd(IntPtr.Zero).MeasureString("AaWw", Me.Font).Height + 1)
 
         If _minimizedHeight < 20 Then _minimizedHeight = 20
     End Sub

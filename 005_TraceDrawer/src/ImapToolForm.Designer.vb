@@ -122,6 +122,10 @@ Partial Public Class ImapToolForm
         Me._imapTabPage.Controls.Add(Me._solidSelectionCheckBox)
         Me._imapTabPage.Controls.Add(Me._controlsPanel)
         Me._imapTabPage.Controls.Add(Me._grayScaleCheckBox)
+        ' Set while the chart has no parent: Mono's ToolTip asks the parent of a control that already
+        ' has a window (ZedGraph makes its own at once) for screen points, which gives the page a
+        ' window before it is shown, and such a page never takes in the chart's window.
+        Me._imapToolTip.SetToolTip(Me._chart, "Click to add a peak group.")
         Me._imapTabPage.Controls.Add(Me._chart)
         Me._imapTabPage.Location = New System.Drawing.Point(4, 22)
         Me._imapTabPage.Name = "_imapTabPage"
@@ -490,7 +494,6 @@ Partial Public Class ImapToolForm
         Me._chart.ScrollMinY2 = 0
         Me._chart.Size = New System.Drawing.Size(492, 305)
         Me._chart.TabIndex = 0
-        Me._imapToolTip.SetToolTip(Me._chart, "Click to add a peak group.")
         '
         'ImapToolForm
         '

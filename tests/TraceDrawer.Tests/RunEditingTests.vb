@@ -313,6 +313,19 @@ Public Class RunEditingTests
         Assert.Equal("&Undo 'Reduce data'", UndoText)
     End Sub
 
+    ''' <summary>
+    ''' The tool panels of the Modification and Scaling tabs show: each one's window sits in its
+    ''' page's window (under Mono one made before its parent stays apart, and the page is empty).
+    ''' </summary>
+    <Fact>
+    Public Sub ModificationAndScalingTabsShowTheirPanels()
+        Dim nativeParent As MethodInfo = Type.GetType("System.Windows.Forms.XplatUI, System.Windows.Forms").GetMethod("GetParent", BindingFlags.NonPublic Or BindingFlags.Static)
+        For Each panel As CollapsiblePanel In {_form._offsetPanel, _form._curveScalePanel}
+            _form._toolsTabControl.SelectedTab = DirectCast(panel.Parent, TabPage)
+            Assert.Equal(panel.Parent.Handle, CType(nativeParent.Invoke(Nothing, {panel.Handle, False}), IntPtr))
+        Next
+    End Sub
+
     <Fact>
     Public Sub CurveIntervalsAddWithWidthAndBaseShowStatisticsRemoveAndSort()
         _form._toolsTabControl.SelectedTab = _form._curveIntervalsTab
