@@ -1061,10 +1061,10 @@ Public Class CompetitionFitDialog
             Exit Sub
          End If
 
-         ' Set before Hide so the Closing handler does not turn the result into Cancel.
+         ' Set before DialogResult closes the form, so the Closing handler keeps OK.
          _okButtonClicked = True
          _dialogResult = Windows.Forms.DialogResult.OK
-         Me.Hide()
+         Me.DialogResult = Windows.Forms.DialogResult.OK
       Catch ex As Exception
          OnException(ex)
       End Try

@@ -1154,7 +1154,7 @@ Public Class FitDialog
 
             _okButtonClicked = True
             _dialogResult = DialogResult.OK
-            Me.Hide()
+            Me.DialogResult = DialogResult.OK
         Catch exc As Exception
             OnException(exc)
         End Try

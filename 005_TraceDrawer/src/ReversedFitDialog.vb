@@ -1192,7 +1192,7 @@ Public Class ReversedFitDialog
 
             _okButtonClicked = True
             _dialogResult = DialogResult.OK
-            Me.Hide()
+            Me.DialogResult = DialogResult.OK
 
         Catch ex As Exception
             OnException(ex)

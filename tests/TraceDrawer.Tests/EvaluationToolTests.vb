@@ -126,6 +126,7 @@ Public Class EvaluationToolTests
                                       shown &= "|" & (dialog._globalGrid(2, 1) Is Nothing) & "|" & (dialog._localGrid(2, 1) IsNot Nothing)
                                       dialog._okButton.PerformClick()
                                   End Sub))
+        Assert.True(_form.Enabled, "OK must give the main window back")
         Assert.Equal("1.00e5|True|True", shown)
         Assert.Equal({"The value must be numeric."}, _messages)
         Assert.Equal(200000.0, item.FitArguments(0).fitVariable(0))
