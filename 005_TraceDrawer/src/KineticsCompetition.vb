@@ -466,7 +466,7 @@ Partial Public Class KineticsCompetition
 
   ''' <summary>
   ''' Restores the state written by SaveToolXML in the same order. Every attribute is required:
-  ''' Attributes.Item returns Nothing for a missing name, so reading Value throws and the exception
+  ''' Attributes.ItemOf returns Nothing for a missing name, so reading Value throws and the exception
   ''' is rethrown.
   ''' </summary>
   Public Sub LoadXML(ByVal evaluationNode As System.Xml.XmlElement, ByVal progressDialog As ProgressForm) Implements IEvaluationTool.LoadXML
@@ -479,14 +479,14 @@ Partial Public Class KineticsCompetition
       ' Read kinetics
       Dim kineticsNode As Xml.XmlNode = evaluationNode.SelectSingleNode(_XML_KINETICS)
       ' The model name must match a CompetitionFitModel member, otherwise [Enum].Parse throws.
-      _kineticModel = CType([Enum].Parse(GetType(CompetitionFitModel), kineticsNode.Attributes.Item(_XML_FIT_MODEL).Value), CompetitionFitModel)
-      _hasResults = Boolean.Parse(kineticsNode.Attributes.Item(_XML_FIT_CALCULATED).Value)
-      _finalized = Boolean.Parse(kineticsNode.Attributes.Item("Finalized").Value)
+      _kineticModel = CType([Enum].Parse(GetType(CompetitionFitModel), kineticsNode.Attributes.ItemOf(_XML_FIT_MODEL).Value), CompetitionFitModel)
+      _hasResults = Boolean.Parse(kineticsNode.Attributes.ItemOf(_XML_FIT_CALCULATED).Value)
+      _finalized = Boolean.Parse(kineticsNode.Attributes.ItemOf("Finalized").Value)
 
-      _showErrors = Boolean.Parse(kineticsNode.Attributes.Item(_XML_SHOW_ERRORS).Value)
+      _showErrors = Boolean.Parse(kineticsNode.Attributes.ItemOf(_XML_SHOW_ERRORS).Value)
       ' Parsed with invariant culture to match how SaveToolXML wrote the value.
-      _signalPropertyValue1 = Double.Parse(kineticsNode.Attributes.Item(_XML_SIGNAL_PROPERTY_VALUE_1).Value, Globalization.NumberStyles.Float, Globalization.NumberFormatInfo.InvariantInfo)
-      _signalPropertyValue2 = Double.Parse(kineticsNode.Attributes.Item(_XML_SIGNAL_PROPERTY_VALUE_2).Value, Globalization.NumberStyles.Float, Globalization.NumberFormatInfo.InvariantInfo)
+      _signalPropertyValue1 = Double.Parse(kineticsNode.Attributes.ItemOf(_XML_SIGNAL_PROPERTY_VALUE_1).Value, Globalization.NumberStyles.Float, Globalization.NumberFormatInfo.InvariantInfo)
+      _signalPropertyValue2 = Double.Parse(kineticsNode.Attributes.ItemOf(_XML_SIGNAL_PROPERTY_VALUE_2).Value, Globalization.NumberStyles.Float, Globalization.NumberFormatInfo.InvariantInfo)
 
       Dim argumentNode As Xml.XmlNode
 
@@ -505,7 +505,7 @@ Partial Public Class KineticsCompetition
 
         argumentNode = argumentNodes(argIndex)
         fitArg = New FitArgument
-        fitArg.name = argumentNode.Attributes.Item(_XML_ARGUMENT_NAME).Value
+        fitArg.name = argumentNode.Attributes.ItemOf(_XML_ARGUMENT_NAME).Value
         fitArg.argumentType = CType([Enum].Parse(GetType(FitArgument.FitArgumentType), argumentNode.Attributes(_XML_ARGUMENT_TYPE).Value), FitArgument.FitArgumentType)
         fitArg.allowNegative = Boolean.Parse(argumentNode.Attributes(_XML_ARGUMENT_ALLOW_NEGATIVE).Value)
         fitArg.scale = Double.Parse(argumentNode.Attributes(_XML_ARGUMENT_SCALE).Value, Globalization.NumberStyles.Float, Globalization.NumberFormatInfo.InvariantInfo)

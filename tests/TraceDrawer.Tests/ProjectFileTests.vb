@@ -139,4 +139,36 @@ Public Class ProjectFileTests
         Click(_form._undoMenuItem)
         Assert.Equal("", [Global]._runCollection.NextUndoStateId)
     End Sub
+
+    ''' <summary>
+    ''' A fitted and finalized Kinetics competition item (ligand 1 and 2 from 10 s) comes back from
+    ''' Save As and Open with its model, results and finalized state.
+    ''' </summary>
+    <Fact>
+    Public Sub SavedCompetitionItemOpensWithItsModelResultsAndFinalizedState()
+        Start(_sample)
+        Dim item As KineticsCompetition = DirectCast(AddEvaluation("Kinetics competition", [Global]._runCollection("A")), KineticsCompetition)
+        Dim page As KineticsCompetitionTabPageForm = Field(Of KineticsCompetitionTabPageForm)(item, "_kineticsForm")
+        For Each concentration As String In {"1e-8", "2e-8"}
+            page._timeTextBox.Text = "10"
+            page._concentrationTextBox.Text = concentration
+            Click(page._addConcButton)
+            Click(page._nextButton)
+        Next
+        page._modelComboBox.SelectedItem = "OneOneSelfCompetition"
+        Click(page._fitButton)
+        Click(page._finalizeButton)
+        Dim results = Function(k As KineticsCompetition) String.Join(vbLf, k.FitResults.Keys.Cast(Of String).OrderBy(Function(n) n).Select(Function(n) n & String.Concat(DirectCast(k.FitResults(n), ArrayList).Cast(Of Result).Select(Function(r) r.GetSaveString))))
+        Dim fitted As String = results(item)
+        Dim saved As String = Path.Combine(_dir, "saved.ltv")
+        Click(_form._saveAsMenuItem, saved)
+        Click(_form._newMenuItem)
+        Click(_form._openMenuItem, saved)
+
+        Assert.Empty(_messages)
+        Dim back As KineticsCompetition = [Global]._runCollection.GetRuns.OfType(Of KineticsCompetition).Single()
+        Assert.Equal({"OneOneSelfCompetition", "True"}, {back.EvaluationType, CStr(back.Finalized)})
+        Assert.Contains("A1 fitted", fitted)
+        Assert.Equal(fitted, results(back))
+    End Sub
 End Class
