@@ -138,9 +138,9 @@ Public Class AboutForm2
      Handles _companyLink.LinkClicked
 
         Try
-            ' The displayed text is passed to the shell, which opens it with the default handler
-            ' for that kind of target.
-            Process.Start(_companyLink.Text)
+            ' The displayed text is passed to the system's opener, which opens it with the default
+            ' handler for that kind of target.
+            OpenDocument(_companyLink.Text)
         Catch ex As Exception
             _log.ExceptionLog(ex)
         End Try
@@ -151,7 +151,7 @@ Public Class AboutForm2
     Handles _garvolixLinkLabel.LinkClicked
 
         Try
-            Process.Start(_garvolixLinkLabel.Text)
+            OpenDocument(_garvolixLinkLabel.Text)
         Catch ex As Exception
             _log.ExceptionLog(ex)
         End Try

@@ -89,8 +89,9 @@ Public Class CurveCheckBox
 
             ' In fixed-width mode the height steps with the number of lines the text needs,
             ' reserving 20 pixels of the width; e.g. at width 120 the text gets 100, so text
-            ' measured at 150 gives height 32, and text over 200 gives 48.
-            Dim textSize As SizeF = Me.CreateGraphics().MeasureString(MyBase.Text(), MyBase.Font)
+            ' measured at 150 gives height 32, and text over 200 gives 48. The text is measured as
+            ' the check box draws it (TextRenderer); Graphics.MeasureString gives less under Mono.
+            Dim textSize As SizeF = TextRenderer.MeasureText(MyBase.Text(), MyBase.Font)
             If _fixedWidth Then
                 If textSize.Width > (2 * (Me.Width - 20)) Then
                     Me.Height = 48

@@ -571,15 +571,21 @@ Public Class ExportChartForm
 	End Sub
 
 	''' <summary>
-	''' Only the chart pane and this form are passed, so the pixel size, dpi and antialiasing
-	''' settings are not handed to the copy.
+	''' On Windows only the chart pane and this form are passed, so the pixel size, dpi and
+	''' antialiasing settings are not handed to the metafile copy. Elsewhere there is no enhanced
+	''' metafile clipboard (gdi32/user32): the image of the chosen size goes as a bitmap, as the
+	''' chart's own Copy puts it.
 	''' </summary>
 	Private Sub _copyToClipBoardButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _copyToClipBoardButton.Click
 		Try
 			If Not VerifyInput() Then
 				Return
 			End If
-			MainForm.CopyMetafileToClipboard(Me, _chart.MasterPane)
+			If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+				MainForm.CopyMetafileToClipboard(Me, _chart.MasterPane)
+			Else
+				Clipboard.SetDataObject(GetImage(), True)
+			End If
 		Catch ex As Exception
 			Global.OnException(ex)
 		End Try

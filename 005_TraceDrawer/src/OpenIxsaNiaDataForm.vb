@@ -758,8 +758,9 @@ Public Class OpenIxsaNiaDataForm
                 End Select
 
                 ' A non-empty result adds one marker to each listed channel that has a curve,
-                ' shifted by that channel's baseline. Events with no channel IDs get no marker.
-                If Not result Is Nothing AndAlso Not result.Equals("") Then
+                ' shifted by that channel's baseline. Events with no channel IDs (Storage writes
+                ' Nothing for them, e.g. AddAppMessage(msg)) get no marker.
+                If Not result Is Nothing AndAlso Not result.Equals("") AndAlso chartEvent.ChanID IsNot Nothing Then
                     ' Find a unique curve to add marker
                     For Each chartId As Integer In chartEvent.ChanID
                         curve = eventUsed(chartId)
