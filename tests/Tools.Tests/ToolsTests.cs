@@ -5,6 +5,9 @@ using System.Windows.Forms;
 using Tools;
 using Xunit;
 
+// The Windows Forms tests crash Mono now and then (SIGSEGV) while other classes run beside them: one at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 public class EventBusTests
 {
     [Fact]
