@@ -22,7 +22,11 @@ Public Class ExportTests
     <Fact>
     Public Sub ExportGraphSavesEachFormatAtTheChosenSize()
         Start()
-        Dim files = {"g.bmp", "g.png", "g.jpg", "g.tif"}.Select(Function(f) Path.Combine(_dir, f)).ToArray()
+        ' The images go to a folder of their own: the Save dialog lists _dir (the desktop), and for each
+        ' image it lists Mono's file view makes a thumbnail on a thread that holds a lock across
+        ' Control.Invoke; the Save click takes that lock on the UI thread, which then waits for ever.
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(_dir, "images")).FullName
+        Dim files = {"g.bmp", "g.png", "g.jpg", "g.tif"}.Select(Function(f) Path.Combine(folder, f)).ToArray()
         Dim halfHeight As String = Nothing
         Answer(AddressOf _form._exportChartMenuItem.PerformClick,
                New Action(Of Form)(Sub(d)
