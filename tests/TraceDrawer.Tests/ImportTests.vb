@@ -144,7 +144,7 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub IxsaNiaSdfWrittenWithStorGivesItsChannelsPerCycle()
+    Public Sub IxsaNiaSdfWrittenWithStorGivesItsChannelsPerCycleAndKeepsThemPastAnAppMessage()
         Licensed(LicenseCheck.CompanyIdentification.Jalsanix)
         AppSettings.gSet.FileName = Path.GetTempFileName()
         Dim stor As New Stor()
@@ -152,6 +152,8 @@ Public Class ImportTests
         stor.AddSample(New Double(,) {{0, 10}, {0, 20}})
         stor.AddInjectionStartCycle("cycle", {0, 1})
         stor.AddSample(New Double(,) {{1, 12.5}, {1, 19}})
+        ' An application message has no channel list: it gets no marker, and the curves stay
+        stor.AddAppMessage("pump restarted")
         stor.AddSample(New Double(,) {{2, 15}, {2, 18}})
         Dim file As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".sdf")
         Assert.True(stor.SaveBinaryFile(file))
@@ -159,24 +161,6 @@ Public Class ImportTests
         Dim runs As ArrayList = AddRun(file)
         Assert.Empty(_messages)
         Assert.Equal({"Cy1 Ch1", "Cy1 Ch2"}, runs.Cast(Of Run).SelectMany(AddressOf Names).Take(2).ToArray())
-    End Sub
-
-    <Fact>
-    Public Sub IxsaNiaSdfWithAnAppMessageKeepsItsCurves()
-        Licensed(LicenseCheck.CompanyIdentification.Jalsanix)
-        AppSettings.gSet.FileName = Path.GetTempFileName()
-        Dim stor As New Stor()
-        stor.Init({"Ch1", "Ch2"}, {"Spr"}, {"RU"})
-        stor.AddSample(New Double(,) {{0, 10}, {0, 20}})
-        stor.AddInjectionStartCycle("cycle", {0, 1})
-        stor.AddAppMessage("pump restarted")
-        stor.AddSample(New Double(,) {{1, 12.5}, {1, 19}})
-        Dim file As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".sdf")
-        Assert.True(stor.SaveBinaryFile(file))
-
-        Dim runs As ArrayList = AddRun(file)
-        Assert.Empty(_messages)
-        Assert.Contains("Cy1 Ch1", runs.Cast(Of Run).SelectMany(AddressOf Names))
     End Sub
 
     <Theory>
