@@ -233,8 +233,7 @@ Public Class CompetitionReversedImapTests
         Dim page As ImapToolForm = Field(Of ImapToolForm)(tool, "_imapForm")
         ' The map shows: the chart's window sits in the page's window (under Mono it stays apart
         ' when the page gets its window before it is shown).
-        Dim nativeParent As MethodInfo = Type.GetType("System.Windows.Forms.XplatUI, System.Windows.Forms").GetMethod("GetParent", BindingFlags.NonPublic Or BindingFlags.Static)
-        Assert.Equal(page._imapTabPage.Handle, CType(nativeParent.Invoke(Nothing, {page._chart.Handle, False}), IntPtr))
+        Assert.Equal(page._imapTabPage.Handle, NativeParent(page._chart))
         page._colorScaleTrackBar.Value = 5
         page._grayScaleCheckBox.Checked = True
         page._logValuesCheckBox.Checked = True

@@ -319,10 +319,9 @@ Public Class RunEditingTests
     ''' </summary>
     <Fact>
     Public Sub ModificationAndScalingTabsShowTheirPanels()
-        Dim nativeParent As MethodInfo = Type.GetType("System.Windows.Forms.XplatUI, System.Windows.Forms").GetMethod("GetParent", BindingFlags.NonPublic Or BindingFlags.Static)
         For Each panel As CollapsiblePanel In {_form._offsetPanel, _form._curveScalePanel}
             _form._toolsTabControl.SelectedTab = DirectCast(panel.Parent, TabPage)
-            Assert.Equal(panel.Parent.Handle, CType(nativeParent.Invoke(Nothing, {panel.Handle, False}), IntPtr))
+            Assert.Equal(panel.Parent.Handle, NativeParent(panel))
         Next
     End Sub
 

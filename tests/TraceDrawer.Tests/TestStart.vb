@@ -113,6 +113,11 @@ Public MustInherit Class TestStart
         End If
     End Sub
 
+    ''' <summary>The window that Mono's native layer holds as the control's parent (where it shows).</summary>
+    Protected Shared Function NativeParent(control As Control) As IntPtr
+        Return CType(Type.GetType("System.Windows.Forms.XplatUI, System.Windows.Forms").GetMethod("GetParent", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {control.Handle, False}), IntPtr)
+    End Function
+
     Protected Shared Function Field(Of T)(owner As Object, name As String) As T
         Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(owner), T)
     End Function
