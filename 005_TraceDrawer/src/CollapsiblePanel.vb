@@ -136,8 +136,12 @@ Public Class CollapsiblePanel
         If g Is Nothing Then
             ' Without a Graphics from a paint event, the screen's is used just to measure: the
             ' control's own would make its window while the form is built, before it has a parent,
-            ' and Mono never shows such a window inside a tab page.
-            g = Graphics.FromHwnd(IntPtr.Zero)
+            ' and Mono never shows such a window inside a tab page. It is disposed at once: Mono
+            ' deletes a Graphics left to the finalizer on that thread, while the form draws on its
+            ' own, and now and then that broke the native heap and ended the program.
+            Using screen As Graphics = Graphics.FromHwnd(IntPtr.Zero)
+                Return screen.MeasureString(_text, Me.Font).Height
+            End Using
         End If
         Return g.MeasureString(_text, Me.Font).Height
     End Function
@@ -196,7 +200,9 @@ Public Class CollapsiblePanel
     Private Sub CalculateMinHeight()
         ' Sample text height plus one pixel, rounded up: a height of 13.6 gives 15, then raised to
         ' the floor of 20.
-        _minimizedHeight = Math.Ceiling(Graphics.FromHwnd(IntPtr.Zero).MeasureString("AaWw", Me.Font).Height + 1)
+        Using screen As Graphics = Graphics.FromHwnd(IntPtr.Zero)
+            _minimizedHeight = Math.Ceiling(screen.MeasureString("AaWw", Me.Font).Height + 1)
+        End Using
 
         If _minimizedHeight < 20 Then _minimizedHeight = 20
     End Sub

@@ -433,14 +433,17 @@ Public Class MiniatureChart
         Const DOTS As String = "..."
         Dim afterTitle As String = Nothing
         Dim rawTitle As String = String.Copy(_run.DisplayName)
+        ' One Graphics measures every prefix and is disposed at once (see CollapsiblePanel.GetHeight).
+        Dim g As Graphics = CreateGraphics()
         For i As Integer = 1 To rawTitle.Length
             afterTitle = rawTitle.Substring(0, i)
-            Dim size As SizeF = chart.GraphPane.Title.FontSpec.MeasureString(CreateGraphics, afterTitle, chart.GraphPane.CalcScaleFactor)
+            Dim size As SizeF = chart.GraphPane.Title.FontSpec.MeasureString(g, afterTitle, chart.GraphPane.CalcScaleFactor)
             If size.Width > chart.Width Then
                 afterTitle = rawTitle.Substring(0, i - 1) & DOTS
                 Exit For
             End If
         Next
+        g.Dispose()
         Return afterTitle
     End Function
 
