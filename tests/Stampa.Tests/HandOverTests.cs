@@ -4,6 +4,10 @@ using System.IO;
 using InteractionMapExport;
 using Xunit;
 
+// Mono's test host crashed now and then (in the runtime, under xunit's method invoke) while the report
+// test drew beside these: one class at a time, as in Tools.Tests.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace Stampa.Tests
 {
 	public class HandOverTests
