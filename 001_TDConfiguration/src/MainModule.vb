@@ -34,6 +34,8 @@ Module MainModule
             ' A missing or unreadable file returns Nothing, not the default, so callers must check
             ' for Nothing.
             Return Nothing
+        Finally
+            If file IsNot Nothing Then file.Close()
         End Try
     End Function
 
