@@ -238,7 +238,7 @@ Public Class InteractionMapExportData
     Public Sub SaveXMLData(ByVal path As String)
         Dim pp As Char() = New Char() {" "c, "("c, ")"c, "<"c, ">"c, "@"c, ","c, ";"c, ":"c, """"c, "/"c, "["c, "]"c, "?"c, "."c, "="c}
         Dim badChars As Char() = pp
-        Dim cleanString As String = path
+        Dim cleanString As String = System.IO.Path.GetFileNameWithoutExtension(path)
         Dim c As Char
         For Each c In System.IO.Path.GetInvalidFileNameChars
             cleanString = cleanString.Replace(c.ToString, "_")
@@ -250,7 +250,7 @@ Public Class InteractionMapExportData
             cleanString = cleanString.Replace(c.ToString, "_")
         Next
         Dim xmlDoc As XmlDocument = GetXML()
-        xmlDoc.Save(cleanString)
+        xmlDoc.Save(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(path), cleanString & System.IO.Path.GetExtension(path)))
     End Sub
 
     ' Parse XMLDocument and create data.
