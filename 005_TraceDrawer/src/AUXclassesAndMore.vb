@@ -129,6 +129,7 @@ Public Class GartelorSplitter
                     e.Graphics.DrawLine(pen, CInt(Me.Width / 2), CInt(Me.Height / 2) + 7 * (i + 2), CInt(Me.Width / 2), Me.Height - 2)
                 End If
         End Select
+        If Not pen Is System.Drawing.Pens.Black Then pen.Dispose()
     End Sub
 #End Region
 
