@@ -36,7 +36,7 @@ Partial Class AffinitySettingsForm
         '_okButton
         '
         Me._okButton.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me._okButton.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me._okButton.DialogResult = System.Windows.Forms.DialogResult.OK
         Me._okButton.Location = New System.Drawing.Point(229, 132)
         Me._okButton.Name = "_okButton"
         Me._okButton.Size = New System.Drawing.Size(75, 23)
