@@ -57,7 +57,8 @@ Public Class AffinityTabPageForm
     ''' <summary>
     ''' The order matters: the step buttons run first and set ShowCurves and InFitStep, and the
     ''' value combo is filled before the name combo because the name combo's fallback reads the
-    ''' value combo's selected item.
+    ''' value combo's selected item, and again after it so its value types follow the selected
+    ''' interval.
     ''' </summary>
     Private Sub Initialize()
         _initializing = True
@@ -84,6 +85,7 @@ Public Class AffinityTabPageForm
         PopulateConcentrationTable()
         PopulateIntervalValueTypeCombo(_affinityItem.Affinity_CurveIntervalValue)
         PopulateIntervalNameCombo(_affinityItem.Affinity_CurveIntervalName)
+        PopulateIntervalValueTypeCombo(_affinityItem.Affinity_CurveIntervalValue)
         PopulateModelCombo(_affinityItem.Affinity_FitModel)
         UpdateResults()
         ' Setting the checkbox here raises CheckedChanged, which returns early because
@@ -400,7 +402,8 @@ Public Class AffinityTabPageForm
             ' handler from sending the selection back to the plot.
             _selectionBySW = True
             For Each curveItem As Curve In changedRun.Curves
-                listitem = Me._concentrationListView.FindItemWithText(curveItem.Name)
+                listitem = Nothing
+                If Me._concentrationListView.Items.Count > 0 Then listitem = Me._concentrationListView.FindItemWithText(curveItem.Name, False, 0, False)
                 If listitem IsNot Nothing Then
                     listitem.Selected = curveItem.ZedGraphSelected
                 End If
@@ -841,13 +844,14 @@ Public Class AffinityTabPageForm
                 Exit Sub
             End If
 
-            Dim affinitySettings As New AffinitySettingsForm
-            ' Only an OK result changes anything; then the fit is cleared so no results computed
-            ' from the old start values remain.
-            If affinitySettings.ShowDialog(Me._AffinityTabPage.FindForm, _affinityItem) = DialogResult.OK Then
-                'Force update anyway    NOTE can be optimized for special cases
-                ClearFittedData()
-            End If
+            Using affinitySettings As New AffinitySettingsForm
+                ' Only an OK result changes anything; then the fit is cleared so no results computed
+                ' from the old start values remain.
+                If affinitySettings.ShowDialog(Me._AffinityTabPage.FindForm, _affinityItem) = DialogResult.OK Then
+                    'Force update anyway    NOTE can be optimized for special cases
+                    ClearFittedData()
+                End If
+            End Using
 
         Catch ex As Exception
             OnException(ex)
@@ -1029,8 +1033,10 @@ Public Class AffinityTabPageForm
             End Select
 
             'Update chart, concentration curve and settings
-            _affinityItem.Affinity_HideFitCurve()
+            _affinityItem.Affinity_CreateConcentrationCurve()
+            ClearFittedData()
             curveItem.IsDirty = True
+            UpdateCharts()
         Catch ex As Exception
             OnException(ex)
         End Try
