@@ -89,10 +89,13 @@ Public Class ChartArrow
 #End Region
     ''' <summary>
     ''' Copies through SaveXML and the XML constructor, so the clone gets its own fields and an
-    ''' empty ZedGraph cache; as a side effect the source's IsDirty becomes False.
+    ''' empty ZedGraph cache; the source's IsDirty is kept as it was.
     ''' </summary>
     Public Function Clone() As Object Implements ICloneable.Clone
-        Return New ChartArrow(SaveXML)
+        Dim wasDirty As Boolean = _isDirty
+        Dim copy As New ChartArrow(SaveXML)
+        _isDirty = wasDirty
+        Return copy
     End Function
 #Region "Properties"
     ''' <summary>
@@ -108,6 +111,8 @@ Public Class ChartArrow
         End Get
         Set(ByVal value As Boolean)
             _isGuideLine = value
+            _zedgraphArrow = Nothing
+            _isDirty = True
         End Set
     End Property
     ''' <summary>
@@ -119,6 +124,8 @@ Public Class ChartArrow
         End Get
         Set(ByVal value As Boolean)
             _xAxis = value
+            _zedgraphArrow = Nothing
+            _isDirty = True
         End Set
     End Property
 
