@@ -433,7 +433,6 @@ Public Class ChartAxisForm
 
                     invalidControl.Focus()
 
-                    MsgBox("Input must be numeric.", MsgBoxStyle.Information, "TraceDrawer")
                     Return
 
                 End If
