@@ -3,11 +3,11 @@ Imports System.Drawing
 Imports ZedGraph
 ''' <summary>
 ''' Holds one chart annotation (text, position, font and whether and how it sits on an axis) and
-''' turns it into a ZedGraph TextObj that is built on first request and cached. Only the Text, X, Y
-''' and FontInfo setters and xAxisScale throw that cache away, so the next read of ZedGraphTextBox
-''' rebuilds it. The XML constructor and SaveXML read and write the same layout, and Clone goes
-''' through both, so a copy is rebuilt from its saved form. The dirty flag is set by edits and
-''' moves, and cleared by construction and by every SaveXML, including the one inside Clone.
+''' turns it into a ZedGraph TextObj that is built on first request and cached. Only the Text, X, Y,
+''' FontInfo, OnAxis, XAxis and Alignment setters and xAxisScale throw that cache away, so the next
+''' read of ZedGraphTextBox rebuilds it. The XML constructor and SaveXML read and write the same
+''' layout, and Clone goes through both, so a copy is rebuilt from its saved form. The dirty flag is
+''' set by edits and moves, and cleared by construction and by SaveXML; Clone keeps it as it was.
 ''' </summary>
 <Serializable()> Public Class ChartTextBox
     Implements ICloneable
@@ -146,11 +146,14 @@ Imports ZedGraph
     End Enum
 
     ''' <summary>
-    ''' The copy is rebuilt from this object's XML, so it gets its own TextObj on demand; as a side
-    ''' effect this object's dirty flag is cleared.
+    ''' The copy is rebuilt from this object's XML, so it gets its own TextObj on demand; this
+    ''' object's dirty flag is kept as it was.
     ''' </summary>
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        Return New ChartTextBox(SaveXML())
+        Dim wasDirty As Boolean = _isdirty
+        Dim copy As New ChartTextBox(SaveXML())
+        _isdirty = wasDirty
+        Return copy
     End Function
 
     '------------OnAxis-----------
@@ -160,9 +163,10 @@ Imports ZedGraph
             Return _onAxis
         End Get
         Set(ByVal Value As Boolean)
-            ' Changing this leaves an already built TextObj and the dirty flag untouched; the new
-            ' placement appears once the cache is cleared by another setter.
+            ' Changing this discards an already built TextObj and marks the annotation modified.
             _onAxis = Value
+            _zedgraphText = Nothing
+            _isdirty = True
         End Set
     End Property
 
@@ -174,6 +178,8 @@ Imports ZedGraph
         End Get
         Set(ByVal Value As Boolean)
             _xAxis = Value
+            _zedgraphText = Nothing
+            _isdirty = True
         End Set
     End Property
 
@@ -185,6 +191,8 @@ Imports ZedGraph
         End Get
         Set(ByVal Value As OnAxisAlignment)
             _alignment = Value
+            _zedgraphText = Nothing
+            _isdirty = True
         End Set
     End Property
 
