@@ -139,8 +139,8 @@ Public Class ChartTickControl
         Try
             ' Turns on or off the automatic tick placement option
             _tickInfo.AutoDistance = _autoDistCheckBox.Checked
-            ' This rule looks only at the auto checkbox, not at visibility.
-            _distanceTextBox.Enabled = Not _autoDistCheckBox.Checked
+            ' This rule looks at both the auto checkbox and visibility.
+            _distanceTextBox.Enabled = (_visibleCheckBox.Checked AndAlso Not _autoDistCheckBox.Checked)
         Catch ex As Exception
             OnException(ex)
         End Try
