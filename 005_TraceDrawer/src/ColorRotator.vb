@@ -18,6 +18,7 @@ Public Class ColorRotator
         If colors.Length < 1 Then Throw New Exception("At least one color must be added.")
 
         _colors = colors
+        If _index >= _colors.Length Then _index = 0
     End Sub
 
     Public Shared Function GetDefaultColors() As Color()
