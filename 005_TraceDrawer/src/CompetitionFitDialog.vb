@@ -132,6 +132,7 @@ Public Class CompetitionFitDialog
    ''' only on OK. Cancel or close leaves the item as it was.
    ''' </summary>
    Public Shadows Function ShowDialog(ByVal parent As Form) As DialogResult
+      _okButtonClicked = False
       'backup for cancel
       _fitArguments = _kineticsItem.CopyFitArguments(_kineticsItem.FitArguments)
       _perSetIDHash = CType(_kineticsItem.PerSetIds.Clone, Hashtable)
@@ -603,11 +604,20 @@ Public Class CompetitionFitDialog
       Next
 
       If foundMissingSetIdSet Then 'renumber setids
+         setIdsToBeRenumbered.Reverse()
          For Each k In setIdsToBeRenumbered
             For i = k To fitArg.fitVariable.Length - 2
                fitArg.fitVariable(i) = fitArg.fitVariable(i + 1)
             Next
             ReDim Preserve fitArg.fitVariable(fitArg.fitVariable.Length - 2)
+            For a As Integer = 0 To _fitArguments.Length - 1
+               If _fitArguments(a).argumentType = FitArgument.FitArgumentType.PerSet AndAlso Not _fitArguments(a).name = fitArg.name AndAlso k < _fitArguments(a).fitVariable.Length Then
+                  For i = k To _fitArguments(a).fitVariable.Length - 2
+                     _fitArguments(a).fitVariable(i) = _fitArguments(a).fitVariable(i + 1)
+                  Next
+                  ReDim Preserve _fitArguments(a).fitVariable(_fitArguments(a).fitVariable.Length - 2)
+               End If
+            Next
 
             For Each currCurve In _visibleCurves
                nextLowestIndex = GetPerSetID(currCurve.Name)
