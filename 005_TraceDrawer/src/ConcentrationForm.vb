@@ -98,6 +98,7 @@ Public Class ConcentrationForm
     Private _regions As ArrayList
     Private _selectedRegion As BoxObj
     Private _lastRegionColor As Color
+    Private _boldFont As Font
     ''' <summary>
     ''' Subitem (column) index of the last clicked or edited cell; HighlightChartRegion subtracts 1
     ''' from it to find the region.
@@ -133,9 +134,9 @@ Public Class ConcentrationForm
         ' right of it.
         _addChangeButton.Left = _timeUnitLabel.Left + _timeUnitLabel.Width + 8
         CopyInData(curves, concentrationChanges)
-        ' The Done text and read-only disabling are decided from the caller's list count, while
-        ' paging uses _curves, which holds only the visible curves.
-        If curves.Count = 1 Then
+        ' The Done text and read-only disabling are decided from _curves, which holds only the
+        ' visible curves and is also what paging uses.
+        If _curves.Count = 1 Then
             _nextButton.Text = _BUTTON_TEXT_DONE
             If _readonly = True Then
                 _nextButton.Enabled = False
@@ -394,7 +395,8 @@ Public Class ConcentrationForm
         ' style.
         itemCrecent.UseItemStyleForSubItems = False
         Dim subitem As ListViewItem.ListViewSubItem
-        Dim boldFont As New Font(_concentrationListView.Font, FontStyle.Bold)
+        If _boldFont Is Nothing Then _boldFont = New Font(_concentrationListView.Font, FontStyle.Bold)
+        Dim boldFont As Font = _boldFont
         Dim change As ConcentrationChange
         Dim lastPos As Double
         Dim i As Integer
@@ -662,7 +664,11 @@ Public Class ConcentrationForm
                 _chart.Invalidate()
                 Return True
             Else
-                If _chart.GraphPane.FindNearestObject(mousePt, Me.CreateGraphics, obj, index) Then
+                Dim found As Boolean
+                Using g As Graphics = Me.CreateGraphics()
+                    found = _chart.GraphPane.FindNearestObject(mousePt, g, obj, index)
+                End Using
+                If found Then
                     ' The split cursor is shown only over the cursor line with no modifier key
                     ' held, since modifier drags are left to ZedGraph.
                     If obj Is _cursor1 AndAlso ModifierKeys = Keys.None Then
@@ -883,8 +889,8 @@ Public Class ConcentrationForm
                             edItem = lvi
                             edSubitemIndex = subitemIndex + 1
                             edStart = True
-                        ElseIf lvi.Index + 1 < itemCount Then
-                            edItem = _concentrationListView.Items(lvi.Index + 1)
+                        Else
+                            edItem = _concentrationListView.Items(0)
                             edSubitemIndex = 1
                             edStart = True
                         End If
@@ -984,6 +990,7 @@ Public Class ConcentrationForm
             ' LigandConcentration, finding the change by the stored time in the clicked cell's
             ' Tag.
             ConcentrationChangeUpdate(CDbl(_clickedSubItem.Tag), _currentCurve.LigandConcentration, False)
+            _isDirty = True
             PopulateData(False, True)
         Catch ex As Exception
             OnException(ex)
@@ -1198,6 +1205,13 @@ Public Class ConcentrationForm
         _cursorsSetByCode = False
     End Sub
 #End Region
+
+    Private Sub ConcentrationForm_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+        If _boldFont IsNot Nothing Then
+            _boldFont.Dispose()
+            _boldFont = Nothing
+        End If
+    End Sub
 
     Private Sub ConcentrationForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         ' Repopulates with a cursor reset after the form appears, so the cursor lands in the
