@@ -51,6 +51,10 @@ Public Class CreateArrowForm
             _arrow.StartY = position.Y + arrowSize.Height
         End If
 
+        Dim originalEndX As Double = _arrow.EndX
+        Dim originalEndY As Double = _arrow.EndY
+        Dim originalColor As System.Drawing.Color = _arrow.Color
+
         PopulateControls()
 
         ' From here on, typing in the axis-value box updates _arrow immediately.
@@ -63,6 +67,11 @@ Public Class CreateArrowForm
         If result = DialogResult.OK Then
             SaveSettings()
             chartArrow = _arrow
+        Else
+            ' Each setter drops the arrow's chart object, so only changed values are put back.
+            If _arrow.EndX <> originalEndX Then _arrow.EndX = originalEndX
+            If _arrow.EndY <> originalEndY Then _arrow.EndY = originalEndY
+            If _arrow.Color <> originalColor Then _arrow.Color = originalColor
         End If
 
         Return result
@@ -79,9 +88,9 @@ Public Class CreateArrowForm
         _lineWidthTextBox.Text = _arrow.LineWidth.ToString
         _colorPanel.BackColor = _arrow.Color
 
-        ' The box shows EndX for a vertical guide and EndY for a horizontal one, even when the
+        ' The box shows EndX when Vertical is selected and EndY when Horizontal is, even when the
         ' arrow is not a guide line, so it holds a value when the user turns the guide on.
-        If _arrow.XAxisGuide Then
+        If _verticalRadioButton.Checked Then
             _axisValueTextBox.Text = _arrow.EndX.ToString(_preferences.NumberFormat)
         Else
             _axisValueTextBox.Text = _arrow.EndY.ToString(_preferences.NumberFormat)
@@ -239,6 +248,10 @@ Public Class CreateArrowForm
         Catch exc As Exception
 
             OnException(exc)
+
+        Finally
+
+            colorDialog.Dispose()
 
         End Try
     End Sub
