@@ -29,11 +29,20 @@ Public Class CreateTextForm
     ''' </summary>
     Public Overloads Function ShowDialog(ByVal owner As Form, ByVal position As PointF, ByVal chartFontInfo As ChartFontInfo, ByRef chartTextBox As ChartTextBox, ByVal [edit] As Boolean) As System.Windows.Forms.DialogResult
         Dim id As DialogResult
+        Dim oldAlignment As FontInfo.TextAlignment
+        Dim oldFill As Boolean
+        Dim oldFillColor As Color
+        Dim oldX, oldY As Double
 
         _initializing = True
         If [edit] Then
             Me.Text = "Edit text box"
             _textBoxInfo = chartTextBox
+            oldAlignment = _textBoxInfo.FontInfo.Alignment
+            oldFill = _textBoxInfo.FontInfo.Fill
+            oldFillColor = _textBoxInfo.FontInfo.FillColor
+            oldX = _textBoxInfo.X
+            oldY = _textBoxInfo.Y
         Else
             ' A new box starts with the preferences' text-box font and is placed at the given
             ' chart position.
@@ -52,11 +61,18 @@ Public Class CreateTextForm
 
         id = MyBase.ShowDialog(owner)
 
-        ' On Cancel, SaveSettings is skipped, but values the handlers already wrote into
-        ' _textBoxInfo stay there.
+        ' On Cancel, SaveSettings is skipped, and for an edited box the values the handlers
+        ' already wrote into _textBoxInfo are put back.
         If id = DialogResult.OK Then
             SaveSettings()
             chartTextBox = _textBoxInfo
+        ElseIf [edit] Then
+            _textBoxInfo.FontInfo.Alignment = oldAlignment
+            _textBoxInfo.FontInfo.Fill = oldFill
+            _textBoxInfo.FontInfo.FillColor = oldFillColor
+            ' The X and Y setters drop the box's chart object, so only changed values are put back.
+            If _textBoxInfo.X <> oldX Then _textBoxInfo.X = oldX
+            If _textBoxInfo.Y <> oldY Then _textBoxInfo.Y = oldY
         End If
 
         Return id
