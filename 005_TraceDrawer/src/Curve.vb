@@ -794,7 +794,7 @@ Imports System.Xml
     Next
 
     ' Emits the group still open after the loop, whether partial or full.
-    If count <= factor Then
+    If count > 0 Then
       newXValues.Add(currentXValue / count)
       newYValues.Add(currentYValue / count)
     End If
@@ -1253,9 +1253,9 @@ Imports System.Xml
     Dim startIndex As Integer = _xValues.BinarySearch(startXValue)
     Dim endIndex As Integer = _xValues.BinarySearch(endXValue)
 
-    ' A BinarySearch result below -1 is complemented to the first point after startXValue;
+    ' A negative BinarySearch result is complemented to the first point after startXValue;
     ' startInterpolate False then records that the start had no exact hit.
-    If startIndex < -1 Then
+    If startIndex < 0 Then
       startIndex = Not startIndex
       startInterpolate = False
     End If
@@ -1481,6 +1481,9 @@ Imports System.Xml
         _yValues(i) = _yValues(i) / (Math.Pow(2, -(_xValues(i) / halfLifeTime)))
       End If
     Next
+
+    _isDirty = True
+    UpdateChartCurveValues()
   End Sub
 
   ''' <summary>
@@ -2189,7 +2192,7 @@ Imports System.Xml
       ' and a gap at 2.5 is inserted: [0, 1, 2.5, 4, 5].
       _xValues.Insert(index, (startX + endX) / 2)
       _yValues.Insert(index, Curve.CURVE_VALUE_MISSING)
-    ElseIf _yValues.Item(index - 1) = CURVE_VALUE_MISSING Then
+    ElseIf index > 0 AndAlso _yValues.Item(index - 1) = CURVE_VALUE_MISSING Then
       ' Without a new marker, index steps back onto the neighbouring gap so the checks below look
       ' around it.
       index -= 1
@@ -2243,7 +2246,7 @@ Imports System.Xml
   ''' </summary>
   Private Sub VerifyCurveData()
     'Remove points up to 1 up to first datapoint
-    While _yValues.Item(0) = CURVE_VALUE_MISSING OrElse Double.IsNaN(_yValues.Item(0))
+    While _yValues.Count > 0 AndAlso (_yValues.Item(0) = CURVE_VALUE_MISSING OrElse Double.IsNaN(_yValues.Item(0)))
       ' Leading points whose y is a gap or NaN are dropped so the curve starts on a real value.
       _xValues.RemoveAt(0)
       _yValues.RemoveAt(0)
