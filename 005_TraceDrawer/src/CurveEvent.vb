@@ -260,6 +260,7 @@ Imports System.Globalization
         Else
             Dim i As LineItem = CreateChartItem()
             Me._chartItem.Points = i.Points
+            If i.Symbol.UserSymbol IsNot Nothing Then i.Symbol.UserSymbol.Dispose()
             If Me._chartItemName IsNot Nothing Then
                 Dim t As TextObj = CreateChartItemName()
                 Me._chartItemName.Location = t.Location
