@@ -123,13 +123,13 @@ Imports System.Globalization
         Me._visible = curve.Visible
         Me._selected = False
 
-        'increase related intervals count
-        baseInterval.AddRelativeInterval()
-
         'calculate values
         If Not Me.CalculateValues() Then
             Throw New CurveIntervalException(CurveIntervalException.CurveIntervalExceptionType.IntervalOutsideCurveBounds, name & " in curve " & curve.Name)
         End If
+
+        'increase related intervals count
+        baseInterval.AddRelativeInterval()
     End Sub
 
     'constructor XML-node
@@ -150,6 +150,13 @@ Imports System.Globalization
             ' Start and End use invariant culture, matching the invariant strings SaveXML writes.
             Me._eventTime = Double.Parse(intervalNode.GetAttribute("Start"), NumberStyles.Float, NumberFormatInfo.InvariantInfo)
             Me._intervalEnd = Double.Parse(intervalNode.GetAttribute("End"), NumberStyles.Float, NumberFormatInfo.InvariantInfo)
+
+            'set the curve
+            c = intervalNode.GetAttribute("Curve")
+            ' As in CurveEvent, the curve is linked only when the saved Curve name matches.
+            If curve.Name.Equals(c) Then
+                Me._curve = curve
+            End If
 
             ' For version "1" nodes, GetMinMaxvalue fills Min and Max instead of attributes; any
             ' other version, including an empty one, parses the Min and Max attributes.
@@ -179,13 +186,6 @@ Imports System.Globalization
             End If
 
             Me._numberOfPoints = Integer.Parse(intervalNode.GetAttribute("NumberOfPoints"))
-
-            'set the curve
-            c = intervalNode.GetAttribute("Curve")
-            ' As in CurveEvent, the curve is linked only when the saved Curve name matches.
-            If curve.Name.Equals(c) Then
-                Me._curve = curve
-            End If
 
             'set the base interval (must first AND curve have been set!!)
             n = intervalNode.GetAttribute("BaseInterval")
@@ -441,10 +441,10 @@ Imports System.Globalization
     ''' Calls the super class dispose last
     ''' </summary>
     Public Overrides Sub Dispose()
-        ' A linked base interval is disposed as well and its reference dropped before the
+        ' A linked base interval has its related count lowered and its reference dropped before the
         ' inherited cleanup clears the curve.
         If Me._baseInterval IsNot Nothing Then
-            Me._baseInterval.Dispose()
+            Me._baseInterval.RemoveRelativeInterval()
             Me._baseInterval = Nothing
         End If
 
@@ -457,7 +457,9 @@ Imports System.Globalization
     ''' </summary>
     Public Sub UpdateBaseCurveInterval(ByVal interval As CurveInterval)
         'remove old
-        Me._baseInterval.RemoveRelativeInterval()
+        If Me._baseInterval IsNot Nothing Then
+            Me._baseInterval.RemoveRelativeInterval()
+        End If
 
         'set new
         Me._baseInterval = interval
