@@ -98,7 +98,9 @@ Public Class ExportChartForm
         _sizeUnit = CType([Enum].Parse(GetType(SizeUnit), Global._sessionState.GetState(_STATE_SIZE_UNIT, "mm")), SizeUnit)
 		_pixelWidth = Global._sessionState.GetState(_STATE_PIXEL_WIDTH, _chart.Width)
 		_pixelHeight = Global._sessionState.GetState(_STATE_PIXEL_HEIGHT, _chart.Height)
-		_dpi = Global._sessionState.GetState(_STATE_DPI, CInt(_chart.CreateGraphics().DpiX))
+		Using dpiGraphics As Graphics = _chart.CreateGraphics()
+			_dpi = Global._sessionState.GetState(_STATE_DPI, CInt(dpiGraphics.DpiX))
+		End Using
 		' The keep-proportions CheckedChanged handler ignores _initializing, so setting Checked
 		' here still updates _keepProportions and locks the pixel boxes.
 		_keepProportionsCheckBox.Checked = Global._sessionState.GetState(_STATE_KEEP_PROPORTIONS, False)
@@ -117,6 +119,9 @@ Public Class ExportChartForm
 
 		If _image IsNot Nothing Then
 			_image.Dispose()
+		End If
+		If _chart IsNot Nothing Then
+			_chart.Dispose()
 		End If
 		Global._sessionState.AddState(_STATE_SIZE_UNIT, _sizeUnit.ToString())
 		Global._sessionState.AddState(_STATE_PIXEL_WIDTH, _pixelWidth)
@@ -384,6 +389,7 @@ Public Class ExportChartForm
 				Dim newImage As New Bitmap(CInt(_image.Width * Factor), CInt(_image.Height * Factor))
 				Dim g As Graphics = Graphics.FromImage(newImage)
 				g.DrawImage(_image, 0, 0, newImage.Width + 1, newImage.Height + 1)
+				_image.Dispose()
 				' The scaled bitmap replaces _image, so a later ResizeEnd rescales this reduced
 				' image, not the full render.
 				_image = newImage
@@ -607,7 +613,7 @@ Public Class ExportChartForm
 			If _saveFileDialog.ShowDialog(Me) = DialogResult.OK Then
 				' The format follows the typed extension alone. An extension outside the four
 				' listed aborts without saving.
-				Select Case System.IO.Path.GetExtension(_saveFileDialog.FileName)
+				Select Case System.IO.Path.GetExtension(_saveFileDialog.FileName).ToLowerInvariant()
 					Case ".bmp" : format = Imaging.ImageFormat.Bmp
 					Case ".png" : format = Imaging.ImageFormat.Png
 					Case ".jpg" : format = Imaging.ImageFormat.Jpeg
@@ -618,8 +624,11 @@ Public Class ExportChartForm
 				End Select
                 ' Renders at the full requested size, independent of the scaled preview.
                 graphImage = GetImage()
-                graphImage.Save(_saveFileDialog.FileName, format)
-                graphImage.Dispose()
+                Try
+                    graphImage.Save(_saveFileDialog.FileName, format)
+                Finally
+                    graphImage.Dispose()
+                End Try
             End If
 		Catch ex As ArgumentException
 			MsgBox("The image is too large to be created, please reduce the size or resolution.", MsgBoxStyle.Information, ProductName)
@@ -727,7 +736,9 @@ Public Class ExportChartForm
 		Dim g As System.Drawing.Graphics
 		Try
 			g = _previewPictureBox.CreateGraphics()
-			g.DrawImage(_previewPictureBox.Image, New Rectangle(0, 0, _previewPictureBox.Width, _previewPictureBox.Height), New Rectangle(_HScrollBar.Value, _VScrollBar.Value, _previewPictureBox.Width, _previewPictureBox.Height), System.Drawing.GraphicsUnit.Pixel)
+			Using g
+				g.DrawImage(_previewPictureBox.Image, New Rectangle(0, 0, _previewPictureBox.Width, _previewPictureBox.Height), New Rectangle(_HScrollBar.Value, _VScrollBar.Value, _previewPictureBox.Width, _previewPictureBox.Height), System.Drawing.GraphicsUnit.Pixel)
+			End Using
 		Catch ex As Exception
 			Global.OnException(ex)
 		End Try
@@ -740,7 +751,9 @@ Public Class ExportChartForm
 		Dim g As System.Drawing.Graphics
 		Try
 			g = _previewPictureBox.CreateGraphics()
-			g.DrawImage(_previewPictureBox.Image, New Rectangle(0, 0, _previewPictureBox.Width, _previewPictureBox.Height), New Rectangle(_HScrollBar.Value, _VScrollBar.Value, _previewPictureBox.Width, _previewPictureBox.Height), System.Drawing.GraphicsUnit.Pixel)
+			Using g
+				g.DrawImage(_previewPictureBox.Image, New Rectangle(0, 0, _previewPictureBox.Width, _previewPictureBox.Height), New Rectangle(_HScrollBar.Value, _VScrollBar.Value, _previewPictureBox.Width, _previewPictureBox.Height), System.Drawing.GraphicsUnit.Pixel)
+			End Using
 		Catch ex As Exception
 			Global.OnException(ex)
 		End Try
