@@ -65,6 +65,10 @@ Public Class FileLogger
         Catch
             'Logging is not configured correctly, rollback of to default path.
             _logPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Gartelor Instruments AB\TraceDrawer")
+            Try
+                Directory.CreateDirectory(_logPath)
+            Catch
+            End Try
         End Try
         'Set the log filenames.
         _exceptionLogFile = Path.Combine(_logPath, _ERROR_FILE) '"ERROR.log"
@@ -103,7 +107,7 @@ Public Class FileLogger
                     tempText.Append(", ")
                 Next
                 ' Removes the separator after the last argument, so "a, b, " ends as "{a, b}".
-                tempText.Remove(tempText.Length - 2, 2)
+                If arguments.Length > 0 Then tempText.Remove(tempText.Length - 2, 2)
                 tempText.Append("}")
                 tempText.Append(_NEW_LINE)
             End If
