@@ -82,7 +82,7 @@ Public Class FitDialog
     ''' </summary>
     Private _nextSetId As Integer
     ''' <summary>
-    ''' Set only by the OK handler; FitDialog_Closing reads it to decide between OK and Cancel.
+    ''' Cleared by ShowDialog and set by the OK handler; FitDialog_Closing reads it to decide between OK and Cancel.
     ''' </summary>
     Private _okButtonClicked As Boolean
     ''' <summary>
@@ -107,6 +107,7 @@ Public Class FitDialog
         _fitArguments = _kineticsItem.CopyFitArguments(_kineticsItem.FitArguments)
         _perSetIDHash = CType(_kineticsItem.PerSetIds.Clone(), Hashtable)
         _visibleCurves = _kineticsItem.VisibleCurves(True)
+        _okButtonClicked = False
 
         ' Initialize lays out and fills the grids first. The height is then clamped to the
         ' screen's working area, and the form is moved to the top when it was taller.
@@ -513,7 +514,7 @@ Public Class FitDialog
                         ' Keeps _nextSetId ahead of the ids shown; with _nextSetId 1 and id 3 it
                         ' becomes 4.
                         id = GetPerSetID(curve.Name)
-                        If _nextSetId < id Then
+                        If _nextSetId <= id Then
                             _nextSetId = id + 1
                         End If
                         cellHeader = New Cells.Real.ColumnHeader(id.ToString())
