@@ -169,7 +169,7 @@ Public Class FlowLayoutPanel
     ''' <summary>
     ''' Types of direction layout
     ''' </summary>
-    <DefaultValue(FlowLayoutPanel.Orientation.Column), Category("Behavior")> _
+    <DefaultValue(FlowLayoutPanel.Orientation.Row), Category("Behavior")> _
     Public Property FillOrientation() As Orientation
         Get
             Return _orientation
@@ -260,10 +260,11 @@ Public Class FlowLayoutPanel
         newScrollPosition = Me.AutoScrollPosition
 
         Dim newX As Integer
-        ' The target is the child's right edge when the read X is left of the child's left edge,
-        ' otherwise its left edge. Example: read 0, Left 120, Width 80 gives newX 200.
+        ' When the read X is left of the child's left edge, the target aligns the child's right edge
+        ' with the right of the visible part, otherwise it uses the child's left edge. Example:
+        ' read 0, Left 120, Width 80, visible width 150 gives newX 50.
         If (newScrollPosition.X < control.Left) Then
-            newX = control.Left + control.Width
+            newX = -(Me.DisplayRectangle.X) + control.Left + control.Width - visiblePart.Width
         Else
             newX = control.Left
         End If
@@ -271,9 +272,10 @@ Public Class FlowLayoutPanel
         Dim newY As Integer
         If (newScrollPosition.Y < control.Top) Then
             ' -DisplayRectangle.Y is the current vertical scroll distance. It turns the child's
-            ' client bottom into a distance from the top of the content. Example: scrolled 100,
-            ' Top 250, Height 40 gives newY 390.
-            newY = -(Me.DisplayRectangle.Y) + control.Top + control.Height
+            ' client bottom into a distance from the top of the content, and the visible height is
+            ' taken off so the child ends at the bottom of the view. Example: scrolled 100,
+            ' Top 250, Height 40, visible height 200 gives newY 190.
+            newY = -(Me.DisplayRectangle.Y) + control.Top + control.Height - visiblePart.Height
         Else
             newY = control.Top
         End If
