@@ -9,8 +9,8 @@ Public Class FontColorSelector
     ''' </summary>
     Private _fontInfo As FontInfo
     ''' <summary>
-    ''' True until Initialize finishes. It makes PopulateControls and the angle handler return at
-    ''' once while designer values are loaded.
+    ''' True until Initialize has set up the default FontInfo. It makes PopulateControls and the
+    ''' angle handler return at once while designer values are loaded.
     ''' </summary>
     Private _initializing As Boolean = True
 
@@ -68,11 +68,11 @@ Public Class FontColorSelector
             _fontInfo = New FontInfo
         End If
 
-        PopulateControls()
-
-        ' The flag is cleared only after PopulateControls above has seen it set and returned. The
-        ' designer's text stays until FontInfo is assigned or the font button is used.
+        ' The flag is cleared before PopulateControls so the controls show the default FontInfo
+        ' in place of the designer's text.
         _initializing = False
+
+        PopulateControls()
     End Sub
 
 
@@ -106,7 +106,7 @@ Public Class FontColorSelector
     ' Show the font dialog and update the font and color info.
     Private Sub _fontButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles _fontButton.Click
         Try
-            Dim fontDialog As New System.Windows.Forms.FontDialog
+            Using fontDialog As New System.Windows.Forms.FontDialog
             ' The dialog opens on the current font and colour. ShowColor adds the colour list.
             fontDialog.Font = _fontInfo.Font
             fontDialog.Color = _fontInfo.Color
@@ -124,6 +124,7 @@ Public Class FontColorSelector
             End If
 
             PopulateControls()
+            End Using
 
         Catch exception As System.Exception
             ' Any failure goes to OnException instead of escaping the click handler.
