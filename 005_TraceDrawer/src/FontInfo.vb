@@ -93,11 +93,12 @@ Public Class FontInfo
     End Sub
 
     ''' <summary>
-    ''' Deep copy through SaveXML and the XML constructor, so only the values SaveXML writes are
-    ''' carried over.
+    ''' Deep copy through SaveXML and the XML constructor; the alignment, which SaveXML does not
+    ''' write, is copied directly.
     ''' </summary>
     Public Function Clone() As Object Implements ICloneable.Clone
         Dim newObj As FontInfo = New FontInfo(SaveXML())
+        newObj._alignment = _alignment
         Return newObj
     End Function
 
@@ -199,9 +200,8 @@ Public Class FontInfo
     End Property
 
     ''' <summary>
-    ''' Compares every property one by one. Colors use System.Drawing.Color equality, which also
-    ''' compares known-colour names and not only ARGB values, and the fonts are compared with
-    ''' Font.Equals.
+    ''' Compares every property one by one. Colors are compared by their ARGB values only, and
+    ''' the fonts are compared with Font.Equals.
     ''' </summary>
     Public Shared Overloads Operator =(ByVal fontInfo1 As FontInfo, ByVal fontInfo2 As FontInfo) As Boolean
         Dim returnValue As Boolean = True
@@ -210,9 +210,9 @@ Public Class FontInfo
         returnValue = returnValue AndAlso fontInfo1.Alignment = fontInfo2.Alignment
         returnValue = returnValue AndAlso fontInfo1.Angle = fontInfo2.Angle
         returnValue = returnValue AndAlso fontInfo1.Border = fontInfo2.Border
-        returnValue = returnValue AndAlso fontInfo1.Color = fontInfo2.Color
+        returnValue = returnValue AndAlso fontInfo1.Color.ToArgb = fontInfo2.Color.ToArgb
         returnValue = returnValue AndAlso fontInfo1.Fill = fontInfo2.Fill
-        returnValue = returnValue AndAlso fontInfo1.FillColor = fontInfo2.FillColor
+        returnValue = returnValue AndAlso fontInfo1.FillColor.ToArgb = fontInfo2.FillColor.ToArgb
         returnValue = returnValue AndAlso fontInfo1.Font.Equals(fontInfo2.Font)
         Return returnValue
 
