@@ -52,7 +52,7 @@ Partial Class HighlightForm
         Me._colorComboBox.Location = New System.Drawing.Point(12, 12)
         Me._colorComboBox.Name = "_colorComboBox"
         Me._colorComboBox.Size = New System.Drawing.Size(153, 21)
-        Me._colorComboBox.Sorted = True
+        Me._colorComboBox.Sorted = False
         Me._colorComboBox.TabIndex = 0
         '
         'HighlightForm
