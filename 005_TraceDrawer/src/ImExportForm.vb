@@ -31,6 +31,7 @@ Public Class ImExportForm
     Public Overloads Function ShowDialog(ByVal parent As System.Windows.Forms.Form) As UserAction
 
         Try
+            _action = UserAction.Cancel
             MyBase.ShowDialog(parent)
             Return _action
 
