@@ -336,7 +336,9 @@ Public Class ImapToolForm
         'Add the pane to the master pane list
         master.Add(graphPane)
         'Set relation beween panes
-        master.SetLayout(_chart.CreateGraphics(), False, New Integer() {1, 1}, New Single() {width, offsetY})
+        Using layoutGraphics As Graphics = _chart.CreateGraphics()
+            master.SetLayout(layoutGraphics, False, New Integer() {1, 1}, New Single() {width, offsetY})
+        End Using
         ' Replacing the master pane discards any earlier panes. This method must run before code
         ' that indexes PaneList(0) or PaneList(1).
         Me._chart.MasterPane = master
@@ -387,6 +389,7 @@ Public Class ImapToolForm
                 If solidSelection Then
                     brush = New SolidBrush(pen.Color)
                     g.FillRectangle(brush, pt.Y * bitmapScale, (_imapItem.kaValues.Length - 1 - pt.X) * bitmapScale, bitmapScale, bitmapScale)
+                    brush.Dispose()
                 Else
                     g.DrawRectangle(pen, pt.Y * bitmapScale, (_imapItem.kaValues.Length - 1 - pt.X) * bitmapScale, bitmapScale, bitmapScale)
                 End If
@@ -820,10 +823,11 @@ Public Class ImapToolForm
                 'Get all curves from the same peakgroup
                 curveList = _imapItem.GetPeakCurves(currentCurve.Tag)
                 'Find the peak group this curve belongs to
-                For Each peakGroup In _imapItem.PeakGroups
+                For Each pg As PeakGroup In _imapItem.PeakGroups
                     ' Peak groups are matched by comparing the Id text with the curve's Tag
                     ' string.
-                    If peakGroup.Id.ToString.Equals(currentCurve.Tag) Then
+                    If pg.Id.ToString.Equals(currentCurve.Tag) Then
+                        peakGroup = pg
                         Exit For
                     End If
                 Next
@@ -995,9 +999,9 @@ Public Class ImapToolForm
                     If location.Y < 0 OrElse location.Y > selPane.Chart.Rect.Height Then
                         Exit Sub
                     End If
-                    ' Column index from X, with a 5-pixel shift; row index from Y, counted from
-                    ' the top. For example, x 37 gives (37 + 5) / 10 → 4, and y 25 gives row 2.
-                    concIndex = Math.Floor((location.X + 5) / 10)
+                    ' Column index from X; row index from Y, counted from
+                    ' the top. For example, x 37 gives column 3, and y 25 gives row 2.
+                    concIndex = Math.Floor(location.X / 10)
                     kaIndex = Math.Floor(location.Y / 10)
                     'Add peak using modus
                     If _peakManualRadioButton.Checked Then
@@ -1285,6 +1289,8 @@ Public Class ImapToolForm
             p.Start()
         Catch ex As Exception
             OnException(ex)
+        Finally
+            p.Dispose()
         End Try
     End Sub
 
