@@ -868,6 +868,9 @@ Public Class InteractionMapTool
         ' Scales the colour range to the map maximum. A maximum of 0.25 gives 400. A maximum of
         ' 200 gives round(0.5), which Math.Round rounds to the even value 0, so the floor of 1
         ' applies. A negative maximum also ends at 1.
+        If _maxMapValue <= 0 Then
+            Return 1
+        End If
         Return Math.Max(1, CInt(Math.Round(1 / _maxMapValue * 100)))
     End Function
 
@@ -890,8 +893,8 @@ Public Class InteractionMapTool
                 ' this peakGroup needs to be renamed
                 For Each peakCurve As Curve In GetPeakCurves(peak.Id.ToString)
                     ' reduce id
-                    peakCurve.Name = peakCurve.Name.Substring(0, peakCurve.Name.Length - 1) & (peak.Id - 1).ToString
-                    ' Renaming drops one trailing character and appends the new id, so "A: Peak
+                    peakCurve.Name = peakCurve.Name.Substring(0, peakCurve.Name.Length - peak.Id.ToString.Length) & (peak.Id - 1).ToString
+                    ' Renaming drops the old trailing id and appends the new id, so "A: Peak
                     ' group 3" becomes "A: Peak group 2". With groups in ascending id order, the
                     ' removed group's curves are already gone by the time a higher group takes
                     ' over its number.
@@ -939,12 +942,12 @@ Public Class InteractionMapTool
     End Function
 
     ''' <summary>
-    ''' Suffix match on the id text, which is how peak curve names end.
+    ''' Suffix match on "Peak group &lt;id&gt;", which is how peak curve names end.
     ''' </summary>
     Public Function GetPeakCurves(ByVal peakId As String) As List(Of Curve)
         Dim result As New List(Of Curve)
         For Each curv As Curve In _peakCurves
-            If curv.Name.EndsWith(peakId) Then
+            If curv.Name.EndsWith(PEAK_GROUP_CURVE_PREFIX & " " & peakId) Then
                 result.Add(curv)
             End If
         Next
@@ -1048,6 +1051,7 @@ Public Class InteractionMapTool
             peak.Add(addition)
             Me.PeakGroupAnalysis(peak)
             Me.UpdatePeakGroupCurves(peak)
+            _isDirty = True
             Return True
         End If
 
@@ -1206,7 +1210,7 @@ Public Class InteractionMapTool
         ' instead.
         For n = 0 To points.Length - 1
             If sumB <> 0 Then
-                fracB = Me._imapData(points(n).X, points(n).Y) / sumB
+                fracB = (Me._imapData(points(n).X, points(n).Y) - _minMapValue) / sumB
             Else
                 fracB = 1 / points.Length
             End If
@@ -1362,7 +1366,7 @@ Public Class InteractionMapTool
             Else
                 lastY = interY(last + 1)
             End If
-            If start = Double.MinValue And last = Double.MinValue Then
+            If startY = Double.MinValue And lastY = Double.MinValue Then
                 Exit While
             End If
             ' Ties go to the right-hand side.
