@@ -1344,8 +1344,6 @@ Imports rmathif
                 End If
             Next argument
 
-        End If
-
         'update the results with Kd and it's error
         '	whith the bivalent interation one to two model
         '	there can be up to four Kd so findout how many we have
@@ -1358,6 +1356,7 @@ Imports rmathif
         For Each kineticResultArray In Me._kineticResults.Values
             kineticResultArray.Add(New Result("Chi2", Me._fitter.GetCHI2, chi2Unit))
         Next kineticResultArray
+        End If
 
         Me.IsDirty = True
 
