@@ -488,7 +488,7 @@ Public Class KineticsCompetitionTabPageForm
         Me._modelComboBox.Enabled = enable
         Me._clearButton.Enabled = enable
         Me._fitButton.Enabled = enable
-        Me._residualsButton.Enabled = enable
+        Me._residualsButton.Enabled = enable AndAlso Me._competitionItem.HasResults
         Me._showErrorCheckBox.Enabled = enable
     End Sub
 
@@ -1097,6 +1097,7 @@ Public Class KineticsCompetitionTabPageForm
             If notRenamved Then
                 MsgBox("It is not allowed to remove the curve start concentration", MsgBoxStyle.Information, "TraceDrawer")
             End If
+            ClearFittedDataAndUpdateGUI()
             PopulateConcentrationTable(Me._ligand2ConcStep, False)
             _concentrationListView_SelectedIndexChanged(_concentrationListView, New System.EventArgs)
         Catch ex As Exception
@@ -1128,6 +1129,7 @@ Public Class KineticsCompetitionTabPageForm
                     Me._competitionItem.ConcentrationChangeUpdate(Me._ligand2ConcStep, curve.Name, timeValue, curve.LigandConcentration, False)
                 Next curve
             End If
+            ClearFittedDataAndUpdateGUI()
             PopulateConcentrationTable(Me._ligand2ConcStep, False)
         Catch ex As Exception
             OnException(ex)
