@@ -482,6 +482,7 @@ Public Class LTPlateControl
             Dim size As SizeF
             size = g.MeasureString(txt, Me.Font)
             g.DrawString(txt, Me.Font, pen, xpos - CInt(size.Width / 2), ypos - size.Height / 2)
+            pen.Dispose()
 
             If _showPosId = True Then
                 'draw index
@@ -596,6 +597,7 @@ Public Class LTPlateControl
             Dim size As SizeF
             size = g.MeasureString(txt, Me.Font)
             g.DrawString(txt, Me.Font, pen, xpos - CInt(size.Width / 2), ypos - size.Height / 2)
+            pen.Dispose()
 
             If _showPosId = True Then
                 'draw index
@@ -716,6 +718,7 @@ Public Class LTPlateControl
 
         If pos IsNot Nothing AndAlso _editable = True Then
 
+            If _popup IsNot Nothing Then _popup.Dispose()
             _platePosEditControl = New LTPlatePositionEditControl
             ' The editor gets a clone, so the stored position changes only through UpdatePosition
             ' when the popup closes.
