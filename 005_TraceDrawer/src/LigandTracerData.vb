@@ -114,7 +114,7 @@ Public Class LigandTracerData
 
             Return ds
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
             If cryptStream IsNot Nothing Then
                 cryptStream.Close()
@@ -277,7 +277,8 @@ Public Class LigandTracerData
                                 Exit Do
                             Else
                                 MsgBox("Cannot read file (#03)", MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, "LigandTracer IO Functions")
-                                Return Nothing
+                                fs.Close()
+                                Throw New XmlException("Cannot read file (#03)")
                             End If
                         End If
                     Loop
@@ -354,7 +355,7 @@ Public Class LigandTracerData
     End Function
 
     Public Sub Dispose()
-        GC.ReRegisterForFinalize(Me)
+        GC.SuppressFinalize(Me)
     End Sub
 
     Public Function getSignal(ByVal n As Integer) As Double
@@ -537,7 +538,7 @@ Public Class LigandTracerData
         Dim b As LigandTracerBlock = blocks(n)
         myHalflifeT0 = blocks(0).dSensorSignalTimestamp(0) 'Assume that haflife=... can be set _after_ reading the (e.g. Hg-197 calibrated for a specific experiment) file but that this value
         'is not updated when reading another instrument (e.g. different Hg-197 calibration data- but for a different Hg-196 source).
-        datalen = CInt(Math.Round(b.dSensorSignalTime.Length / myStopsPerRound))
+        datalen = b.dSensorSignalTime.Length \ myStopsPerRound
         ReDim signals(datalen - 1)
         ReDim times(datalen - 1)
 
@@ -596,7 +597,7 @@ Public Class LigandTracerData
 
         Dim i, j, i3, i4, datalen, idx As Integer
         Dim res As Double
-        datalen = CInt(Math.Round(block.dSensorSignalTime.Length / myStopsPerRound))
+        datalen = block.dSensorSignalTime.Length \ myStopsPerRound
         ReDim signals(datalen - 1)
         ReDim times(datalen - 1)
 
@@ -663,8 +664,9 @@ Public Class LigandTracerData
         Dim i, i1, i2 As Integer
         Dim hasData As Boolean
         Dim dpCount(myStopsPerRound - 1) As Integer
-        If block.iNss < 4 Then myKeepstr = "All"
-        Select Case myKeepstr
+        Dim keepstr As String = myKeepstr
+        If block.iNss < 4 Then keepstr = "All"
+        Select Case keepstr
             Case "All"
                 i1 = 0
                 i2 = block.iNss - 1
@@ -765,8 +767,9 @@ Public Class LigandTracerData
         'is not updated when reading another instrument (e.g. different Hg-197 calibration data- but for a different Hg-196 source).
         ReDim signals(myStopsPerRound - 1) 'E.g. 10 wells
         Dim dpCount(myStopsPerRound - 1) As Integer
-        If block.iNss < 4 Then myKeepstr = "All"
-        Select Case myKeepstr
+        Dim keepstr As String = myKeepstr
+        If block.iNss < 4 Then keepstr = "All"
+        Select Case keepstr
             Case "All"
                 i1 = 0
                 i2 = block.iNss - 1
