@@ -312,12 +312,9 @@ Partial Class MainForm
     End Sub
 
     ''' <summary>
-    ''' Every key press in the four text boxes copies the description box's text into the current
-    ''' run's Description, whichever box has focus.
+    ''' Enter in any of the four text boxes commits the box that has focus.
     ''' </summary>
     Private Sub _titleTextbox_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles _yAxisTextbox.KeyPress, _xAxisTextbox.KeyPress, _titleTextbox.KeyPress, _descriptionTextBox.KeyPress
-        _runCollection.CurrentRun.Description = _descriptionTextBox.Text
-
         ' Chr(13) is the carriage return sent by Enter, so Enter commits the edited box through
         ' the same path as losing focus, including its unchanged-text check.
         If e.KeyChar.Equals(Chr(13)) Then
