@@ -679,6 +679,9 @@ Partial Class MainForm
             UpdateChart(False)
 
         Catch ex As CurveException
+            ' The x unit goes back to the unit that was shown, and the undo entry is withdrawn.
+            differentiatedOverlay.SetXAXisUnit(prevAxisUnits)
+            RemoveLastUndoPoint()
             ' currentCurve is declared outside the loop, so here it still holds the curve whose
             ' Differentiate call failed, and its name can be shown. Exit Sub inside the Catch
             ' still runs the Finally block.
@@ -721,7 +724,7 @@ Partial Class MainForm
                 _runCollapsiblePanel.Height -= _overlayCollapsiblePanel.MaximizedHeight
             End If
         Else
-            If (_evaluationCollapsiblePanel.Height - _evaluationCollapsiblePanel.MinimizedHeight - _overlayCollapsiblePanel.MinimizedHeight) < 0 Then
+            If (_evaluationCollapsiblePanel.Height - _evaluationCollapsiblePanel.MinimizedHeight - _overlayCollapsiblePanel.MaximizedHeight) < 0 Then
                 _overlayCollapsiblePanel.Height = _evaluationCollapsiblePanel.Height - _evaluationCollapsiblePanel.MinimizedHeight
                 _evaluationCollapsiblePanel.isMinimized = True
             Else
