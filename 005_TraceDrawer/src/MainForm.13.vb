@@ -269,14 +269,13 @@ Partial Friend Class MainForm
           _arrowObject = DirectCast(_dragObject, ArrowObj)
 
           ' An arrow whose X is a chart fraction moves only in Y, and one whose Y is a chart
-          ' fraction moves only in X. Both use the raw pointer offset, so the Shift+Alt constraint
-          ' does not apply to them.
+          ' fraction moves only in X. Both use the offsets after the Shift+Alt constraint.
           If _arrowObject.Location.CoordinateFrame = CoordType.XChartFractionYScale Then
             ' Keep straight
-            _dragObject.Location.Y += (_absY - _startY - _lastY)
+            _dragObject.Location.Y += (_dragDiffY - _lastY)
           ElseIf _arrowObject.Location.CoordinateFrame = CoordType.XScaleYChartFraction Then
             ' Keep straight
-            _dragObject.Location.X += (_absX - _startX - _lastX)
+            _dragObject.Location.X += (_dragDiffX - _lastX)
           ElseIf _isArrowStart Then
             ' Moves only the first point instead of the entire line object
             _arrowObject.Location.X += (_dragDiffX - _lastX)
@@ -301,8 +300,7 @@ Partial Friend Class MainForm
         ElseIf TypeOf _dragObject Is TextObj Then
           Dim clickedTextObject As TextObj = DirectCast(_dragObject, TextObj)
 
-          ' Text boxes follow the same frame rules as arrows, but they use the offsets after the
-          ' Shift+Alt constraint.
+          ' Text boxes follow the same frame rules and offsets as arrows.
           If clickedTextObject.Location.CoordinateFrame = CoordType.XChartFractionYScale Then
             ' Keep straight
             _dragObject.Location.Y += (_dragDiffY - _lastY)
@@ -332,7 +330,11 @@ Partial Friend Class MainForm
         Return True
       Else
         ' Check if it is moving on a Curve or follower area
-        If _chart.GraphPane.FindNearestObject(newCoords, CreateGraphics, _obj, _dragIndex) Then
+        Dim _isNearObject As Boolean
+        Using _g As Graphics = CreateGraphics()
+          _isNearObject = _chart.GraphPane.FindNearestObject(newCoords, _g, _obj, _dragIndex)
+        End Using
+        If _isNearObject Then
           ' The split cursor is shown over a cursor line only when no modifier key is held.
           If (_obj Is _cursor1 OrElse _obj Is _cursor2) AndAlso _
              Control.ModifierKeys = Keys.None Then
