@@ -66,11 +66,8 @@ Partial Friend Class MainForm
             panel.Controls.Remove(miniChart)
             AddMiniChartHandlers(miniChart, False)
             miniChart.Dispose()
-        Next
-        ' Layout is resumed once after the loop, on the panel used for the last processed run.
-        If panel IsNot Nothing Then
             panel.ResumeLayout()
-        End If
+        Next
         ' The selection is replaced with a new empty table because none of its runs exist any
         ' more.
         _selectedRuns = New Hashtable
@@ -470,8 +467,10 @@ Partial Friend Class MainForm
         Dim lockX As Boolean
         Dim lockY As Boolean
         Try
-            If axisForm.ShowDialog(Me, [Global]._runCollection.CurrentRun.AxisInfo, _chart) = DialogResult.OK Then
+            Dim axisInfo As ChartAxisInfo = [Global]._runCollection.CurrentRun.AxisInfo
+            If axisForm.ShowDialog(Me, axisInfo, _chart) = DialogResult.OK Then
                 AddUndo(UNDO_AXIS_INFO_CHANGE)
+                [Global]._runCollection.CurrentRun.AxisInfo = axisInfo
                 lockX = [Global]._runCollection.CurrentRun.AxisInfo.XAxisInfo.LockScale
                 lockY = [Global]._runCollection.CurrentRun.AxisInfo.YAxisInfo.LockScale
                 [Global]._runCollection.CurrentRun.AxisInfo.XAxisInfo.LockScale = True
@@ -503,8 +502,10 @@ Partial Friend Class MainForm
         Dim fontsForm As ChartFontsForm
         Try
             fontsForm = New ChartFontsForm
-            If fontsForm.ShowDialog(Me, [Global]._runCollection.CurrentRun.ChartFonts) = DialogResult.OK Then
+            Dim chartFonts As ChartFontInfo = [Global]._runCollection.CurrentRun.ChartFonts
+            If fontsForm.ShowDialog(Me, chartFonts) = DialogResult.OK Then
                 AddUndo(UNDO_FONT_INFO_CHANGE)
+                [Global]._runCollection.CurrentRun.ChartFonts = chartFonts
                 UpdateChartFonts()
             End If
         Catch ex As Exception
