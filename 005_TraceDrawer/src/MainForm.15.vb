@@ -504,7 +504,7 @@ Partial Friend Class MainForm
     ''' </summary>
     Private Sub _legendTopMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _legendTopMenuItem.Click
         Try
-            EnableGUI(True)
+            EnableGUI(False)
             _legendTopMenuItem.Checked = True
             _legendRightMenuItem.Checked = False
             _legendLeftMenuItem.Checked = False
