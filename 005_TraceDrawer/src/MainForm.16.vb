@@ -272,8 +272,11 @@ Partial Friend Class MainForm
                             hEMF2 = SetClipboardData(14, hEMF)
                             ' 14 is the clipboard format for metafiles
                             bResult = hEMF2.Equals(hEMF)
-                            CloseClipboard()
                         End If
+                        CloseClipboard()
+                    End If
+                    If hEMF2.Equals(tempHandle2) Then
+                        DeleteEnhMetaFile(hEMF)
                     End If
                 End If
                 ' The handle taken from the Metafile is always deleted here, whatever the
