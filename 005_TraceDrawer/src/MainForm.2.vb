@@ -129,6 +129,7 @@ Partial Friend Class MainForm
             ' The extension is upper-cased before the compare, so "trace.ltv" and "trace.Ltv" both
             ' give ".LTV" and go to OpenFileWithProgressForm. Any other extension, or a name with
             ' no extension, is tried as a run file instead.
+            Try
             If Path.GetExtension(fileName).ToUpper.Equals(".LTV") Then
                 Me.OpenFileWithProgressForm(fileName)
             Else
@@ -139,10 +140,13 @@ Partial Friend Class MainForm
                     MessageBox.Show(Me, "Unknown file format for file: " & Path.GetFileName(fileName), "TraceDrawer", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
                 End If
             End If
+            Catch loadEx As Exception
+                OnException(loadEx)
+            End Try
             Me.Initialize(True)
             Me._isInitiating = False
         Catch ex As Exception
-            ' Any exception from positioning, loading or Initialize ends up here, which skips
+            ' Any exception from positioning or Initialize ends up here, which skips
             ' Initialize and the reset of _isInitiating for this form.
             OnException(ex)
         End Try
