@@ -826,6 +826,7 @@ Partial Friend Class MainForm
         myCursor = New Cursor(baseImage.GetHicon())
 
         g.Dispose()
+        myBMPCursor.Dispose()
         ' GetHicon has already produced the icon, so the source bitmap is disposed and the Cursor
         ' keeps only the icon handle.
         baseImage.Dispose()
@@ -862,6 +863,7 @@ Partial Friend Class MainForm
         myCursor = New Cursor(baseImage.GetHicon())
 
         g.Dispose()
+        myBMPCursor.Dispose()
         baseImage.Dispose()
 
         Return myCursor
@@ -1046,6 +1048,8 @@ Partial Friend Class MainForm
         BitBlt(Hdc2, 0, 0, Ctrl.Width, Ctrl.Height, Hdc1, xsrc, ysrc, _SRC_COPY)
         FormGraphics.ReleaseHdc(Hdc1)
         bmpgraphics.ReleaseHdc(Hdc2)
+        bmpgraphics.Dispose()
+        FormGraphics.Dispose()
 
         GetBitmapGdi = Bmp
     End Function
