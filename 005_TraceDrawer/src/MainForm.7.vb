@@ -51,10 +51,9 @@ Partial Friend Class MainForm
             _intervalRemoveButton.Enabled = True
         End If
 
-        ' This check runs after the block above and overrides it, so Remove depends only on
-        ' whether intervals are selected; for example, a finalized tool run with one selected
-        ' interval still leaves Remove enabled.
-        If _selectedIntervals.Count > 0 Then
+        ' This check runs after the block above and overrides it, so Remove depends on whether
+        ' intervals are selected; a finalized tool run still keeps Remove disabled.
+        If _selectedIntervals.Count > 0 AndAlso Not noInterval Then
             _intervalRemoveButton.Enabled = True
         Else
             _intervalRemoveButton.Enabled = False
@@ -441,6 +440,7 @@ Partial Friend Class MainForm
     ''' name when saveAs is True or the file does not exist yet.
     ''' </summary>
     Private Sub SaveCollection(ByVal saveAs As Boolean)
+        _lastSaveSucceeded = False
         Try
             _saveFileDialog.Title = "Save project"
             _saveFileDialog.InitialDirectory = _workingDirectory
@@ -489,6 +489,7 @@ Partial Friend Class MainForm
 
             ' The progress form is passed in so the save can report its steps while it runs.
             _runCollection.Save(filename, format, _preferences.EncryptedFileFormat, _progressForm)
+            _lastSaveSucceeded = True
 
             ' The title is read from the collection after Save rather than from the local file
             ' name.
@@ -505,6 +506,9 @@ Partial Friend Class MainForm
         End Try
     End Sub
 
+    ' True only when the last SaveCollection call completed the save.
+    Private _lastSaveSucceeded As Boolean
+
     'Return false if the action is cancelled.
     Private Function CheckDirtyAndHandleSave() As Boolean
         ' Returns True when the caller may go on and False when the user cancelled.
@@ -517,8 +521,9 @@ Partial Friend Class MainForm
             ' offers Yes, No and Cancel, and Cancel falls to Case Else.
             Select Case MsgBox("Do you want to save the changes made?", CType(MsgBoxStyle.OkCancel + MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.Question, MsgBoxStyle), "TraceDrawer")
                 Case MsgBoxResult.Yes
-                    ' Yes runs a plain save and then reaches the final Return True.
+                    ' Yes runs a plain save and returns whether it completed.
                     SaveCollection(False)
+                    Return _lastSaveSucceeded
                 Case MsgBoxResult.No
                     Return True
                 Case Else
