@@ -204,11 +204,11 @@ Partial Friend Class MainForm
             Me._lineWidthComboBox.Enabled = False
             Me._curveColorBotton.Enabled = False
 
-            Me._pointSizeComboBox.SelectedItem = -1
+            Me._pointSizeComboBox.SelectedIndex = -1
             Me._testSymbolComboBox.SelectedIndex = -1
             Me._pointFillCheck.CheckState = CheckState.Unchecked
             Me._testLineComboBox.SelectedIndex = -1
-            Me._lineWidthComboBox.SelectedItem = -1
+            Me._lineWidthComboBox.SelectedIndex = -1
             Me._curveColorPanel.BackColor = System.Windows.Forms.Control.DefaultBackColor
         End If
     End Sub
