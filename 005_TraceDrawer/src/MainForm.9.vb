@@ -241,7 +241,7 @@ Partial Class MainForm
         End If
 
         'Set also the feedback controls
-        UpdateCursorFeedbackControls(True, True)
+        UpdateCursorFeedbackControls(firstVisible, secondVisible)
 
         _chart.Refresh()
     End Sub
@@ -448,23 +448,25 @@ Partial Class MainForm
         ' it.
         Dim dialog As New RunPropertyForm
 
-        If run Is Nothing Then
-            Return
-        End If
-
-        If dialog.ShowDialog(Me, run, editable) = DialogResult.OK Then
-            ' The curve list, miniature, properties, chart and interval controls are rebuilt only
-            ' when the dialog could change the run and was closed with OK.
-            If editable Then
-                PopulateCurvesCheckFlowPanel()
-
-                'Update the following controls, which are visible for all runs
-                UpdateMiniChartData(_runCollection.CurrentRun)
-                UpdateRunPropertiesControls()
-                UpdateChart(True)
-                PopulateCurveIntervalControls()
+        Using dialog
+            If run Is Nothing Then
+                Return
             End If
-        End If
+
+            If dialog.ShowDialog(Me, run, editable) = DialogResult.OK Then
+                ' The curve list, miniature, properties, chart and interval controls are rebuilt only
+                ' when the dialog could change the run and was closed with OK.
+                If editable Then
+                    PopulateCurvesCheckFlowPanel()
+
+                    'Update the following controls, which are visible for all runs
+                    UpdateMiniChartData(_runCollection.CurrentRun)
+                    UpdateRunPropertiesControls()
+                    UpdateChart(True)
+                    PopulateCurveIntervalControls()
+                End If
+            End If
+        End Using
     End Sub
 
     Private Sub PrintProject()
@@ -472,7 +474,9 @@ Partial Class MainForm
         ' escaping.
         Try
             Dim dialog As ReportForm = New ReportForm(_runCollection.CurrentRun, _chart)
-            dialog.ShowDialog(Me)
+            Using dialog
+                dialog.ShowDialog(Me)
+            End Using
         Catch ex As Exception
             OnException(ex)
         End Try
@@ -585,14 +589,17 @@ Partial Class MainForm
         Dim nearestX As Double
         Dim tempNearestX As Double = Double.MinValue
         Dim yValue As Double
+        Dim nearestFound As Boolean = False
 
         For Each curve In GetCurvesToOperateOn()
 
-            ' Each curve reports its nearest point to the mouse X in tempNearestX. The candidate
-            ' replaces nearestX only when its absolute distance to the mouse X is smaller.
+            ' Each curve reports its nearest point to the mouse X in tempNearestX. The first
+            ' candidate is taken; a later one replaces nearestX only when its absolute distance to
+            ' the mouse X is smaller.
             curve.GetNearestPoint(currentMouseX, tempNearestX, yValue)
-            If Math.Abs(currentMouseX - tempNearestX) < Math.Abs(currentMouseX - nearestX) Then
+            If Not nearestFound OrElse Math.Abs(currentMouseX - tempNearestX) < Math.Abs(currentMouseX - nearestX) Then
                 nearestX = tempNearestX
+                nearestFound = True
             End If
 
         Next
@@ -620,6 +627,8 @@ Partial Class MainForm
         ScaleTextboxValue(_normalizeMaxTextBox, scale)
         ScaleTextboxValue(_curveSplitXvalueTextbox, scale)
         ScaleTextboxValue(_offsetYzeroTextbox, scale)
+        ScaleTextboxValue(_cutSpikesStartTextBox, scale)
+        ScaleTextboxValue(_cutSpikesEndTextBox, scale)
 
         ' The cursors and their name labels are multiplied by the same factor, so they stay over
         ' the same data points in the new unit.
@@ -781,18 +790,20 @@ Partial Class MainForm
 
         ' The dialog returns the chosen tool and base data names through its arguments. They stay
         ' Nothing unless it sets them.
-        If dialog.ShowDialog(Me, evalToolName, baseDataName) = DialogResult.OK Then
-            ' The base run is looked up by name in the collection. A Nothing result aborts with a
-            ' message instead of creating an item.
-            selectedBaseData = _runCollection(baseDataName)
+        Using dialog
+            If dialog.ShowDialog(Me, evalToolName, baseDataName) = DialogResult.OK Then
+                ' The base run is looked up by name in the collection. A Nothing result aborts with a
+                ' message instead of creating an item.
+                selectedBaseData = _runCollection(baseDataName)
 
-            If selectedBaseData Is Nothing Then
-                MsgBox("Unable to find the selected base data, please try again.", MsgBoxStyle.Exclamation, "TraceDrawer")
-                Exit Sub
+                If selectedBaseData Is Nothing Then
+                    MsgBox("Unable to find the selected base data, please try again.", MsgBoxStyle.Exclamation, "TraceDrawer")
+                    Exit Sub
+                End If
+
+                CreateAndOpenEvaluationItem(evalToolName, selectedBaseData)
             End If
-
-            CreateAndOpenEvaluationItem(evalToolName, selectedBaseData)
-        End If
+        End Using
     End Sub
 
     ''' <summary>
