@@ -546,7 +546,7 @@ Partial Friend Class MainForm
     ''' Graphics.GetHdc must be returned with ReleaseHdc before the Graphics object is used again.
     ''' </summary>
     <DllImport("gdi32.dll", EntryPoint:="BitBlt")>
-    Public Shared Function BitBlt(ByVal hdcDest As IntPtr, ByVal xDest As Integer, ByVal yDest As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hdcSource As IntPtr, ByVal xSrc As Integer, ByVal ySrc As Integer, ByVal dwRop As Integer) As Long
+    Public Shared Function BitBlt(ByVal hdcDest As IntPtr, ByVal xDest As Integer, ByVal yDest As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hdcSource As IntPtr, ByVal xSrc As Integer, ByVal ySrc As Integer, ByVal dwRop As Integer) As Integer
     End Function
 
 End Class
