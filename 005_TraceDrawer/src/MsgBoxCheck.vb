@@ -67,6 +67,9 @@ Public Class MsgBoxCheck
 
         If image Is Nothing = False Then
             _iconPictureBox.Visible = True
+            If _iconPictureBox.Image IsNot Nothing Then
+                _iconPictureBox.Image.Dispose()
+            End If
             _iconPictureBox.Image = image.ToBitmap()
             _textLabel.Left = _iconPictureBox.Left + _iconPictureBox.Width + 8
         Else
@@ -77,10 +80,13 @@ Public Class MsgBoxCheck
         ' The first measure gives the unwrapped width and widens the window to it plus an 8 pixel
         ' margin. For example, with an icon the label left is 16+34+8=58, so 300 pixels of text
         ' gives a client width of 366. The second measure wraps at that width to get the height.
-        Dim size As System.Drawing.SizeF = Me.CreateGraphics().MeasureString(_textLabel.Text, _textLabel.Font)
-        _textLabel.Width = CInt(Math.Ceiling(size.Width))
-        Me.ClientSize = New Size(_textLabel.Left + _textLabel.Width + 8, Me.ClientSize.Height)
-        size = Me.CreateGraphics().MeasureString(_textLabel.Text, _textLabel.Font, _textLabel.Width)
+        Dim size As System.Drawing.SizeF
+        Using g As System.Drawing.Graphics = Me.CreateGraphics()
+            size = g.MeasureString(_textLabel.Text, _textLabel.Font)
+            _textLabel.Width = CInt(Math.Ceiling(size.Width))
+            Me.ClientSize = New Size(_textLabel.Left + _textLabel.Width + 8, Me.ClientSize.Height)
+            size = g.MeasureString(_textLabel.Text, _textLabel.Font, _textLabel.Width)
+        End Using
         _textLabel.Height = CInt(Math.Ceiling(size.Height))
 
         ' The window grows only when the text is taller than the 34 pixel icon; otherwise the
