@@ -29,7 +29,9 @@ Public Class NewNameForm
         ' Measured text width plus the box's left margin on both sides plus 5; e.g. text 400.2
         ' wide with Left 8 gives 401 + 16 + 5 = 422, then kept between the original width and the
         ' parent's width.
-        Width = CInt(Math.Ceiling(CreateGraphics().MeasureString(newName, _nameTBox.Font).Width)) + _nameTBox.Left * 2 + 5
+        Using g As System.Drawing.Graphics = CreateGraphics()
+            Width = CInt(Math.Ceiling(g.MeasureString(newName, _nameTBox.Font).Width)) + _nameTBox.Left * 2 + 5
+        End Using
         If Width < originalWidth Then
             Width = originalWidth
         Else
