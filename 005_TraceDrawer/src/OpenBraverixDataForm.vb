@@ -342,7 +342,10 @@ Public Class OpenBraverixDataForm
             End If
 
             'Resize for two lines of text...
-            Dim textSize As SizeF = injectionCheckBox.CreateGraphics.MeasureString(injectionCheckBox.Text, injectionCheckBox.Font)
+            Dim textSize As SizeF
+            Using measureGraphics As Graphics = injectionCheckBox.CreateGraphics
+                textSize = measureGraphics.MeasureString(injectionCheckBox.Text, injectionCheckBox.Font)
+            End Using
             ' Heights for one, two or more lines of text, leaving 20 pixels of the box width
             ' aside; with a width of 100, text wider than 80 gets 32 pixels and text wider than
             ' 160 gets 48.
@@ -491,7 +494,7 @@ Public Class OpenBraverixDataForm
             ' string goes to the Valve-based parsers.
             fileVersion = GetFileVersion(fileContents)
 
-            If fileVersion.Equals("2.3") Then
+            If "2.3".Equals(fileVersion) Then
                 'Setup locale
                 SetupDecimalNumberFormat(allText.Substring(allText.IndexOf("[Begin Data]") + 12, 200))
                 fileContents = allText.Substring(0, allText.IndexOf("[Comments]"))
@@ -664,16 +667,16 @@ Public Class OpenBraverixDataForm
                 'Regeneration
                 regeneration = False
 
-                ' A channel is named by an upper case A or B anywhere in the line; in A100 mode
+                ' A channel is named by an upper case A or B in the valve field; in A100 mode
                 ' every start line also counts for channel A.
-                If line.IndexOf("A") <> -1 OrElse _A100Mode Then
+                If lines(1).IndexOf("A") <> -1 OrElse _A100Mode Then
                     addInjectionA = True
                     regenTimeA = regenTime
                     sampleA = solution
                     carryOverConcentrationA = concentration
                     regenerationA = regeneration
                 End If
-                If line.IndexOf("B") <> -1 Then
+                If lines(1).IndexOf("B") <> -1 Then
                     addInjectionB = True
                     regenTimeB = regenTime
                     sampleB = solution
@@ -830,16 +833,16 @@ Public Class OpenBraverixDataForm
                 'Regeneration
                 regeneration = False
 
-                ' Channels come only from the letters in the line; there is no A100 override in
-                ' this format.
-                If line.IndexOf("A") <> -1 Then
+                ' Channels come only from the letters in the inject field; there is no A100
+                ' override in this format.
+                If lines(1).IndexOf("A") <> -1 Then
                     addInjectionA = True
                     regenTimeA = regenTime
                     sampleA = solution
                     carryOverConcentrationA = concentration
                     regenerationA = regeneration
                 End If
-                If line.IndexOf("B") <> -1 Then
+                If lines(1).IndexOf("B") <> -1 Then
                     addInjectionB = True
                     regenTimeB = regenTime
                     sampleB = solution
@@ -1239,6 +1242,7 @@ Public Class OpenBraverixDataForm
         ' Clearing the object list also removes earlier injection labels, so switching
         ' _showChartInjections off leaves none behind.
         _chart.GraphPane.GraphObjList.Clear()
+        _chart.GraphPane.GraphObjList.Add(_coords)
 
         For Each item In _curvesListViewEx.Items
             ' Tag holds the Curve set by PopulateCurvesListView.
@@ -1395,6 +1399,7 @@ Public Class OpenBraverixDataForm
                         ' Tab moves right in the row and wraps to the name column of the next row;
                         ' at the last cell of the last row nothing follows.
                         If subItem < subItemCount - 1 Then
+                            _editedColumn = subItem + 1
                             _curvesListViewEx.StartEditing(_listViewEditTextbox, item, subItem + 1)
                         Else
                             If item.Index + 1 < itemCount Then
@@ -1659,8 +1664,8 @@ Public Class OpenBraverixDataForm
         Try
             _curvesListViewEx.BeginUpdate()
             For Each item In _curvesListViewEx.Items
-                item.SubItems(_fillColumnSubItem).Text = _fillColumnText
                 _curvesListViewEx_OnSubItemEndEditing(sender, New SubItemEndEditingEventArgs(item, _fillColumnSubItem, _fillColumnText, False))
+                item.SubItems(_fillColumnSubItem).Text = _fillColumnText
             Next
             _curvesListViewEx.EndUpdate()
         Catch ex As Exception
@@ -2050,8 +2055,10 @@ Public Class OpenBraverixDataForm
                             ' the new piece.
                             If currentCurve.Split(currentInjection.EndTime + offset, curveCut, _
                                     Run.GetUniqueCurveName(solutionPrefix & "_" & currentCurve.Name, newCurves), True) Then
-                                curveCut.Ligand = preInjection.Solution
-                                curveCut.LigandConcentration = preInjection.Concentration
+                                If Not preInjection Is Nothing Then
+                                    curveCut.Ligand = preInjection.Solution
+                                    curveCut.LigandConcentration = preInjection.Concentration
+                                End If
                                 ' The new piece records the name of the curve it was cut from as
                                 ' Target.
                                 curveCut.Target = currentCurve.Name
