@@ -78,7 +78,7 @@ Public Class OpenFormatHandler
             For Each format As IOpenFormat In _formats
                 ' This is a substring test over the whole filter text, so ".att" matches the
                 ' Braverix entry, and the first reader containing the text is returned.
-                If format.FileFormats.ToLower.IndexOf(extension.ToLower) <> -1 Then
+                If extension <> "" AndAlso format.FileFormats.ToLower.IndexOf(extension.ToLower) <> -1 Then
                     Return format
                 End If
             Next
