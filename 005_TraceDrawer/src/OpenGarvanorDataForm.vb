@@ -314,6 +314,7 @@ Public Class OpenGarvanorDataForm
             run.UpdatePropertyValue(run.GetMandatoryPropertyName(Run.MandatoryRunProperties.Filename), run.FilenameIncludingPath)
             Return run
         Catch e As System.Security.Cryptography.CryptographicException
+            _channelCurves = New Dictionary(Of String, List(Of Curve))
             Return New Run
         Finally
         End Try
@@ -442,13 +443,13 @@ Public Class OpenGarvanorDataForm
         If match.Success Then
             [protected] = Boolean.Parse(match.Value.Trim)
         End If
-        curveType = Nothing
+        curveType = "curve"
         match = Regex.Match(curveSection, "(?<=Curve type\t).*")
         If match.Success Then
             curveType = match.Value.Trim
-            If curveName.EndsWith("LevelIndicator") Then
-                curveType = "scatter"
-            End If
+        End If
+        If curveName.EndsWith("LevelIndicator") Then
+            curveType = "scatter"
         End If
         If curveType.ToUpper.Equals("CURVE") Then
             newCurve = New Curve(runId)
@@ -680,6 +681,9 @@ Public Class OpenGarvanorDataForm
 
         _chart.GraphPane.CurveList.Clear()
         _chart.GraphPane.GraphObjList.Clear()
+        If Not _coords Is Nothing Then
+            _chart.GraphPane.GraphObjList.Add(_coords)
+        End If
         For Each listViewItem In _curvesListViewEx.Items
             curve = CType(listViewItem.Tag, Curve)
             _chart.GraphPane.CurveList.Add(curve.ZedGraphCurve)
@@ -969,8 +973,8 @@ Public Class OpenGarvanorDataForm
         Try
             _curvesListViewEx.BeginUpdate()
             For Each listViewItem In _curvesListViewEx.Items
-                listViewItem.SubItems(_fillColumnSubItem).Text = _fillColumnText
                 _curvesListViewEx_OnSubItemEndEditing(sender, New SubItemEndEditingEventArgs(listViewItem, _fillColumnSubItem, _fillColumnText, False))
+                listViewItem.SubItems(_fillColumnSubItem).Text = _fillColumnText
             Next
             _curvesListViewEx.EndUpdate()
         Catch ex As Exception
@@ -1398,6 +1402,7 @@ Public Class OpenGarvanorDataForm
         Dim offset As Double
         Dim refOffset As Double
         Dim refChannel As String = ""
+        Dim refFound As Boolean
 
         Try
             If _refChannelComboBox.SelectedIndex > -1 Then
@@ -1425,11 +1430,14 @@ Public Class OpenGarvanorDataForm
 
                 If _refChannelComboBox.SelectedIndex > 0 AndAlso Not refChannel.Equals(channelListViewItem.SubItems(_CHANNEL_NAME_COLUMN).Text) Then
                     For Each currentChannel In channelCurves
+                        refFound = False
                         For Each refChannelCurve In _channelCurves(refChannel)
                             If refChannelCurve.Name.StartsWith(currentChannel.Name.Substring(0, currentChannel.Name.IndexOf(channelListViewItem.SubItems(_CHANNEL_NAME_COLUMN).Text))) Then
+                                refFound = True
                                 Exit For
                             End If
                         Next
+                        If Not refFound Then Continue For
                         If Not Double.TryParse(channelListViewItem.SubItems.Item(_CHANNEL_OFFSET_COLUMN).Text, offset) Then
                             MsgBox("the offset value is not numerical.", MsgBoxStyle.Information, "TraceDrawer")
                             _channelListViewEx.StartEditing(_channelListviewEditTextBox, channelListViewItem, _CHANNEL_OFFSET_COLUMN)
