@@ -720,9 +720,9 @@ Public Class OpenIxsaNiaDataForm
                         ' the end time and an injection list. This keeps the start list in step
                         ' with the cycles.
                         If injectionAdded = False Then
-                            cycleStartList.Add(eventTime - baselines(channelId) * 0.999)
-                            _cycleInjections.Add(cycleNumber, New SortedList(Of Integer, Storage.DeviceEvent.DevEvContentInjection))
+                            cycleStartList.Add((eventTime - baselines(channelId)) * 0.999)
                             cycleNumber += 1
+                            _cycleInjections.Add(cycleNumber, New SortedList(Of Integer, Storage.DeviceEvent.DevEvContentInjection))
                         End If
                         injectionAdded = False
                         expectCycleEndMessage = True
@@ -1123,6 +1123,7 @@ Public Class OpenIxsaNiaDataForm
 
         _chart.GraphPane.CurveList.Clear()
         _chart.GraphPane.GraphObjList.Clear()
+        _chart.GraphPane.GraphObjList.Add(_coords)
 
         For Each item In _curvesListViewEx.Items
             curve = CType(item.Tag, Curve)
@@ -1260,6 +1261,7 @@ Public Class OpenIxsaNiaDataForm
                         ' Tab moves to the next cell, and after the last column to column 1 of the
                         ' next row. Example: Tab in column 4 of row 2 goes to column 1 of row 3.
                         If row < (cellcount - 1) Then
+                            _editedColumn = row + 1
                             _curvesListViewEx.StartEditing(_listViewEditTextbox, i, row + 1)
                         ElseIf (i.Index + 1) < itemscount Then
                             If Not longSelect Then
@@ -1528,8 +1530,8 @@ Public Class OpenIxsaNiaDataForm
             ' or not.
             _curvesListViewEx.BeginUpdate()
             For Each item In _curvesListViewEx.Items
-                item.SubItems(_fillColumnSubItem).Text = _fillColumnText
                 _curvesListViewEx_OnSubItemEndEditing(sender, New SubItemEndEditingEventArgs(item, _fillColumnSubItem, _fillColumnText, False))
+                item.SubItems(_fillColumnSubItem).Text = _fillColumnText
             Next
 
             _curvesListViewEx.EndUpdate()
