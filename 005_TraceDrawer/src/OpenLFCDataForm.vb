@@ -381,7 +381,7 @@ Public Class OpenLFCDataForm
         Dim curvePoints As MatchCollection
         Dim xValue, yValue As Double
         Dim [protected] As Boolean
-        Dim curveType As String = Nothing
+        Dim curveType As String = "curve"
         Dim addCurveStartEvent As Boolean = True
 
         ' Get curve name
@@ -398,9 +398,9 @@ Public Class OpenLFCDataForm
         match = Regex.Match(curveSection, "(?<=Curve type\t).*")
         If match.Success Then
             curveType = match.Value.Trim
-            If name.EndsWith("LevelIndicator") Then
-                curveType = "scatter"
-            End If
+        End If
+        If name.EndsWith("LevelIndicator") Then
+            curveType = "scatter"
         End If
         'Only curves of type "curve" are supported
         If curveType.ToUpper.Equals("CURVE") Then
@@ -1107,8 +1107,8 @@ Public Class OpenLFCDataForm
         Try
             _curvesListViewEx.BeginUpdate()
             For Each item In _curvesListViewEx.Items
-                item.SubItems(_fillColumnSubItem).Text = _fillColumnText
                 Call _curvesListViewEx_OnSubItemEndEditing(sender, New SubItemEndEditingEventArgs(item, _fillColumnSubItem, _fillColumnText, False))
+                item.SubItems(_fillColumnSubItem).Text = _fillColumnText
             Next
             _curvesListViewEx.EndUpdate()
         Catch exp
@@ -1339,7 +1339,8 @@ Public Class OpenLFCDataForm
                 End If
             End If
 
-            If _chart.GraphPane.FindNearestObject(New PointF(e.X, e.Y), Me.CreateGraphics, thisObj, objIndex) Then
+            Using g As Graphics = Me.CreateGraphics
+            If _chart.GraphPane.FindNearestObject(New PointF(e.X, e.Y), g, thisObj, objIndex) Then
                 If thisObj Is _cursor1 AndAlso Control.ModifierKeys = Keys.None Then
                     _chart.Cursor = Cursors.VSplit
                 Else
@@ -1351,6 +1352,7 @@ Public Class OpenLFCDataForm
                 _chart.Cursor = Cursors.Default
                 _chart.Refresh()
             End If
+            End Using
         Catch exp As Exception
             OnException(exp)
         End Try
@@ -1467,7 +1469,8 @@ Public Class OpenLFCDataForm
     Private Sub _reloadButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _reloadButton.Click
         Try
             _run = OpenData(_run.FilenameIncludingPath)
-
+            _chart.GraphPane.GraphObjList.Remove(_cursor1)
+            _chart.GraphPane.GraphObjList.Remove(_coords)
             Initailize()
         Catch exp As Exception
             OnException(exp)
@@ -1565,7 +1568,7 @@ Public Class OpenLFCDataForm
         Array.Sort(differenceArray)
         If differenceArray.Length Mod 2 = 0 Then
             'even number of curves
-            If Math.Abs(differenceFromMedian - differenceArray(differenceArray.Length \ 2)) > Math.Abs(differenceFromMedian - differenceArray((differenceArray.Length \ 2) - 1)) Then
+            If Math.Abs(differenceFromMedian - differenceArray(differenceArray.Length \ 2)) < Math.Abs(differenceFromMedian - differenceArray((differenceArray.Length \ 2) - 1)) Then
                 correctAt = differenceArray(differenceArray.Length \ 2)
             Else
                 correctAt = differenceArray((differenceArray.Length \ 2) - 1)
