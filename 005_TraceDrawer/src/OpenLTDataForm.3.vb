@@ -865,6 +865,7 @@ Partial Public Class OpenLTDataForm
             ' following row is read as the first data row.
             If row.ToLower.StartsWith("time") Then
                 hasFoundTimeRow = True
+                If numRows >= fileContentArray.Length - 1 Then Exit For
                 numRows += 1
                 row = fileContentArray(numRows)
             End If
