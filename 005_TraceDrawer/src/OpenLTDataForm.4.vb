@@ -284,6 +284,15 @@ Partial Public Class OpenLTDataForm
 
     End Function
 
+    Private Function CurveNameExists(ByVal curves As Hashtable, ByVal name As String) As Boolean
+        For Each existing As Curve In curves.Values
+            If existing.Name = name Then
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+
     ' Parses a row containing tabbed headers, for example curve names in LigandTracer export
     ' files.
     ' Uses the text to create a Hashtable where the curve index is key to a Curve object that also
@@ -371,7 +380,7 @@ Partial Public Class OpenLTDataForm
             If containsCurves Then
                 baseName = identifierMode
                 columnIndex = 2
-                Do While curveNames.ContainsKey(baseName)
+                Do While CurveNameExists(curveNames, baseName)
                     ' name is already given, name it something else
                     baseName = identifierMode & "(" & columnIndex.ToString & ")"
                     columnIndex += 1
@@ -543,7 +552,7 @@ Partial Public Class OpenLTDataForm
             ' find the start of curves
             If (row.ToLower.StartsWith("name")) Then
                 printing = True
-                row = rows(curRow + 1)
+                Continue For
             End If
 
             If printing Then
@@ -680,7 +689,7 @@ Partial Public Class OpenLTDataForm
         Dim curve As Curve
         Dim curveName As String = Nothing
         Dim isProtected As Boolean
-        Dim curveType As String = Nothing
+        Dim curveType As String = "curve"
         Dim matches As MatchCollection
         Dim match As Match
         Dim concentration As String
@@ -700,18 +709,17 @@ Partial Public Class OpenLTDataForm
         match = Regex.Match(curveSection, "(?<=Curve type\t).*")
         If match.Success Then
             curveType = match.Value.Trim
-            ' Expects a "Curve name" row whenever a "Curve type" row is present, because curveName
-            ' is still Nothing otherwise.
-            If curveName.EndsWith("LevelIndicator") Then
-                ' "LevelIndicator" curves were introduced inerroneously in some LT export files and should
-                ' be 'scatter' curves.
-                curveType = "scatter"
-            End If
+        End If
+        ' Expects a "Curve name" row, because curveName is still Nothing otherwise.
+        If curveName.EndsWith("LevelIndicator") Then
+            ' "LevelIndicator" curves were introduced inerroneously in some LT export files and should
+            ' be 'scatter' curves.
+            curveType = "scatter"
         End If
 
         ' Only the type "curve", in any case, produces a Curve; every other type, including the
-        ' forced "scatter", makes the section count as rejected. Without a "Curve type" row
-        ' curveType stays Nothing and ToUpper fails.
+        ' forced "scatter", makes the section count as rejected. A section without a "Curve type"
+        ' row counts as "curve".
         If curveType.ToUpper.Equals("CURVE") Then
             curve = New Curve(runId)
             curve.Name = curveName

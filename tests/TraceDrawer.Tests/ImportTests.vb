@@ -96,7 +96,7 @@ Public Class ImportTests
     <Theory>
     <InlineData("lt_sequential.txt", "A1|A2", "10|12|15")>
     <InlineData("lt_sidebyside.txt", "A|B", "10|12|15")>
-    <InlineData("lt_raw.txt", "Position 0|Position 1", "100|100|101|150|170")>
+    <InlineData("lt_raw.txt", "Position 0|Position 1", "100|101|150|170")>
     <InlineData("scrubber.txt", "Curve1|Curve2", "1|1.5|1.8")>
     <InlineData("clamp.txt", "Conc. 1e-9 (M)|Conc. 2e-9 (M)", "10|11|13")>
     <InlineData("generic.txt", "A|B", "1|1.5|1.8")>
