@@ -414,7 +414,7 @@ Partial Public Class OpenLTDataForm
             If _lt2NuclideCorr = Nuclide.Custom Then
                 attribute = node_runview.Attributes(_LT2_NUCLIDE_HALFTIME)
                 If attribute IsNot Nothing Then
-                    _lt2NuclideHalfLife = Double.Parse(attribute.Value)
+                    _lt2NuclideHalfLife = Double.Parse(attribute.Value, Globalization.NumberStyles.Float, NumberFormatInfo.InvariantInfo)
                 End If
             Else
                 _lt2NuclideHalfLife = NuclideToHalflife(_lt2NuclideCorr)
