@@ -399,7 +399,8 @@ Partial Public Class OpenLTDataForm
     ''' <summary>
     ''' Rebuilds the chart from the curves list view, in list order, using each item's Tag as its
     ''' Curve. When the event checkbox is set, every event of every curve is also drawn. Both
-    ''' ZedGraph lists are cleared first, so calling this again never duplicates items.
+    ''' ZedGraph lists are cleared first, so calling this again never duplicates items; the coordinate
+    ''' label is put back.
     ''' </summary>
     Private Sub DrawCurves()
         Dim curveItem As ListViewItem
@@ -407,6 +408,7 @@ Partial Public Class OpenLTDataForm
 
         _chart.GraphPane.CurveList.Clear()
         _chart.GraphPane.GraphObjList.Clear()
+        _chart.GraphPane.GraphObjList.Add(_coords)
 
         For Each curveItem In _curvesListViewEx.Items
             updatedCurve = CType(curveItem.Tag, Curve)
@@ -640,6 +642,7 @@ Partial Public Class OpenLTDataForm
             If Not referenceCurve Is Nothing Then
                 For activeIndex = 0 To _lt2ActiveListView.SelectedItems.Count - 1
                     ltActiveCurve = _run.GetCurve(_lt2ActiveListView.SelectedItems(activeIndex).SubItems(1).Text)
+                    newCurve = Nothing
                     If Not ltActiveCurve Is Nothing Then
                         newCurve = ltActiveCurve.Subtract(ltActiveCurve.Name & "-" & referenceCurve.Name, referenceCurve)
                     End If
@@ -741,6 +744,7 @@ Partial Public Class OpenLTDataForm
                         ' change and exits.
                         _lt2NuclideCorrComboBox.SelectedItem = GetNuclideName(_lt2NuclideCorr)
                     End If
+                    cuhHF.Dispose()
 
                 End If
 
