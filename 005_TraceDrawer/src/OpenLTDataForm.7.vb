@@ -144,17 +144,17 @@ Partial Public Class OpenLTDataForm
         End Try
     End Sub
     ''' <summary>
-    ''' Copies the captured text into the same column of every row, then passes each row to the
-    ''' end-edit handler; BeginUpdate and EndUpdate hold off repainting until the loop is done.
+    ''' Passes each row with the captured text to the end-edit handler, then writes the accepted
+    ''' text into that row's cell; BeginUpdate and EndUpdate hold off repainting until the loop is done.
     ''' </summary>
     Private Sub _fillColumnMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles _fillColumnMenuItem.Click
         Try
             Dim eventArgs As SubItemEndEditingEventArgs
             _curvesListViewEx.BeginUpdate()
             For Each item As ListViewItem In _curvesListViewEx.Items
-                item.SubItems(_fillColumnSubItem).Text = _fillColumnText
                 eventArgs = New SubItemEndEditingEventArgs(item, _fillColumnSubItem, _fillColumnText, False)
                 _curvesListViewEx_OnSubItemEndEditing(sender, eventArgs)
+                If Not eventArgs.Cancel Then item.SubItems(_fillColumnSubItem).Text = eventArgs.DisplayText
             Next
             _curvesListViewEx.EndUpdate()
         Catch ex As Exception
@@ -543,7 +543,7 @@ Partial Public Class OpenLTDataForm
             ' if the index matches the previous one.
             If _halflifeComboBox.SelectedIndex = _halflifeComboBox.Items.Count - 1 Then
                 newTriggered = True
-                Dim customHalflifeForm As New CustomHalflifeFormEx
+                Using customHalflifeForm As New CustomHalflifeFormEx
                 If customHalflifeForm.ShowDialog(_customHalflifeTime) = DialogResult.OK Then
                     _customHalflifeTime = customHalflifeForm.HalflifeValue
                 Else
@@ -555,6 +555,7 @@ Partial Public Class OpenLTDataForm
                     _halflifeComboBox.SelectedIndex = 0
                     _initiating = False
                 End If
+                End Using
             End If
             If _selectedNuclideIndex <> _halflifeComboBox.SelectedIndex OrElse newTriggered Then
                 ReloadData()
