@@ -86,7 +86,7 @@ Partial Public Class OpenLTDataForm
         Next
         ' Example: a curve A with events e1, e2 and e3 at times 10, 20 and 30 is split at 30 and
         ' then at 20. The pieces are named A-e3 and A-e2, and the remaining curve becomes A-e1.
-        curve.Name = curve.Name & "-" & curveEvent.Name
+        If events.Count > 0 Then curve.Name = curve.Name & "-" & curveEvent.Name
         curve.RemoveGaps()
         oldCurves.Add(curve)
       Next
