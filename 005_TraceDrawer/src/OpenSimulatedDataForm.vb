@@ -482,9 +482,10 @@ Public Class OpenSimulatedDataForm
         ' Clear chart
         _chart.GraphPane.CurveList.Clear()
         ' The pane's curve list is rebuilt from _run.Curves on each call, using each Curve's
-        ' ZedGraphCurve. GraphObjList is emptied as well, so graphic objects added to the pane do
-        ' not outlive a redraw.
+        ' ZedGraphCurve. GraphObjList is emptied as well, and only the coordinate text is added
+        ' back.
         _chart.GraphPane.GraphObjList.Clear()
+        InitalizeCoords()
 
         ' Add curves
         For Each curve In _run.Curves
@@ -1624,6 +1625,10 @@ Public Class OpenSimulatedDataForm
                     ' Set target
                     curve.Target = e.DisplayText
 
+                Case 5
+                    ' Set description
+                    curve.Description = e.DisplayText
+
                 Case Else
                     Throw New Exception("Unknown column")
             End Select
@@ -2273,26 +2278,28 @@ Public Class OpenSimulatedDataForm
     ''' <param name="e">EventArgs</param>
     Private Sub _okButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles _okButton.Click
         Dim message As String = Nothing
+        Dim run As Run
 
-        ' The handler clears curve offsets on the working run, then replaces _run with the copy
-        ' from CreateRun before any check. A copy with no curves, or whose display name another
-        ' run in _runCollection already uses, is rejected, and AllowCurveAdd is turned back on so
-        ' more curves can be generated into it. A run that ContainsRun reports as present skips
-        ' the name check and gets a fresh time-stamped ID.
+        ' The handler clears curve offsets on the working run, then builds a copy with CreateRun
+        ' and checks it; _run is replaced by the copy only once the checks pass. A copy with no
+        ' curves, or whose display name another run in _runCollection already uses, is rejected,
+        ' and the working run keeps AllowCurveAdd on so more curves can be generated into it. A
+        ' run that ContainsRun reports as present skips the name check and gets a fresh
+        ' time-stamped ID.
         Try
             ' Validate input
             _run.ClearAllCurveOffsets(True, True)
-            _run = CreateRun()
+            run = CreateRun()
 
-            If _run.Curves.Count = 0 Then
+            If run.Curves.Count = 0 Then
                 MsgBox("The simulation does not contain any curves.", MsgBoxStyle.Information, "TraceDrawer")
                 _run.AllowCurveAdd = True
                 Exit Sub
             End If
 
-            If _runCollection.ContainsRun(_run, message) Then
+            If _runCollection.ContainsRun(run, message) Then
                 ' Duplicate data, change id.
-                _run.UpdateID("Simulated data " & Now.ToShortDateString & " " & Now.ToLongTimeString)
+                run.UpdateID("Simulated data " & Now.ToShortDateString & " " & Now.ToLongTimeString)
 
             ElseIf _runCollection.ContainsRunDisplayName(_nameTextbox.Text) Then
                 ' Duplicate name, show error message and return
@@ -2303,6 +2310,7 @@ Public Class OpenSimulatedDataForm
                 Exit Sub
             End If
 
+            _run = run
             _okButtonClicked = True
             ' Setting DialogResult closes the modal dialog, so showDialog resumes and returns
             ' _run; focus goes back to the owner window.
