@@ -576,7 +576,7 @@ Public Class OpenTaldaVexDataForm
         Dim m As Match
         Dim mc As MatchCollection
         Dim [protected] As Boolean
-        Dim curveType As String = Nothing
+        Dim curveType As String = "curve"
 
         firstPoint = True
 
@@ -605,10 +605,10 @@ Public Class OpenTaldaVexDataForm
 
             curveType = m.Value.Trim
 
-            If curveName.EndsWith("LevelIndicator") Then
-                curveType = "scatter"
-            End If
+        End If
 
+        If curveName.EndsWith("LevelIndicator") Then
+            curveType = "scatter"
         End If
 
 
@@ -954,6 +954,9 @@ Public Class OpenTaldaVexDataForm
 
         _chart.GraphPane.CurveList.Clear()
         _chart.GraphPane.GraphObjList.Clear()
+        If Not _coords Is Nothing Then
+            _chart.GraphPane.GraphObjList.Add(_coords)
+        End If
 
         For Each item As ListViewItem In _curvesListViewEx.Items
             c = CType(item.Tag, Curve)
@@ -1387,8 +1390,11 @@ Public Class OpenTaldaVexDataForm
 
             _curvesListViewEx.BeginUpdate()
             For Each subItem As ListViewItem In _curvesListViewEx.Items
-                subItem.SubItems(_fillColumnSubItem).Text = _fillColumnText
-                _curvesListViewEx_OnSubItemEndEditing(sender, New SubItemEndEditingEventArgs(subItem, _fillColumnSubItem, _fillColumnText, False))
+                Dim args As New SubItemEndEditingEventArgs(subItem, _fillColumnSubItem, _fillColumnText, False)
+                _curvesListViewEx_OnSubItemEndEditing(sender, args)
+                If Not args.Cancel Then
+                    subItem.SubItems(_fillColumnSubItem).Text = args.DisplayText
+                End If
             Next
             _curvesListViewEx.EndUpdate()
 
