@@ -227,9 +227,9 @@ Public Class OpenXPR36Form
         PopulateCurvesListView()
 
         'Chart setup
-        InitalizeCoords()
         InitiateChart()
         UpdateChart(True)
+        InitalizeCoords()
         ' AxisChange recomputes the axis ranges from the curve data just added. Without it the
         ' chart keeps the scale it had before any curve was drawn.
         _chart.GraphPane.AxisChange()
@@ -537,6 +537,7 @@ Public Class OpenXPR36Form
             'Is the Time row?
             If headerRow.ToLower().StartsWith("time") Then
                 eventFound = True
+                If rowCol >= rows.Length - 1 Then Exit For
                 rowCol += 1
                 headerRow = rows(rowCol)
             End If
@@ -801,6 +802,7 @@ Public Class OpenXPR36Form
         Dim columns() As String = header.Split(Chr(9))
         Dim isCurveHeader As Boolean
         Dim curveColumn As Integer
+        Dim ids As New ArrayList
         ' A single cell cannot hold both an X and a Y column, so the empty table is returned and
         ' the block contributes nothing.
         If columns.Length < 2 Then
@@ -860,10 +862,11 @@ Public Class OpenXPR36Form
                 'in the specialCurveIdentifier
                 id = specialCurveIdentifier
                 curveIndex = 2
-                While retVal.ContainsKey(id)
+                While ids.Contains(id)
                     id = specialCurveIdentifier & "(" & curveIndex.ToString() & ")"
                     curveIndex += 1
                 End While
+                ids.Add(id)
                 ' The key is the X column; the data loop reads Y from the column after it.
                 retVal.Add(curveColumn, New Curve(id, "", runId, colorRotator.GetNextColor()))
             End If
@@ -941,11 +944,7 @@ Public Class OpenXPR36Form
             If currentRow.ToLower().StartsWith("name") Then
                 'The data rows start after the header row.
                 dataFound = True
-                ' On the header row, the row after it is parsed in the same pass.
-                currentRow = rows(rowIndex + 1)
-            End If
-
-            If dataFound Then
+            ElseIf dataFound Then
                 'Datarows here
                 row = currentRow.Trim().Split(Chr(9))
                 'Set the new event
@@ -1094,7 +1093,7 @@ Public Class OpenXPR36Form
         Dim match As Match
         Dim matchColl As MatchCollection
         Dim regCurveName As String
-        Dim curveType As String = Nothing
+        Dim curveType As String = "curve"
         Dim isFirstPoint As Boolean = True
         Dim regCurveNumeric As String
         Dim curveProtected As Boolean
@@ -1127,12 +1126,12 @@ Public Class OpenXPR36Form
         match = Regex.Match(curveSection, regCurveName)
         If match.Success Then
             curveType = match.Value.Trim()
+        End If
 
-            'The ending curvename "LevelIndicator" is necessary for the
-            'old datafiles.
-            If curveName.EndsWith("LevelIndicator") = True Then
-                curveType = "scatter"
-            End If
+        'The ending curvename "LevelIndicator" is necessary for the
+        'old datafiles.
+        If curveName.EndsWith("LevelIndicator") = True Then
+            curveType = "scatter"
         End If
 
         Dim curve As Curve
@@ -1989,8 +1988,11 @@ Public Class OpenXPR36Form
             _curvesListViewEx.BeginUpdate()
 
             For Each item In _curvesListViewEx.Items
-                item.SubItems(_fillColumnSubItem).Text = _fillColumnText
-                _curvesListViewEx_OnSubItemEndEditing(sender, New SubItemEndEditingEventArgs(item, _fillColumnSubItem, _fillColumnText, False))
+                Dim args As New SubItemEndEditingEventArgs(item, _fillColumnSubItem, _fillColumnText, False)
+                _curvesListViewEx_OnSubItemEndEditing(sender, args)
+                If Not args.Cancel Then
+                    item.SubItems(_fillColumnSubItem).Text = args.DisplayText
+                End If
             Next
 
             _curvesListViewEx.EndUpdate()
@@ -2426,6 +2428,7 @@ Public Class OpenXPR36Form
 
                 'For each event, split the curve
                 curve.RemoveGaps()
+                curveEvent = Nothing
                 For i = 0 To curveEventList.Count - 1
                     curveEvent = CType(curveEventList(i), CurveEvent)
                     If i < curveEventList.Count - 1 Then
@@ -2438,7 +2441,9 @@ Public Class OpenXPR36Form
 
                 Next i
 
-                curve.Name = curve.Name & "-" & curveEvent.Name
+                If curveEvent IsNot Nothing Then
+                    curve.Name = curve.Name & "-" & curveEvent.Name
+                End If
 
                 curve.RemoveGaps()
                 allCurves.Add(curve)
