@@ -279,12 +279,13 @@ Public Class Overlay
                 String.Format("Overlay x axis is {0}, run x axis is {1}", Me.XAxisUnit.ToString, myRun.XAxisUnit.ToString))
         End If
 
+        Dim refRun As Run = myRun
         If TypeOf myRun Is Overlay Then
-            myRun = CType(myRun, Overlay).CloneForReference()
+            refRun = CType(myRun, Overlay).CloneForReference()
         End If
         ' The stored source is a curveless reference copy, while the overlay's curves come from
         ' myRun.ClonedCurves below.
-        _sourceRuns.Add(myRun.CloneForReference())
+        _sourceRuns.Add(refRun.CloneForReference())
 
 
         ' add the curves
