@@ -81,12 +81,15 @@ Public Class PeakGroup
         _minKd = Double.Parse(peakNode.Attributes(_XML_MIN_KD).Value, NumberStyles.Any, NumberFormatInfo.InvariantInfo)
         _maxKd = Double.Parse(peakNode.Attributes(_XML_MAX_KD).Value, NumberStyles.Any, NumberFormatInfo.InvariantInfo)
 
-        _color = Color.FromName(peakNode.Attributes(_XML_COLOR).Value)
+        Dim colorName As String = peakNode.Attributes(_XML_COLOR).Value
+        Dim argb As Integer
+        _color = Color.FromName(colorName)
+        If Not _color.IsKnownColor AndAlso Integer.TryParse(colorName, NumberStyles.HexNumber, NumberFormatInfo.InvariantInfo, argb) Then _color = Color.FromArgb(argb)
 
         _points = New List(Of Point)
         ' Inner text holds the cells as "x,y" pairs separated by semicolons, e.g. "3,4;3,5" gives
         ' (3,4) and (3,5); pairs are added without the duplicate check that Add applies.
-        Dim list() As String = peakNode.InnerText.Split(New Char() {";"c})
+        Dim list() As String = peakNode.InnerText.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
         For Each xy As String In list
             _points.Add(New Point(Integer.Parse(xy.Split(","c)(0)), Integer.Parse(xy.Split(","c)(1))))
         Next
@@ -314,7 +317,7 @@ Public Class PeakGroup
             sbpeakNode.Append(point.X.ToString() & "," & point.Y.ToString())
         Next
 
-        peakNode.InnerText = sbpeakNode.ToString().Substring(1)
+        If sbpeakNode.Length > 0 Then peakNode.InnerText = sbpeakNode.ToString().Substring(1)
     End Sub
 
 #Region " Integrity checking methods "
