@@ -66,6 +66,7 @@ Public Class Preferences
         Dim zedGraphControl As New ZedGraphControl
         zedGraphControl.GraphPane.IsFontsScaled = False
         _chartFonts = New ChartFontInfo(zedGraphControl.GraphPane)
+        zedGraphControl.Dispose()
         _chartAxisInfo = New ChartAxisInfo
     End Sub
 
@@ -344,6 +345,7 @@ Public Class Preferences
             Me._undoStackSize = preferences.UndoStackSize
             Me._advancedLTOpen = preferences.AdvancedLTOpenDialog
             Me._maximizedOpenDialog = preferences.MaximizedOpenDialog
+            Me._showRightTopAxis = preferences.ShowRightTopAxis
             ' Font and axis settings come in through the Clone-based properties, then their dirty
             ' flags are cleared so freshly loaded settings count as unchanged.
             Me._chartFonts = preferences.ChartFontInfoClone
@@ -351,8 +353,10 @@ Public Class Preferences
             Me._chartAxisInfo.IsDirty = False
             Me._chartFonts.IsDirty = False
         Catch ex As Exception
-            preferencesFileStream.Close()
-            IO.File.Delete(preferencesFile)
+            If preferencesFileStream IsNot Nothing Then
+                preferencesFileStream.Close()
+                IO.File.Delete(preferencesFile)
+            End If
         Finally
             If preferencesFileStream IsNot Nothing Then
                 preferencesFileStream.Close()
