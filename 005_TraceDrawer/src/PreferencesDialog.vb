@@ -75,7 +75,7 @@ Public Class PreferencesDialog
         ' label shown over the picture box.
         If Not _preferences.PrintLogo.Equals("") Then
             Try
-                Me._logoPictureBox.Image = Image.FromFile(_preferences.PrintLogo())
+                SetLogoImage(Image.FromFile(_preferences.PrintLogo()))
                 Me._noLogoLable.Visible = False
             Catch
                 Me._noLogoLable.Visible = True
@@ -230,10 +230,18 @@ Public Class PreferencesDialog
 
     Private Sub _removeLogoButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles _removeLogoButton.Click
         Me._noLogoLable.Visible = True
-        Me._logoPictureBox.Image = Nothing
+        SetLogoImage(Nothing)
         ' Only the working copy is cleared; the caller loses the logo only if the dialog is closed
         ' with OK.
         _preferences.PrintLogo = ""
+    End Sub
+
+    Private Sub SetLogoImage(ByVal logo As Image)
+        Dim oldLogo As Image = Me._logoPictureBox.Image
+        Me._logoPictureBox.Image = logo
+        If Not oldLogo Is Nothing AndAlso Not oldLogo Is logo Then
+            oldLogo.Dispose()
+        End If
     End Sub
 
     Private Sub _logoButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles _logoButton.Click
@@ -249,7 +257,7 @@ Public Class PreferencesDialog
             If openDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 Try
                     logo = Image.FromFile(openDialog.FileName())
-                    Me._logoPictureBox.Image = logo
+                    SetLogoImage(logo)
                     Me._noLogoLable.Visible = False
                     _preferences.PrintLogo = openDialog.FileName()
                 Catch ex As Exception
