@@ -23,7 +23,7 @@ Module PrintTools
     Public Const _RTF_BOLD_START As String = " \b "
     Public Const _RTF_BOLD_END As String = " \b0 "
     Public Const _RTF_UNDERLINE_START As String = " \ul "
-    Public Const _RTF_UNDERLINE_END As String = " \u0 "
+    Public Const _RTF_UNDERLINE_END As String = " \ulnone "
     Public Const _RTF_ITALIC_START As String = " \i "
     Public Const _RTF_ITALIC_END As String = " \i0 "
 
@@ -125,12 +125,14 @@ Module PrintTools
         parentNode = lastNode
 
         lastNode = doc.CreateElement("dataRows")
+        table.AppendChild(lastNode)
         lastNode.SetAttribute("dataFontColor", "Black")
         lastNode.SetAttribute("backgroundColor", "White")
         lastNode.SetAttribute("alterDataCondition", "")
         lastNode.SetAttribute("alterDataColor", "Red")
         lastNode.SetAttribute("alterDataBackColor", "AntiqueWhite")
         lastNode.SetAttribute("subtotalsColor", "Black")
+        parentNode = CType(parentNode.CloneNode(True), System.Xml.XmlElement)
         lastNode.AppendChild(parentNode)
         parentNode.RemoveAttribute("style")
         parentNode = lastNode
@@ -149,7 +151,7 @@ Module PrintTools
         parentNode.AppendChild(lastNode)
         lastNode.SetAttribute(_ATTRIBUTE_VALUE, sortExpression)
 
-        ' The columns element follows header as a direct child of table, and each TableColumn
+        ' The columns element follows dataRows as a direct child of table, and each TableColumn
         ' becomes one column child in array order.
         lastNode = doc.CreateElement(_NAME_COLUMNS)
         table.AppendChild(lastNode)
@@ -366,8 +368,9 @@ Module PrintTools
         End If
 
 
-        ' Row i refers to colour index i+1. With a header row and one image per data row, data row
-        ' 1 uses index 2, the first decoded image, and the header uses index 1, which is black.
+        ' Row i refers to colour index i+1, or i+2 when there is no header row. With a header row
+        ' and one image per data row, data row 1 uses index 2, the first decoded image, and the
+        ' header uses index 1, which is black.
         For i = 0 To rowCount - 1
             tableString.Append("\trowd \trgaph10")
             If showHeader AndAlso i = 0 Then
@@ -377,7 +380,7 @@ Module PrintTools
             'border-top, -left, -bottom, -right
             For k = 0 To colCount - 1
                 tableString.Append(" \clbrdrt\brdrs\clbrdrl\brdrs\clbrdrb\brdrs\clbrdrr\brdrs")
-                tableString.Append(String.Format("\clbghoriz\clcbpat{0}", (i + 1)))
+                tableString.Append(String.Format("\clbghoriz\clcbpat{0}", (i + If(showHeader, 1, 2))))
 
                 ' \cellx sets the cell's right boundary in twips; 15 twips are added to each
                 ' cumulative edge as a margin.
@@ -394,9 +397,9 @@ Module PrintTools
                         tableString.Append("")
                     Else
                         tableString.Append("{\fonttbl{\f1\froman\fcharset2 Wingdings;}}")
-                        ' Writes one Wingdings glyph at size 24 in colour i+1, then switches back
+                        ' Writes one Wingdings glyph at size 24 in the row's colour, then switches back
                         ' to colour 0, font 0 and size 17 so the following text is unaffected.
-                        tableString.Append(String.Format("\cf{0}\f1\fs24 \'6e\cf0\f0\fs17", i + 1))
+                        tableString.Append(String.Format("\cf{0}\f1\fs24 \'6e\cf0\f0\fs17", i + If(showHeader, 1, 2)))
                     End If
                     tableString.Append("\cell ")
 
@@ -612,8 +615,9 @@ Module PrintTools
         Dim succes As Boolean = False
 
         If GetPrintItemAttributeValue(sectionName, itemType, name, attribute, reportXML, attrValue) Then
-            If IsNumeric(attrValue) Then
-                value = Integer.Parse(attrValue)
+            Dim parsed As Integer
+            If IsNumeric(attrValue) AndAlso Integer.TryParse(attrValue, parsed) Then
+                value = parsed
                 succes = True
             End If
         End If
@@ -655,8 +659,9 @@ Module PrintTools
         Dim succes As Boolean = False
 
         If GetPrintItemAttributeValue(sectionName, itemType, name, subItemName, attribute, reportXML, attrValue) Then
-            If IsNumeric(attrValue) Then
-                value = Integer.Parse(attrValue)
+            Dim parsed As Integer
+            If IsNumeric(attrValue) AndAlso Integer.TryParse(attrValue, parsed) Then
+                value = parsed
                 succes = True
             End If
         End If
@@ -825,7 +830,9 @@ Module PrintTools
         measureGraphics = Drawing.Graphics.FromImage(New Bitmap(1, 1))
 
         'sets the initial column size to the length of the header
-        printFont = New Font(printFont, FontStyle.Bold)
+        Dim oldFont As Font = printFont
+        printFont = New Font(oldFont, FontStyle.Bold)
+        oldFont.Dispose()
         ' The bold header widths are the starting minimum for each column, and the row loop below
         ' only ever widens them.
         For i = 0 To columnWidths.Length - 1
@@ -833,7 +840,9 @@ Module PrintTools
             columnWidths(i) = CInt(Math.Ceiling(textSize.Width)) + 4
         Next
 
-        printFont = New Font(printFont, FontStyle.Regular)
+        oldFont = printFont
+        printFont = New Font(oldFont, FontStyle.Regular)
+        oldFont.Dispose()
         For Each row In table.Rows
             For i = 0 To columnWidths.Length - 1
                 ' CStr must be able to convert every cell; a DBNull cell makes it throw.
@@ -847,6 +856,9 @@ Module PrintTools
 
             Next
         Next
+
+        printFont.Dispose()
+        measureGraphics.Dispose()
 
         Return columnWidths
     End Function
@@ -921,6 +933,10 @@ Module PrintTools
                 End If
             Next
         Next
+
+        headerFont.Dispose()
+        g.Dispose()
+        rtfControl.Dispose()
 
         Return columnWidths
     End Function
