@@ -115,6 +115,7 @@ Partial Public Class ProgressForm
 
     Set(ByVal value As Boolean)
       If value Then
+        Me._progressBar.Style = ProgressBarStyle.Marquee
         Me._progressPictureBox.Visible = True
         Me._progressBar.Visible = False
       Else
