@@ -89,9 +89,10 @@ Public Class ReversedConcentrationForm
 #Region " Methods "
 
     ''' <summary>
-    ''' Sets up the axes, copies the caller's data, fills the view and then shows the form modally.
-    ''' It returns only OK or Cancel. The caller's curves and change lists are never modified here;
-    ''' on OK the edited copies are read from ConcentrationChanges.
+    ''' Sets up the axes, copies the caller's data, fills the view and then shows the form modally;
+    ''' with no visible curve it returns Cancel without showing. It returns only OK or Cancel. The
+    ''' caller's curves and change lists are never modified here; on OK the edited copies are read
+    ''' from ConcentrationChanges.
     ''' </summary>
     Public Function ShowDialog(ByVal curves As ArrayList, ByVal concentrationChanges As Hashtable, _
             ByVal xUnit As Run.XAxisUnits, ByVal yUnit As String, ByVal showReadOnly As Boolean) As DialogResult
@@ -108,9 +109,13 @@ Public Class ReversedConcentrationForm
 
         ' Must run before PopulateData, which indexes _curves and _concChanges.
         CopyInData(curves, concentrationChanges)
+        If _curves.Count = 0 Then
+            _concChanges = Nothing
+            Return DialogResult.Cancel
+        End If
 
         ' Set the text for the next button. If onlý curve then its done
-        If curves.Count = 1 Then
+        If _curves.Count = 1 Then
             ' With a single curve, Next ends the dialog, so it reads Done. In read-only mode it is
             ' disabled, which leaves Close as the way out.
             _nextButton.Text = _BUTTON_TEXT_DONE
@@ -977,7 +982,8 @@ Public Class ReversedConcentrationForm
             Dim index As Integer
             ' Hit test against all graph objects, so hovering a region box or a label also returns
             ' True here.
-            If _chart.GraphPane.FindNearestObject(mousePt, Me.CreateGraphics, current, index) Then
+            Using g As Graphics = Me.CreateGraphics
+            If _chart.GraphPane.FindNearestObject(mousePt, g, current, index) Then
 
                 ' The split pointer is shown only for the cursor and only with no modifier keys
                 ' held.
@@ -989,6 +995,7 @@ Public Class ReversedConcentrationForm
                 _chart.Invalidate()
                 Return True
             End If
+            End Using
 
             _chart.Cursor = System.Windows.Forms.Cursors.Default
             ' Nothing was hit, so ZedGraph does its default move handling.
@@ -1246,10 +1253,10 @@ Public Class ReversedConcentrationForm
     End Sub
 
     ''' <summary>
-    ''' Keyboard navigation for the in-place editor. Tab moves to the next cell or to the first cell
-    ''' of the next row. Right at the end of the text and Left at position 0 move one cell, wrapping
-    ''' to row 0 at the edges. Enter ends editing. Every move first commits the current cell through
-    ''' EndEditing and moves only if that succeeds.
+    ''' Keyboard navigation for the in-place editor. Tab and Right at the end of the text move to the
+    ''' next cell and Left at position 0 to the previous one, wrapping within row 0 at the edges.
+    ''' Enter ends editing. Every move first commits the current cell through EndEditing and moves
+    ''' only if that succeeds.
     ''' </summary>
     Private Sub _concentrationListViewEditTextBox_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles _concentrationListViewEditTextBox.KeyDown
 
@@ -1279,8 +1286,8 @@ Public Class ReversedConcentrationForm
             ' Handle editing keys
             Select Case e.KeyCode
 
-                ' Tab from the last cell of the last row commits the edit and stays put, because
-                ' ok remains False.
+                ' Tab from the last cell wraps to subitem 1 of row 0, as Right does, so the editor
+                ' never opens on the Remove row.
                 Case Keys.Tab
                     '** Handle leaving current and moving to the next cell
                     If _concentrationListView.EndEditing(True) Then
@@ -1290,7 +1297,7 @@ Public Class ReversedConcentrationForm
                             newSubItemIndex = subItemIndex + 1
                             ok = True
                         ElseIf (item.Index + 1) < itemCount Then
-                            newItem = _concentrationListView.Items(item.Index + 1)
+                            newItem = _concentrationListView.Items(0)
                             newSubItemIndex = 1
                             ok = True
                         End If
@@ -1422,6 +1429,7 @@ Public Class ReversedConcentrationForm
             ' The clicked cell's Tag gives the stored time. The change at that time gets the
             ' curve's LigandConcentration, and the view is rebuilt to show it.
             ConcentrationChangeUpdate(CDbl(_clickedSubItem.Tag), CDbl(_currentCurve.LigandConcentration), False)
+            _isDirty = True
             PopulateData(False, True)
 
         Catch exc As Exception
