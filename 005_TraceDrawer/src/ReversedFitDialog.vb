@@ -153,6 +153,8 @@ Public Class ReversedFitDialog
         _fitArguments = _reversedKineticsItem.CopyFitArguments(_reversedKineticsItem.FitArguments)
         _perSetIDHash = CType(_reversedKineticsItem.PerSetIds.Clone, Hashtable)
         _visibleCurves = _reversedKineticsItem.VisibleCurves(True)
+        _okButtonClicked = False
+        _dialogResult = Windows.Forms.DialogResult.Cancel
         Initialize()
 
         ' Keeps a tall dialog on screen; the Resize handler then shrinks the grids to fit the new
@@ -617,8 +619,8 @@ Public Class ReversedFitDialog
 
         Next
 
-        ' The unused ids are collected in ascending order before anything is shifted.
-        For _id As Integer = 0 To fitArg.fitVariable.Length - 1
+        ' The unused ids are collected in descending order before anything is shifted.
+        For _id As Integer = fitArg.fitVariable.Length - 1 To 0 Step -1
             If Not _currentSetIDs.Contains(_id) Then
                 _toBeRemoved.Add(_id)
                 _removeCurveID = True
