@@ -505,6 +505,7 @@ Partial Public Class ReversedKinetics
             ' type, negative flag and scale, and its text holds all start values separated by
             ' tabs. Numbers use the invariant culture, so a file written under a locale with
             ' decimal commas still parses elsewhere.
+            If _arguments IsNot Nothing Then
             For Each fa As rmathif.FitArgument In _arguments
                 argument = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT)
                 args.AppendChild(argument)
@@ -522,6 +523,7 @@ Partial Public Class ReversedKinetics
                 ' same two values back.
                 argument.InnerText = svalues.ToString().Trim()
             Next
+            End If
 
             ' perset id
             Dim perSet As XmlElement = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT_PER_SET_ID)
@@ -1254,20 +1256,21 @@ Partial Public Class ReversedKinetics
     ''' For array with length > 1, value at index is copied.
     ''' </summary>
     Friend Function CopyFitArguments(ByVal originalFitArguments As rmathif.FitArgument(), ByVal index As Integer) As rmathif.FitArgument()
-        ' Each copy holds a single value taken from fitVariable at the current index. The index is
-        ' a ByVal parameter that this loop sets to zero whenever an argument holds only one value.
+        ' Each copy holds a single value taken from fitVariable at the current index. The loop uses
+        ' position zero instead of the index whenever an argument holds only one value.
         ' FitCurves passes the curve counter as the index.
         Dim copy As rmathif.FitArgument() = New rmathif.FitArgument(originalFitArguments.Length - 1) {}
         Dim argument As rmathif.FitArgument
         Dim originalFitArgument As rmathif.FitArgument
         For i As Integer = 0 To originalFitArguments.Length - 1
             originalFitArgument = originalFitArguments(i)
+            Dim valueIndex As Integer = index
             If originalFitArgument.fitVariable.Length = 1 Then
-                index = 0
+                valueIndex = 0
             End If
             ' A one-element array is built for every argument. FitCurves relies on this when it
             ' reads per-curve and constant results at position 0.
-            argument = New rmathif.FitArgument(originalFitArgument.name, originalFitArgument.argumentType, New Double() {originalFitArgument.fitVariable(index)}, originalFitArgument.allowNegative)
+            argument = New rmathif.FitArgument(originalFitArgument.name, originalFitArgument.argumentType, New Double() {originalFitArgument.fitVariable(valueIndex)}, originalFitArgument.allowNegative)
             copy(i) = argument
 
         Next
@@ -1668,10 +1671,10 @@ Partial Public Class ReversedKinetics
                             variableCounter += 1
                         Case rmathif.FitArgument.FitArgumentType.PerSet
                             ' originalCurve is the last fitted curve created above. Its name
-                            ' without the suffix looks up the curve's set id in _perSetHash, and
-                            ' that id indexes the value and error arrays.
+                            ' without the suffix looks up the curve's set id in _perSetHash. The
+                            ' copy for this curve carries a single value, read at position 0.
                             setName = originalCurve.Name.Replace(FITTED_SUFFIX, "")
-                            fitResult = New Result(fa.name, fa.fitVariable(CInt(_perSetHash(setName))) * fa.scale, fa.unit, fa.errorMeasures(CInt(_perSetHash(setName))) * fa.scale, Result.Scope.PerSet)
+                            fitResult = New Result(fa.name, fa.fitVariable(0) * fa.scale, fa.unit, fa.errorMeasures(0) * fa.scale, Result.Scope.PerSet)
                     End Select
                     ' Results are grouped under the fitted curve name, which is the key
                     ' SaveToolXML writes and the row label of the result tables.
