@@ -747,7 +747,7 @@ Partial Public Class ReversedKineticsTabPageForm
                     errMsg = errMsg & ControlChars.Lf & ControlChars.Lf & "A zero factor is not allowed between association phases:" & errMsgCurveNames2
                 End If
 
-                If errorFound1 OrElse errorFound2 OrElse errorFound3 Then
+                If errorFound1 OrElse errorFound2 OrElse errorFound3 OrElse errorFound4 Then
                     MsgBox(errMsg, MsgBoxStyle.Information + MsgBoxStyle.OKOnly, "TraceDrawer")
                     Return False
                 End If
@@ -1677,6 +1677,8 @@ Partial Public Class ReversedKineticsTabPageForm
                     Else
                         Call Global.OnException(exp)
                     End If
+                Else
+                    Call Global.OnException(exp)
                 End If
             Else
                 Call Global.OnException(exp)
@@ -1955,6 +1957,7 @@ Partial Public Class ReversedKineticsTabPageForm
             Me._kineticsTabPage.SuspendLayout()
             If Me._reversedKineticsItem.InConcStep Then
                 If Not CheckConcentrationChanges(Me._reversedKineticsItem.FitModel) Then
+                    Me._kineticsTabPage.ResumeLayout()
                     Exit Sub
                 End If
                 UpdateSavedParameterSets()
@@ -1995,6 +1998,7 @@ Partial Public Class ReversedKineticsTabPageForm
                 ' skipped during Initialize, so a restored page with incomplete values still opens
                 ' on the fit step.
                 If Not Me._initializing AndAlso Not GetModelInput(True) Then
+                    Me._kineticsTabPage.ResumeLayout()
                     Exit Sub
                 End If
 
