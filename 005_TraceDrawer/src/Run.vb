@@ -529,6 +529,8 @@ Imports ZedGraph
 
       If Value = AxisType.Log Then
         _chartAxisInfo.YAxisInfo.LogScale = True
+      Else
+        _chartAxisInfo.YAxisInfo.LogScale = False
       End If
 
     End Set
@@ -1256,10 +1258,6 @@ Imports ZedGraph
     Dim newScale As Double = GetXUnitScaleValue(unit)
     Dim scaleFactor As Double = oldScale / newScale
 
-    ' Goes through the XAxisUnit setter, so the label is rewritten and an evaluation tool updates
-    ' before the curves are scaled.
-    XAxisUnit = unit
-
     Dim curve As Curve
     For Each curve In Me.Curves
       curve.ScaleX(scaleFactor)
@@ -1274,6 +1272,10 @@ Imports ZedGraph
     For Each textBox In _chartTextBoxes
       textBox.xAxisScale(scaleFactor)
     Next
+
+    ' Goes through the XAxisUnit setter, so the label is rewritten and an evaluation tool updates
+    ' after the curves are scaled.
+    XAxisUnit = unit
 
   End Sub
 
@@ -1502,6 +1504,7 @@ Imports ZedGraph
   Public Overridable Sub RemoveTextBox(ByVal textBox As ChartTextBox)
 
     _chartTextBoxes.Remove(textBox)
+    _isDirty = True
 
   End Sub
 
@@ -1517,6 +1520,7 @@ Imports ZedGraph
   Public Overridable Sub RemoveArrow(ByVal arrow As ChartArrow)
 
     _chartArrows.Remove(arrow)
+    _isDirty = True
 
   End Sub
 
@@ -1744,6 +1748,7 @@ Imports ZedGraph
       Else
         prop.Value = ""
       End If
+      _isDirty = True
     End If
 
   End Sub
