@@ -66,8 +66,7 @@ Public Class RunPropertyForm
     Private _fillColumnText As String
     Private _fillColumnSubItem As Integer
     ''' <summary>
-    ''' Column index of the cell last opened by a click; the TextChanged handler checks numeric
-    ''' input only while it is 2, the concentration column.
+    ''' Column index of the cell last opened by a click.
     ''' </summary>
     Private _editedColumn As Integer
 
@@ -350,7 +349,9 @@ Public Class RunPropertyForm
             _nameIdHash.Add(run.DisplayName, run.ID)
             ' Width in pixels for the list box font, converted to Integer before it is compared
             ' with the running maximum.
-            stringSize = CType(_runListBox.CreateGraphics.MeasureString(run.DisplayName, _runListBox.Font).Width, Integer)
+            Using g As Graphics = _runListBox.CreateGraphics
+                stringSize = CType(g.MeasureString(run.DisplayName, _runListBox.Font).Width, Integer)
+            End Using
             'Remember the maxlength
             If stringSize > maxWidth Then maxWidth = stringSize
         Next
@@ -434,7 +435,9 @@ Public Class RunPropertyForm
             ' right by the heading's measured width so the name follows it directly.
             _runNameLabel.Text = _itemType.ToString() & ":"
             'Calculate length of run description
-            stringWidth = CType(Math.Ceiling(_runNameLabel.CreateGraphics().MeasureString(_runNameLabel.Text, _runNameLabel.Font).Width), Integer)
+            Using g As Graphics = _runNameLabel.CreateGraphics()
+                stringWidth = CType(Math.Ceiling(g.MeasureString(_runNameLabel.Text, _runNameLabel.Font).Width), Integer)
+            End Using
             'Since runlistlabel is baselined, we must alter its left-coord
             _nameLabel.Left = _runNameLabel.Left + stringWidth
             _runNameLabel.Width = stringWidth
@@ -750,9 +753,8 @@ Public Class RunPropertyForm
 
     Private Sub _listViewEditTextbox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles _listViewEditTextbox.TextChanged
         Try
-            ' _editedColumn is set only when a cell is opened by a click, not by keyboard
-            ' navigation.
-            If _editedColumn = 2 Then
+            ' The list view's edited sub-item follows both clicks and keyboard navigation.
+            If _curvesListViewEx.LastEditedSubItem = _CURVE_LIGAND_CONCENTRATION_COLUMN Then
                 CheckNumericInput(_listViewEditTextbox)
             End If
         Catch ex As Exception
@@ -834,7 +836,7 @@ Public Class RunPropertyForm
 
     ''' <summary>
     ''' Opens the shared text box editor over the clicked cell, except in the Source column (4), and
-    ''' records the column for the numeric check.
+    ''' records the column.
     ''' </summary>
     Private Sub _curvesListViewEx_OnSubItemClicked(ByVal sender As Object, ByVal e As SubItemEventArgs) Handles _curvesListViewEx.OnSubItemClicked
         Try
@@ -907,6 +909,9 @@ Public Class RunPropertyForm
 
     Private Sub _okButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _okButton.Click
         Me.DialogResult = System.Windows.Forms.DialogResult.OK
+        If Not Me.Modal Then
+            Me.Close()
+        End If
     End Sub
 
 #Region "Combobox color stuff"
