@@ -61,7 +61,7 @@ Public Class SummaryForm
         'This call is required by the Windows Form Designer.
         InitializeComponent()
         _summaryItem = summary
-        _summaryTabPage.Size = Me.Size
+        _summaryTabPage.Size = tabPageSize
         'Add any initialization after the InitializeComponent() call
 
         Initalize()
@@ -87,6 +87,10 @@ Public Class SummaryForm
         _resultListView.BeginUpdate()
 
         selectedItems = _resultListView.SelectedItems
+        Dim selectedNames As New ArrayList
+        For Each listViewItem In selectedItems
+            selectedNames.Add(listViewItem.Text)
+        Next
 
         ' Clears the whole list, headers included, and rebuilds the column indexes and captions.
         ' The log or linear caption state therefore always matches the values written below.
@@ -153,8 +157,8 @@ Public Class SummaryForm
             _resultListView.Items.Add(listViewItem)
         Next
 
-        For Each listViewItem In selectedItems
-            If _resultListView.Items.Contains(listViewItem) Then
+        For Each listViewItem In _resultListView.Items
+            If selectedNames.Contains(listViewItem.Text) Then
                 listViewItem.Selected = True
             End If
         Next
@@ -213,7 +217,7 @@ Public Class SummaryForm
 
             _onOffRateMapButton.Visible = True
 
-            _resultListView.Width = _resultListView.Left + _onOffRatePanel.Left
+            _resultListView.Width = _onOffRatePanel.Left - _resultListView.Left
             _addRowButton.Visible = True
             _removeRowButton.Visible = True
         Else
@@ -230,7 +234,7 @@ Public Class SummaryForm
             _showMapButton.Visible = True
             _showMapButton.Top = 3
             _showMapButton.Left = 3
-            _resultListView.Width = _resultListView.Left + _imagePanel.Left
+            _resultListView.Width = _imagePanel.Left - _resultListView.Left
         Else
             _summaryItem.ShowIMapData = False
         End If
@@ -705,8 +709,8 @@ Public Class SummaryForm
 
     ''' <summary>
     ''' Changing ka max limits ka min to the decades strictly below it. With max 1e5, the min list
-    ''' becomes 1e1 to 1e4. A previous min that is still listed stays selected; otherwise itemIndex
-    ''' stays -1 and the selection is cleared.
+    ''' becomes 1e1 to 1e4. A previous min that is still listed stays selected; otherwise the lowest
+    ''' listed decade is selected and stored as the min.
     ''' </summary>
     Private Sub _kaMaxComboBox_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _kaMaxComboBox.SelectedIndexChanged
         Dim currentMinItem As String = ""
@@ -732,6 +736,10 @@ Public Class SummaryForm
                 newItemIndex += 1
             Next
 
+            If itemIndex = -1 AndAlso newItemIndex > 0 Then
+                itemIndex = 0
+                _summaryItem.ScaleYMin = _kaMinComboBox.Items(0)
+            End If
             _kaMinComboBox.SelectedIndex = itemIndex
 
             _initiating = False
@@ -803,6 +811,10 @@ Public Class SummaryForm
                 newItemIndex += 1
             Next
 
+            If itemIndex = -1 AndAlso newItemIndex > 0 Then
+                itemIndex = 0
+                _summaryItem.ScaleXMin = _kdMinComboBox.Items(0)
+            End If
             _kdMinComboBox.SelectedIndex = itemIndex
 
             _initiating = False
@@ -861,6 +873,7 @@ Public Class SummaryForm
                 _summaryItem.IMAinGUI.AddUndo(_UNDO_ADD_ON_OFF_RATE_DATA)
                 _summaryItem.AddOnOffRateData(addOnOffDataForm.OnOffRateData)
             End If
+            addOnOffDataForm.Dispose()
             _summaryItem.Update()
             PopulateResultTable()
             _summaryItem.IMAinGUI.PopulateOverviewGUI()
