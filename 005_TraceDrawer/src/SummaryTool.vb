@@ -989,10 +989,10 @@ Public Class SummaryTool
                 Return myCurve
             End If
         Next
-        ' In rate-map mode, a name that is not found still returns myCurve, which is then the last
-        ' curve visited (or Nothing for an empty list), and the base curves are never searched.
+        ' In rate-map mode, a name that is not found returns Nothing, and the base curves are never
+        ' searched.
         If _showOnOffRateMap Then
-            Return myCurve
+            Return Nothing
         End If
 
         'And then the standard evaluation
@@ -1337,6 +1337,7 @@ Public Class SummaryTool
         Else
             MyBase.RemoveArrow(arrow)
         End If
+        _isDirty = True
     End Sub
 
     Public Overrides Sub RemoveTextBox(ByVal textBox As ChartTextBox)
@@ -1348,6 +1349,7 @@ Public Class SummaryTool
         Else
             MyBase.RemoveTextBox(textBox)
         End If
+        _isDirty = True
     End Sub
 
 
@@ -1773,6 +1775,7 @@ Public Class SummaryTool
                                       Brushes.White, 65, 5)
 
             End If
+            myGraphics.Dispose()
             ' The titled bitmap is kept in _images, and the tile built below wraps this same
             ' object.
             _images.Add(value)
