@@ -266,7 +266,7 @@ Public Class UndoHandler : Implements IDisposable
             retval = True
         End If
         ' Re-do offcourse
-        If _currentState = _stateList.Count - 1 Then
+        If retval AndAlso _currentState = _stateList.Count - 1 Then
             RemoveLast()
         End If
         Return retval
