@@ -291,8 +291,8 @@ Partial Public Class RMath
                     Exit For
                 End If
             End If
-            ' Reports progress once for every pass that was not ended by the stall test.
-            odeRaiseProgressEvent("Working with iteration", "Inms" & i.ToString, True)
+            ' When doRaiseEvent is set, reports progress once for every pass that was not ended by the stall test.
+            If doRaiseEvent Then odeRaiseProgressEvent("Working with iteration", "Inms" & i.ToString, True)
         Next
         Return extdist
     End Function
