@@ -423,9 +423,14 @@ Partial Public Class RMath
             Next
         Else
             For jj = 0 To _bestX.Length - 1
-                deriv_fh = (f1vect(jj) - h) / DERFRACSTEP
-                deriv_f2h = (f2vect(jj) - h) / (2 * DERFRACSTEP)
-                second_deriv = (f2vect(jj) - f1vect(jj)) / DERFRACSTEP
+                If (Array.IndexOf(indexOfKon, jj) >= 0) Then
+                    dh = perc_step
+                Else
+                    dh = DERFRACSTEP
+                End If
+                deriv_fh = (f1vect(jj) - h) / dh
+                deriv_f2h = (f2vect(jj) - h) / (2 * dh)
+                second_deriv = (f2vect(jj) - f1vect(jj)) / dh
                 _dX(jj) = (deriv_fh + deriv_f2h + second_deriv) / 3
             Next
         End If
