@@ -223,6 +223,7 @@ Partial Public Class RMath
         For Each o As Object In curveAL
             Dim currentCurve As CurveXYC = CType(o, CurveXYC)
             useAnalytic(curvecounter) = False
+            j = 0
             'Find first C Element larger than 0
             For i = 0 To currentCurve.y.Length - 1
                 ' Leading zero or negative concentrations are skipped; j becomes the start of the
@@ -311,11 +312,13 @@ Partial Public Class RMath
                 ' If no change is found, the segment runs to the last point.
                 If i = crv.x.Length - 1 Then curE = i
             Next
-            ' The first point after a boundary is always kept.
-            ldX(ldcounter) = crv.x(currentE1)
-            ldY(ldcounter) = crv.y(currentE1)
-            ldC(ldcounter) = crv.c(currentE1)
-            ldcounter += 1
+            ' The first point after a boundary is kept unless it is itself the next boundary.
+            If curE > currentE1 Then
+                ldX(ldcounter) = crv.x(currentE1)
+                ldY(ldcounter) = crv.y(currentE1)
+                ldC(ldcounter) = crv.c(currentE1)
+                ldcounter += 1
+            End If
             currentE1 += 1
             Dim w As Double
             Dim v As Double
