@@ -57,7 +57,7 @@ Partial Public Class RMath
             If (Me._fitFunction = targetfcn.KineticsOneOne Or Me._fitFunction = targetfcn.KineticsOneOneDissociationOnly) Then
                 ' Kinetic models use their own routines and return here without running the loop
                 ' below; exceptions from these first two reach the outer Catch and set _abortMsg,
-                ' while the later branches show them in a message box instead.
+                ' while the later branches show them in a message box and then set it themselves.
                 FitAsyncClassicKinetics()
                 Return
             ElseIf (Me._fitFunction = targetfcn.KineticsOneOneDL) Then
@@ -68,6 +68,7 @@ Partial Public Class RMath
                     FitAsyncKinetics()
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    _abortMsg = "Aborted by exception" & vbCrLf & ex.ToString
                 End Try
                 Return
             ElseIf (Me._fitFunction = targetfcn.ReverseKineticsOneOne Or Me._fitFunction = targetfcn.ReverseKineticsOneTwo) Then
@@ -76,6 +77,7 @@ Partial Public Class RMath
                     FitAsyncReverseKinetics(False)
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    _abortMsg = "Aborted by exception" & vbCrLf & ex.ToString
                 End Try
                 Return
             ElseIf (Me._fitFunction = targetfcn.ReverseKineticsOneOneFlexT Or Me.FitFunction = targetfcn.ReverseKineticsOneTwoFlexT) Then
@@ -83,6 +85,7 @@ Partial Public Class RMath
                     FitAsyncReverseKinetics(True)
                 Catch ex As Exception
                     MsgBox(ex.ToString)
+                    _abortMsg = "Aborted by exception" & vbCrLf & ex.ToString
                 End Try
                 Return
             End If
@@ -209,12 +212,14 @@ Partial Public Class RMath
                 RaiseEvent Finished(_hasConverged, "Fitting procedure did not converge")
             End If
         Catch ex As Threading.ThreadAbortException
-            ' These handlers neither clear _isInProgress nor raise Finished; only _abortMsg
+            ' This handler neither clears _isInProgress nor raises Finished; only _abortMsg
             ' records why the fit stopped.
             _abortMsg = "Aborted by user"
             Exit Sub
         Catch ex As Exception
             _abortMsg = "Aborted by exception" & vbCrLf & ex.ToString
+            _isInProgress = False
+            _hasConverged = False
             Exit Sub
         End Try
     End Sub
@@ -347,7 +352,7 @@ Partial Public Class RMath
         For i = 0 To _bestX.Length - 1
             ' Each probe starts from a fresh copy of _bestX, so only slot i differs.
             _bestX.CopyTo(deltaX, 0)
-            If Abs(deltaX(i)) < ISZERO Then deltaX(i) = Sign(deltaX(i)) * ISZERO
+            If Abs(deltaX(i)) < ISZERO Then deltaX(i) = If(deltaX(i) < 0, -ISZERO, ISZERO)
             deltaX(i) = deltaX(i) * (1 + frac)
             vectorIntoArgument(myFitArg, deltaX)
             newY = TargetFcnSsqr(myFitArg, myCurveArrayList)
