@@ -187,7 +187,7 @@ Partial Public Class RMath
         ' If the loop ended before any density switch, through abort or the 5000 limit, the switch
         ' happens here, so the final solve uses the same setting as a converged fit.
         If justStarted Then _odeS.LowToHighDensity()
-        _odeS.odeSolveOnce(_bestX)
+        _bestSsqr = _odeS.odeSolveOnce(_bestX)
         ' Both curve lists are rebuilt inside one lock, so code that locks the same object never
         ' sees one list updated and the other not.
         SyncLock _lockObject
@@ -226,13 +226,14 @@ Partial Public Class RMath
         Dim BIoptimize(_bestX.Length - 1), niets As Double
         odeConvertXtoFA(_myFitArg, _fitCrvs, _bestX, _errVec)
         ' The positions come from the first fit argument named FITARG_KIN_ONEONE_MTL_kt.
-        For i = 0 To _myFitArg.Length
+        For i = 0 To _myFitArg.Length - 1
             If _myFitArg(i).name.Equals(FITARG_KIN_ONEONE_MTL_kt) Then
                 ReDim var(_myFitArg(i).VariableIndices.Length - 1)
                 _myFitArg(i).VariableIndices.CopyTo(var, 0)
                 Exit For
             End If
         Next
+        If var Is Nothing Then var = New Integer() {}
         'optimize BI
         For count = 1 To 3
             Call odeDOEonlyOnOffBmax(5, 0.01)
@@ -408,7 +409,7 @@ Partial Public Class RMath
         Dim reason As Boolean = False
         Dim count, count2, type As Integer
         Dim ssqr1toDL, oldSsqr As Double
-        Dim stepCHI2 As Double
+        Dim stepCHI2 As Double = Double.MaxValue
         Dim bestX_current(_bestX.Length - 1) As Double
         Dim bestX_loop(_bestX.Length - 1) As Double
         Dim bestX_1to1(_bestX.Length - 1) As Double
@@ -572,7 +573,7 @@ Partial Public Class RMath
         Dim bestX_current(_bestX.Length - 1) As Double
         Dim bestX_loop(_bestX.Length - 1) As Double
         Dim bestX_1to1(_bestX.Length - 1) As Double
-        Dim stepCHI2 As Double
+        Dim stepCHI2 As Double = Double.MaxValue
         Dim bestX_real(_bestX.Length - 1) As Double
         Dim starttime As DateTime = Now
 
