@@ -282,7 +282,7 @@ Partial Public Class RMath
                 ' Blocks start every five points while a full block fits. Example: 23 points give
                 ' blocks at 0, 5, 10 and 15. Points 20 to 22 keep a residual of 0, and these zeros
                 ' still take part in the sort below.
-                For ix As Integer = 0 To thiscrv.y.Length - 1 - avgincr Step avgincr
+                For ix As Integer = 0 To thiscrv.y.Length - avgincr Step avgincr
                     Dim avg As Double = 0
                     For jx As Integer = 0 To avgincr - 1
                         avg += thiscrv.y(ix + jx)
@@ -654,6 +654,7 @@ Partial Public Class RMath
                 If _allowNegBI Then
                     dblSSQ = _odeS.odeBIoptimize(_bestX, tpla)
                     tpla.CopyTo(_bestX, 0)
+                    _bestSsqr = dblSSQ
                     bigqnindex = i
                 Else
                     odeMakeDOEstep(True, 1, 0.1, 100)
@@ -776,7 +777,7 @@ fitaborted:
             _odeS.LowToHighDensity()
         End If
 
-        _odeS.odeSolveOnce(_bestX)
+        _bestSsqr = _odeS.odeSolveOnce(_bestX)
 
         SyncLock _lockObject
             ' The display curves are replaced while holding _lockObject, so other code locking the
@@ -808,6 +809,7 @@ fitaborted:
             Reslt = FPX
         Next
 
+        success = _hasConverged
         Return (success)
     End Function
 
