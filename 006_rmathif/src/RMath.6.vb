@@ -252,7 +252,7 @@ Partial Public Class RMath
         If UseLowDensityFit Then
             _odeS.LowToHighDensity()
         End If
-        _odeS.odeSolveOnce(_bestX)
+        _bestSsqr = _odeS.odeSolveOnce(_bestX)
 
 
         SyncLock _lockObject
@@ -485,7 +485,7 @@ Partial Public Class RMath
         If UseLowDensityFit Then
             _odeS.LowToHighDensity()
         End If
-        _odeS.odeSolveOnce(_bestX)
+        _bestSsqr = _odeS.odeSolveOnce(_bestX)
         SyncLock _lockObject
             _displayCrvs = odeTargetFcnCrv(_fitCrvs)
         End SyncLock
@@ -649,6 +649,29 @@ Partial Public Class RMath
                 End If
             Next
         Next
+        CurrentStartTime(0) = BestStartTime
+        _odeS.setFirstTimeStart(CurrentStartTime)
+        currentX.CopyTo(_bestX, 0)
+        _bestSsqr = _odeS.odeSolveOnce(_bestX)
+        SyncLock _lockObject
+            _displayCrvs = odeTargetFcnCrv(_fitCrvs)
+        End SyncLock
+        odeRaiseProgressEvent("Wrapping up fitting procedure...", "p2_final", False, True)
+        odeErrorEstimate()
+        odeConvertXtoFA(_myFitArg, _fitCrvs, _bestX, _errVec)
+        _isInProgress = False
+        AddUnitToFitarguments()
+        Dim fp As FitPerformance
+        fp = CType(_fitProgress.Item(_fitProgress.Count - 1), FitPerformance)
+        If Not _doAbort Then
+            _hasConverged = True
+            RaiseEvent Finished(_hasConverged, "Fitting procedure did converge | TimeForFit: " & _
+                                      fp.time.TotalSeconds.ToString("0.000") & " s ")
+        Else
+            _hasConverged = False
+            RaiseEvent Finished(_hasConverged, "Fitting procedure did not converge| TimeForFit: " & _
+                                      fp.time.TotalSeconds.ToString("0.000") & " s ")
+        End If
 
     End Function
     ''' <summary>
