@@ -370,6 +370,7 @@ Partial Public Class RMath
           myTestIndex(k) = onlyNonBI(onlyNonBI.Length - 1 - k)
         Next
         ReDim Preserve onlyNonBI(onlyNonBI.Length - step2ndorder - 1)
+        getDOEaddTable(step2ndorder, DOE2nd, steplen)
         odeTestDOEnonBItable(DOE2nd, myTestIndex, tempSteps, True, freezeBI, stopWhenBetterThan)
         newLeng -= step2ndorder
         If AllowSingle And i = 0 Then
