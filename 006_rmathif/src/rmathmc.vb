@@ -222,7 +222,7 @@ Partial Public Class RMath
                 Next indexJ
                 ' The diagonal uses products of DerivativeList entries from the most recent
                 ' LMjacobianDP call, not probe data.
-                ssqrListDiagonalExcluded(indexI, indexI) = DerivativeList(_nonBIIx(indexI)) * DerivativeList(indexI)
+                ssqrListDiagonalExcluded(indexI, indexI) = DerivativeList(_nonBIIx(indexI)) * DerivativeList(_nonBIIx(indexI))
             Next indexI
 
             ' Pass 0 uses the probe matrix alone. Passes 1 and 2 recompute the gradient at the
@@ -259,9 +259,9 @@ Partial Public Class RMath
                 ' direction built from the ISZERO substitutions.
                 MatrixInverse(Hessian, Hinvers)
 
-                ' GSdirection is reallocated to DerivativeList's length, the full parameter count.
-                ' Only its first P entries receive products; the rest stay zero.
-                MatrixTimesVector(Hinvers, DerivativeList, GSdirection)
+                ' GSdirection is reallocated to StepListX's length, the varied count P, and holds
+                ' one product per varied position.
+                MatrixTimesVector(Hinvers, StepListX, GSdirection)
 
 
                 ' Anchor of the line search: every step is measured from this copy of _bestX, even
@@ -286,9 +286,9 @@ Partial Public Class RMath
                     For indexI As Integer = 0 To pDirection.Length - 1
                         ' Candidate = anchor − multiplier × direction. An anchor of 2.0, a
                         ' direction of 0.5 and a multiplier of 1.3 give 1.35.
-                        nextX(indexI) = bestCGstepList(indexI) - gradient * GSdirection(indexI)
+                        nextX(indexI) = bestCGstepList(indexI) - gradient * pDirection(indexI)
 
-                        logStr &= (-gradient * GSdirection(indexI)).ToString("0.0000000") & " "
+                        logStr &= (-gradient * pDirection(indexI)).ToString("0.0000000") & " "
 
 
                     Next indexI
