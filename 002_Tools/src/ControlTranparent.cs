@@ -68,7 +68,8 @@ namespace Tools
 
 			Color topselect = _copy.GetPixel(0,0);
 
-			pevent.Graphics.DrawImage(_copy, _copy.Width, 0, _copy.Width, _copy.Height);
+			pevent.Graphics.DrawImage(_copy, 0, 0, _copy.Width, _copy.Height);
+			_copy.Dispose();
 		}
 	}
 }
