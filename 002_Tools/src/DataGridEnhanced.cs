@@ -357,6 +357,8 @@ namespace Tools
 							// row object itself is the drag data that OnDragDrop reads back.
 							ddreturn = this.DoDragDrop(
 								Rows[DragDropSourceIndex], DragDropEffects.Copy | DragDropEffects.Move);
+							DragDropCurrentIndex=-1;
+							this.Invalidate();
 						}
 					}
 				}
@@ -432,7 +434,8 @@ namespace Tools
 			// only supporting column header selection and row header
 			// selection drag and drop
 			// find column location in collection where dropped
-			if(drgevent.Data.GetDataPresent(typeof(DataGridViewRow)))
+			if(drgevent.Data.GetDataPresent(typeof(DataGridViewRow))
+				|| (DragDropType==0 && drgevent.Data.GetDataPresent(Columns[DragDropSourceIndex].GetType())))
 			{
 				if(this.AllowDrop)
 				{
@@ -463,7 +466,7 @@ namespace Tools
 
 								// remove source column from column collection
 								DragDropColumn = Columns[DragDropSourceIndex];
-								DragDropColumnCellValue = new object[RowCount-1];
+								DragDropColumnCellValue = new object[RowCount];
 								// copy row values from cell values from source row
 								// before removal
 								for(int loop=0; loop<RowCount; loop++)
@@ -557,6 +560,8 @@ namespace Tools
 									}
 								else
 										Rows.RemoveAt(DragDropSourceIndex);
+									if (DragDropSourceIndex < DragDropTargetIndex)
+										DragDropTargetIndex--;
 								}
 								// select the moved row and set focus to it so don't 
 								// lose user line of sight
@@ -617,6 +622,7 @@ namespace Tools
 							e.CellBounds.Top,
 							e.CellBounds.Left - 1,
 							e.CellBounds.Bottom);
+						selectedBorderPen.Dispose();
 
 					}
 				}
@@ -641,6 +647,7 @@ namespace Tools
 						e.Graphics.DrawLine(selectedBorderPen,
 							new Point(e.CellBounds.Left,e.CellBounds.Top - 1),
 							new Point(e.CellBounds.Right,e.CellBounds.Top - 1));
+						selectedBorderPen.Dispose();
 					}
 				}
 			}
