@@ -62,7 +62,10 @@ namespace Tools
 			{
 				relativePath.Append(relativeDirectories[index] + "\\");
 			}
-			relativePath.Append(relativeDirectories[relativeDirectories.Length - 1]);
+			if (lastCommonRoot < relativeDirectories.Length - 1)
+			{
+				relativePath.Append(relativeDirectories[relativeDirectories.Length - 1]);
+			}
 
 			return relativePath.ToString();
 		}
