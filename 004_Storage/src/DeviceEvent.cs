@@ -177,7 +177,7 @@ namespace Storage
                 // Stored IDs are zero-based but shown one-based: {0,2} becomes "1,3,", and the
                 // next line drops the trailing comma to give "1,3".
                 for (int i = 0; i < dev.ChanID.Length; i++) chList = chList + (1 + dev.ChanID[i]).ToString() + ",";
-                chList = chList.Substring(0, chList.Length - 1);
+                if (chList != "") chList = chList.Substring(0, chList.Length - 1);
             }
             return chList;
         }
@@ -365,7 +365,7 @@ namespace Storage
 						switch (devEvString)
 						{
 							case DevEvStrig.Volume:
-								DevEvString = devInj.Volume.ToString() + " " + devInj.Volume.ToString() + devInj.Concentration +" "+ devInj.ConcentrationUnit;
+								DevEvString = devInj.Volume.ToString() + " " + devInj.VolumeUnit;
 								break;
 
 							case DevEvStrig.Samplename:
