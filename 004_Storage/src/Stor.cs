@@ -1038,7 +1038,7 @@ namespace Storage
         }
         public String getColumnName(int channel, int parameter, Boolean ForDisp)
         {
-            if(ForDisp)return getParUnit(parameter) + " [" + getParUnit(parameter) + "] on " + this.ChanNames[channel];
+            if(ForDisp)return getParName(parameter) + " [" + getParUnit(parameter) + "] on " + this.ChanNames[channel];
             else return parameter.ToString() + "_" + channel.ToString();
         }
 
@@ -1266,7 +1266,7 @@ namespace Storage
                         int c = evInjCounter.Count;
                         for (int i = 0; i < c; i++)
                         {
-                            String tag = (String)titles[i] + "\t" + (String)evKonc[i] + "\t" + (String)evParams[i] + "\t" + (String)evKoncUnits[i] + "\t" + (String)evInjCounter[i] + "\t" + (String)evInjTime[i] + "\t" + (String)evTime[i];
+                            String tag = (String)titles[titles.Count - c + i] + "\t" + (String)evKonc[i] + "\t" + (String)evParams[i] + "\t" + (String)evKoncUnits[i] + "\t" + (String)evInjCounter[i] + "\t" + (String)evInjTime[i] + "\t" + (String)evTime[i];
                             Tools.Tools.WriteTextLine(fStream, tag + "\r\n");
                         }
                     }
@@ -1281,6 +1281,7 @@ namespace Storage
             catch (Exception x)
             {
                 Trace.TraceError("Error /hjksyo5/ by saving data into textfile {0} : {1}", fName, x.Message);
+                MessageBox.Show(x.Message, "Error :", MessageBoxButtons.OK, MessageBoxIcon.Hand);
             }
             Cursor.Current = Cursors.Default;
     }
@@ -1494,6 +1495,7 @@ namespace Storage
             catch (Exception x)
             {
                 Trace.TraceError("Error /hjksyo5/ by saving data into textfile {0} : {1}", fName, x.Message);
+                MessageBox.Show(x.Message, "Error :", MessageBoxButtons.OK, MessageBoxIcon.Hand);
             }
             finally
             {
@@ -1968,6 +1970,12 @@ namespace Storage
                     Data.MultiFactor.Clear();
                 }
 
+                if (this.Head.ParCount != newSampCount)
+                {
+                    Trace.TraceError("Error /;lsad890/ in AddChannel : givent count of parameters are not equal to assay");
+                    return -1;
+                }
+
                 Header.ChanCount++;
                 String newKanName = String.Format(formatString, Header.ChanCount);
 
@@ -1990,12 +1998,6 @@ namespace Storage
                 vis.Ch2 = -1;
                 vis.OperationCode = -1;
                 Data.virtChannelAssignment.Add(vis);
-
-                if (this.Head.ParCount != newSampCount)
-                {
-                    Trace.TraceError("Error /;lsad890/ in AddChannel : givent count of parameters are not equal to assay");
-                    return 0;
-                }
 
                 for (int i = 0; i < Head.ParCount; i++)
                 {
@@ -2040,6 +2042,8 @@ namespace Storage
                 Header.ChanNotes = GetAlistRemove(Header.ChanNotes, Channel);
                 Header.ChanTags = GetAlistRemove(Header.ChanTags, Channel);
                 Header.ChanColors = GetAlistRemove(Header.ChanColors, Channel);
+                if (Header.ChanDetectionSpot != null) Header.ChanDetectionSpot = GetAlistRemove(Header.ChanDetectionSpot, Channel);
+                if (Header.ChanDetectionSpotID != null) Header.ChanDetectionSpotID = GetAlistRemove(Header.ChanDetectionSpotID, Channel);
                 Header.ChanCount--;
 
                 //De-selektuje události na daném kanálu 
@@ -2049,7 +2053,9 @@ namespace Storage
                     if (ev.ChanID != null)
                     {
                         ArrayList a = new ArrayList();
-                        for (int y = 0; y < ev.ChanID.Length; y++) if (ev.ChanID[y] < Header.ChanCount) a.Add(ev.ChanID[y]);
+                        for (int y = 0; y < ev.ChanID.Length; y++)
+                            if (ev.ChanID[y] < Channel) a.Add(ev.ChanID[y]);
+                            else if (ev.ChanID[y] > Channel && ev.ChanID[y] - 1 < Header.ChanCount) a.Add(ev.ChanID[y] - 1);
                         ev.ChanID = new Int32[a.Count];
                         a.CopyTo(ev.ChanID);
                         Header.DeviceEvents[x] = ev;
@@ -2065,7 +2071,9 @@ namespace Storage
             if (dss.selChannels != null)
             {
                 ArrayList sC = new ArrayList();
-                for (int i = 0; i < dss.selChannels.Count; i++) if ((int)dss.selChannels[i] < Header.ChanCount) sC.Add(dss.selChannels[i]);
+                for (int i = 0; i < dss.selChannels.Count; i++)
+                    if ((int)dss.selChannels[i] < Channel) sC.Add(dss.selChannels[i]);
+                    else if ((int)dss.selChannels[i] > Channel && (int)dss.selChannels[i] - 1 < Header.ChanCount) sC.Add((int)dss.selChannels[i] - 1);
                 dss.selChannels = sC;
                 this.DataSettingCriteria = dss;
             }
@@ -2103,7 +2111,8 @@ namespace Storage
             IFormatter formatter = new BinaryFormatter();
             try
             {
-                FileStream ss = new FileStream(fName, FileMode.Open, FileAccess.Read, FileShare.None);
+                using (FileStream ss = new FileStream(fName, FileMode.Open, FileAccess.Read, FileShare.None))
+                {
                 AssayAllDataHash tmpData = (AssayAllDataHash)formatter.Deserialize(ss); //AssayAllData.Extension
                 functionReturnValue = true;
                 StringComparer comparer = StringComparer.OrdinalIgnoreCase;
@@ -2130,6 +2139,7 @@ namespace Storage
                 }
                 ss.Close();
                 ss.Dispose();
+                }
             }
             catch (Exception e1)
             {
@@ -2141,7 +2151,8 @@ namespace Storage
                 formatter = new BinaryFormatter();
                 try
                 {
-                    FileStream ss = new FileStream(fName, FileMode.Open, FileAccess.Read, FileShare.None);
+                    using (FileStream ss = new FileStream(fName, FileMode.Open, FileAccess.Read, FileShare.None))
+                    {
                         this.SetAssayData((AssayAllData)formatter.Deserialize(ss));
                         Trace.TraceInformation("File {0}, version {1},\n loaded succesfuly into new structure AssayAllData", fName, Header.Version);
                         if (Header.DeviceEvents == null) //<20090325
@@ -2152,6 +2163,7 @@ namespace Storage
                         functionReturnValue = true;
                         ss.Close();
                         ss.Dispose();                        
+                    }
                 }
                 catch(Exception e2){
                     functionReturnValue = false;
@@ -2163,7 +2175,8 @@ namespace Storage
                 AssayData aData = new AssayData();
                 formatter = new BinaryFormatter();
                 try {
-                    FileStream ss = new FileStream(fName, FileMode.Open, FileAccess.Read, FileShare.None);
+                    using (FileStream ss = new FileStream(fName, FileMode.Open, FileAccess.Read, FileShare.None))
+                    {
                         lock (lObject) { aData = (AssayData)formatter.Deserialize(ss); }
 
                         // Set new properties
@@ -2188,6 +2201,7 @@ namespace Storage
                         functionReturnValue = true;
                         ss.Close();
                         ss.Dispose();
+                    }
                 }
                 catch (Exception e3) {
                     functionReturnValue = false;
@@ -2225,7 +2239,7 @@ namespace Storage
             }
             if(Data.ChanIsVirtual != null){
                 ArrayList chV = (ArrayList)this.Data.ChanIsVirtual;
-                for (int i = 0; i < chV.Count; i++) {
+                for (int i = chV.Count - 1; i >= 0; i--) {
                     if ((Boolean)chV[i]) RemoveChannel(i);
                 }
             }
@@ -2403,7 +2417,7 @@ namespace Storage
                                                DeviceEvent.getEventString(de, DevEvStrig.Everything), chNr);
                         };
                     }
-                if(de.CtrlID!=null)
+                if(de.CtrlID!=null && de.ChanID!=null)
                     if (de.CtrlID.Length != de.ChanID.Length)        
                     {
                         haveChanndelsCheck = true;
@@ -2500,12 +2514,12 @@ namespace Storage
                 }
             }
             validateCalcData(Channel, false);
-            this.eDataChanged(DataChangeType.ZeroData);
+            this.raiseEdataChanged(DataChangeType.ZeroData);
         }
         public void ApplyConstantNew(int Channel, double OperandValue, ArithmeticOperation OperationArt)
         {
             ArrayList sampVals = new ArrayList();
-            sampVals.Add(((ArrayList)Data.SampVals[CP(Channel, 0)]));
+            sampVals.Add(new ArrayList((ArrayList)Data.SampVals[CP(Channel, 0)]));
             for (int par = 1; par < Header.ParCount; par++)
             {
                 int cp = CP(Channel, par);
@@ -2535,7 +2549,7 @@ namespace Storage
                 DeviceEvent.ExplicitChannels(ref dsE, Header.ChanCount);
                 if (dsE.ChanID.Contains(Channel))
                 {
-                    dsE.ChanID = dsE.ChanID.Concat(new[] { this.ChanCount - 1 }).ToArray();
+                    dsE.ChanID = dsE.ChanID.Concat(new[] { this.ChanCount }).ToArray();
                     Header.DeviceEvents[i] = dsE;
                 }
             }
@@ -2549,7 +2563,7 @@ namespace Storage
             dataSettingCriterial.selChannels.Add(this.ChanCount - 1);
             this.DataSettingCriteria = dataSettingCriterial;
 
-            this.eDataChanged(DataChangeType.Init);
+            this.raiseEdataChanged(DataChangeType.Init);
         }
         /// <summary>
         /// Aplikuje požadovanou operaci na dva parametry v jednom kanálu
@@ -2592,7 +2606,7 @@ namespace Storage
             }
             this.setChannelName(Channel1, getChannelName(Channel1) + "!");
             validateCalcData(Channel1, false);
-            this.eDataChanged(DataChangeType.Init);
+            this.raiseEdataChanged(DataChangeType.Init);
         }
         public void ApplyChannelNew(int Channel1, int Channel2, ArithmeticOperation OperationArt, PgBarIncDelegate PgBarIncCall)
         {
@@ -2654,7 +2668,7 @@ namespace Storage
             DataSettingStructure dataSettingCriterial = this.DataSettingCriteria;
             dataSettingCriterial.selChannels.Add(this.ChanCount - 1);
             this.DataSettingCriteria = dataSettingCriterial;
-            this.eDataChanged(DataChangeType.Init);
+            this.raiseEdataChanged(DataChangeType.Init);
         }
         private int getTimeIndexFirst(int Channel1, int Channel2)
         {
@@ -2782,12 +2796,13 @@ namespace Storage
                         {
                             DeviceEvent.DevEvStruct newEvent = new DeviceEvent.DevEvStruct();
                             newEvent = ev;
+                            newEvent.SampTime = ((DeviceEvent.DevEvStruct)Header.DeviceEvents[i]).SampTime;
                             newEvent.ChanID = new int[newEventChIDs.Count];
                             newEventChIDs.CopyTo(newEvent.ChanID);
                             changeEventIndexes.Add(newEvent);
                             ev.ChanID = new[] { Channel };
-                            Header.DeviceEvents[i] = ev;
                         }
+                        Header.DeviceEvents[i] = ev;
                     }
                 }
                 foreach (DeviceEvent.DevEvStruct evTmp in changeEventIndexes) Header.DeviceEvents.Add(evTmp);
@@ -2831,7 +2846,7 @@ namespace Storage
             lock (LockObject)
             {
                 int lastRecIndex = this.getSampCount(ch);
-                if (lastRecIndex > this.getSampCount(ch)) return -1;
+                if (lastRecIndex < count) return -1;
                 data = new Double[count];
 
                 int i = 0;
