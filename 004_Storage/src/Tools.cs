@@ -190,11 +190,11 @@ namespace Tools
 					{
 						pureFName = finfo.Name;
 						string ext = finfo.Extension;
-						// Cuts the name at the first place the extension text appears. "run.sdf"
+						// Cuts the extension off the end of the name. "run.sdf"
 						// with ".sdf" gives "run".
-						if(pureFName.IndexOf(ext) > 0)
+						if(ext.Length > 0 && pureFName.Length > ext.Length)
 						{
-							pureFName = pureFName.Substring(0, pureFName.IndexOf(ext));
+							pureFName = pureFName.Substring(0, pureFName.Length - ext.Length);
 						}
 					}
 				}
