@@ -290,7 +290,7 @@ namespace rmathmc
 			if (ix < 1)
                 return false;
 
-            if (ix > (sz-1))
+            if (ix >= (sz-1))
                 return false;
 
 			double[] local_xValues = _xValues;
@@ -496,6 +496,8 @@ namespace rmathmc
 		{
 			_INITSTEP = initstep;
 			_MAXSTEP = maxstep;
+			if (_TOLERANCE <= 0.0)
+				_TOLERANCE = 1e-5;
 		}
 		#endregion /*** SET INTEGRATION PROPERTIES ***/
 		#endregion /*** Calc 1:1 ***/
@@ -559,10 +561,10 @@ namespace rmathmc
 					_calcCValues[vecIx] = 0.0;
 					++vecIx;
 
-					if (vecIx + 2 == sz && concChanges[vecIx + 1] == 0.0)
+					if (vecIx + 1 == sz && concChanges[vecIx] == 0.0)
 					{
-						_calcyValues[vecIx + 1] = 0.0;
-						_calcCValues[vecIx + 1] = 0.0;
+						_calcyValues[vecIx] = 0.0;
+						_calcCValues[vecIx] = 0.0;
 						return true;
 					}
 				} while (_cValues[vecIx] == 0.0);
@@ -797,7 +799,7 @@ namespace rmathmc
 				_calcCValues[j] = conc;
 
 				++j;
-			} while (j <= sz);
+			} while (j < sz);
 
 			return true;
 		}
