@@ -509,7 +509,7 @@ namespace rmathmc
                         for (k = optIx; k > 0; k--)
                             curCrv = curCrv.nextCrv;
                     newValue = curCrv.getOptBI();
-                    outparam[i] = (x - newValue) / scale[i];
+                    outparam[i] = (x - newValue) / scale[runparamix[i]];
                 }
             }
             // A shifted value that fails the sign check scores 1.0E+20, so it is not kept unless
