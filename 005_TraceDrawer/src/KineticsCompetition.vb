@@ -342,6 +342,7 @@ Partial Public Class KineticsCompetition
       Dim i As Integer
 
       ' Store arguments Fit Arguments
+      If _arguments IsNot Nothing Then
       For Each fitArg As FitArgument In _arguments
         Dim argElem As Xml.XmlElement = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT)
         fitArgumentsElem.AppendChild(argElem)
@@ -360,6 +361,7 @@ Partial Public Class KineticsCompetition
         ' again.
         argElem.InnerText = sb.ToString.Trim
       Next
+      End If
 
       ' Store curve names
       Dim perSetIdElem As Xml.XmlElement = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT_PER_SET_ID)
