@@ -1254,7 +1254,7 @@ Public Class KineticsTabPageForm
         Catch ex As rmathif.RMathException
             _kineticsItem.IMainGUI.EnableGUI(True)
             ' Only an optimization error wrapping another RMathException is decoded, using the
-            ' inner exception's type. Other RMathException cases are left without a message here.
+            ' inner exception's type. Every other RMathException goes to OnException.
             If ex.Type = rmathif.RMathException.ExceptionType.InitiationFailed AndAlso Not ex.InnerException Is Nothing Then
                 If TypeOf ex.InnerException Is rmathif.RMathException Then
                     Dim rEX As rmathif.RMathException = CType(ex.InnerException, rmathif.RMathException)
@@ -1286,6 +1286,8 @@ Public Class KineticsTabPageForm
                 Else
                     OnException(ex)
                 End If
+            Else
+                OnException(ex)
             End If
         Catch ex As Exception
             OnException(ex)
