@@ -171,4 +171,21 @@ Public Class ProjectFileTests
         Assert.Contains("A1 fitted", fitted)
         Assert.Equal(fitted, results(back))
     End Sub
+
+    ''' <summary>
+    ''' A Kinetics competition item made on a run without curves has no fit arguments yet; Save As
+    ''' still writes the project.
+    ''' </summary>
+    <Fact>
+    Public Sub SaveAsKeepsACompetitionItemWithoutCurves()
+        Start()
+        Dim run As New Run("Empty", True, [Global]._preferences.ChartFontInfoClone, [Global]._preferences.ChartAxisInfoClone)
+        GetType(MainForm).GetMethod("AddRunListToCollection", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {New ArrayList From {run}})
+        AddEvaluation("Kinetics competition", run)
+        Dim saved As String = Path.Combine(_dir, "saved.ltv")
+        Click(_form._saveAsMenuItem, saved, "OK")
+
+        Assert.Empty(_messages)
+        Assert.Equal(saved, [Global]._runCollection.FileName)
+    End Sub
 End Class
