@@ -218,6 +218,19 @@ Public Class CompetitionReversedImapTests
     End Sub
 
     ''' <summary>
+    ''' Concentration determination fits each curve on its own: after a single-value (global)
+    ''' argument, a per-curve argument still starts the second curve from its own value.
+    ''' </summary>
+    <Fact>
+    Public Sub ConcentrationDeterminationStartsEachCurveFromItsOwnValue()
+        Start(LicenseCheck.CompanyIdentification.ReversedKinetics)
+        Dim args As FitArgument() = {New FitArgument("ka", FitArgument.FitArgumentType.Global, {200000.0}, False),
+                                     New FitArgument("conc", FitArgument.FitArgumentType.Local, {0.00000001, 0.00000003}, False)}
+        Dim copy As FitArgument() = New ReversedKinetics().CopyFitArguments(args, 1)
+        Assert.Equal({200000.0, 0.00000003}, copy.Select(Function(a) a.fitVariable.Single()).ToArray())
+    End Sub
+
+    ''' <summary>
     ''' The Interaction Map tool from imap_export.imp (behind the InteractionMap id): colour scale,
     ''' grayscale and log values, an automatic and a manual peak group clicked on the map, copy and
     ''' paste of the groups, and the "Open 3D viewer..." hand-over, which writes IMAP.imp to the temp
