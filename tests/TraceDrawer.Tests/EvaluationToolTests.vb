@@ -102,6 +102,34 @@ Public Class EvaluationToolTests
         grid.GetType().GetMethod("EndEdit", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(grid, {False})
     End Sub
 
+    ''' <summary>
+    ''' The concentration wizard: "Use curve property concentration" on the first curve's 100 s
+    ''' change and then Close asks to save, and Yes keeps the curve's own concentration.
+    ''' </summary>
+    <Fact>
+    Public Sub ConcentrationWizardKeepsAConcentrationTakenFromTheCurve()
+        Start()
+        Dim run As Run = AddSimulatedRun(RMath.targetfcn.KineticsOneOne,
+                                         {Local("ka", 2, 100000.0), Local("kd", 2, 0.001), Local("Bmax", 2, 100), Local("BI", 2, 0)},
+                                         0.00000001, 0.00000003)
+        Dim item As Kinetics = DirectCast(AddEvaluation("Kinetics evaluation", run), Kinetics)
+        Dim page As KineticsTabPageForm = Field(Of KineticsTabPageForm)(item, "_kineticsForm")
+        page._timeTextBox.Text = "100"
+        page._concentrationTextBox.Text = "1"
+        Click(page._addConcButton)
+        Click(page._wizardButton,
+              New Action(Of Form)(Sub(d)
+                                      Dim wizard As ConcentrationForm = DirectCast(d, ConcentrationForm)
+                                      Dim cell As Drawing.Rectangle = wizard._concentrationListView.Items(0).SubItems(2).Bounds
+                                      GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(wizard._concentrationListView, {New MouseEventArgs(MouseButtons.Right, 1, cell.X + 2, cell.Y + 2, 0)})
+                                      wizard._enterCurveConMenuItem.PerformClick()
+                                      wizard._cancelButton.PerformClick()
+                                  End Sub),
+              "Yes")
+        Assert.Equal({"Do you want to save the changes made?"}, _messages)
+        Assert.Equal(0.00000001, DirectCast(item.ConcentrationChanges("C0"), ArrayList).Cast(Of ConcentrationChange).Last().Concentration)
+    End Sub
+
     <Fact>
     Public Sub KineticsSettingsShowTheConfigDefaultsMoveScopesAndTakeTypedValues()
         Start()
