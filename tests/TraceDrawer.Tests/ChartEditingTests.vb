@@ -232,6 +232,19 @@ Public Class ChartEditingTests
     End Sub
 
     <Fact>
+    Public Sub RemovingTheSavedTextBoxLeavesTheProjectToBeSaved()
+        Start()
+        Assert.False([Global]._runCollection.IsDirty)
+        ' The "Start" text of project.ltv, at (12, 3)
+        Dim onText As PointF = Pixel(12, 3)
+        onText.X += 8
+        onText.Y -= 6
+        Choose(onText, "Remove &textbox")
+        Assert.Empty(CurrentRun().TextBoxes)
+        Assert.True([Global]._runCollection.IsDirty)
+    End Sub
+
+    <Fact>
     Public Sub ArrowIsAddedWithATenthOfTheSpanEditedAndRemoved()
         Start()
         Dim count As Integer = CurrentRun().Arrows.Count
