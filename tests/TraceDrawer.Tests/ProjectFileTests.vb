@@ -81,6 +81,19 @@ Public Class ProjectFileTests
     End Sub
 
     <Fact>
+    Public Sub OpenReadsAVersion1CurveInterval()
+        Start()
+        Dim old As String = Path.Combine(_dir, "old.ltv")
+        Dim xml As String = File.ReadAllText(_sample)
+        Dim at As Integer = xml.IndexOf("<CurveIntervals/>")
+        File.WriteAllText(old, xml.Remove(at, "<CurveIntervals/>".Length).Insert(at, "<CurveIntervals><CurveInterval Version=""1"" Name=""I"" Start=""0"" End=""20"" Curve=""A1"" Mean=""2"" NumberOfPoints=""3"" BaseInterval=""""/></CurveIntervals>"))
+        Click(_form._openMenuItem, old, "OK")
+        Assert.Empty(_messages)
+        Dim interval As CurveInterval = [Global]._runCollection("A").GetCurve("A1")("I")
+        Assert.Equal({1.0, 3.5}, {interval.MinValue, interval.MaxValue})
+    End Sub
+
+    <Fact>
     Public Sub MergeRenamesClashingRunsRefusesItselfAndUndoes()
         Start(_sample)
         Dim other As String = Copy("other.ltv")
