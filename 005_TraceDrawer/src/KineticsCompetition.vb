@@ -1505,8 +1505,6 @@ Partial Public Class KineticsCompetition
 
       Next
 
-    End If
-
     ' Calculate and add KD and KD error and Chi2
     UpdateResultsWithKD()
 
@@ -1515,6 +1513,7 @@ Partial Public Class KineticsCompetition
     For Each results In _kineticResults.Values
       results.Add(New Result("Chi2", _fitter.GetCHI2, unit))
     Next
+    End If
 
     ' The property setter, not the field, so the base can react to the change.
     IsDirty = True
