@@ -506,7 +506,7 @@ Public Class KineticsTabPageForm
         _modelComboBox.Enabled = enable
         _clearButton.Enabled = enable
         _fitButton.Enabled = enable
-        _residualsButton.Enabled = enable
+        _residualsButton.Enabled = enable AndAlso _kineticsItem.HasResults
     End Sub
     ''' <summary>
     ''' Every edit that changes the input data or the fit settings goes through here. It removes the
@@ -1061,6 +1061,7 @@ Public Class KineticsTabPageForm
             If disabled Then
                 MsgBox("It is not allowed to remove the curve start concentration", MsgBoxStyle.Information, "TraceDrawer")
             End If
+            ClearFittedDataAndUpdateGUI()
             ' The table is rebuilt and the marker recomputed, because removing changes can delete
             ' a whole row.
             PopulateConcentrationTable(False)
@@ -1095,6 +1096,7 @@ Public Class KineticsTabPageForm
                     _kineticsItem.ConcentrationChangeUpdate(curveInterval.Name, timePoint, curveInterval.LigandConcentration, False)
                 Next
             End If
+            ClearFittedDataAndUpdateGUI()
             PopulateConcentrationTable(False)
         Catch ex As Exception
             OnException(ex)
