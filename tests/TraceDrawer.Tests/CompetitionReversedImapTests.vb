@@ -284,4 +284,20 @@ Public Class CompetitionReversedImapTests
         Assert.Equal(tool.kaValues.Length, xml.SelectSingleNode("interactionMapData/ka").InnerText.Split(";"c).Count(Function(v) v.Trim() <> ""))
         Assert.Empty(_messages)
     End Sub
+
+    ''' <summary>
+    ''' With twelve peak groups, removing group 1 keeps the curves of groups 10 and 11, which move
+    ''' down to ids 9 and 10.
+    ''' </summary>
+    <Fact>
+    Public Sub RemovingAPeakGroupRenumbersTheTwoDigitGroups()
+        Start(LicenseCheck.CompanyIdentification.InteractionMap)
+        Click(New Action(Sub() GetType(MainForm).GetMethod("OpenRunWithProgressForm", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_form, {Path.Combine(AppContext.BaseDirectory, "data", "imap_export.imp")})))
+        Dim tool As InteractionMapTool = DirectCast([Global]._runCollection.CurrentRun, InteractionMapTool)
+        For i As Integer = 0 To 11
+            tool.CreatePeakGroupManual(i * 2, 0, 0)
+        Next
+        tool.RemovePeakGroup(1)
+        Assert.Equal({"A: Peak group 9", "B: Peak group 9", "A: Peak group 10", "B: Peak group 10"}, tool.GetPeakCurves("9").Concat(tool.GetPeakCurves("10")).Select(Function(c) c.Name))
+    End Sub
 End Class
