@@ -1,4 +1,5 @@
 using System.IO;
+using System.Runtime.Serialization.Formatters.Binary;
 using AppSettings;
 using Storage;
 using Xunit;
@@ -41,6 +42,20 @@ public class StorageTests
 		Assert.Equal(new[] { 0, 1 }, inject.ChanID);
 		Assert.Equal(1, inject.SampTime);
 		Assert.Equal("done", ((DeviceEvent.DevEvContentMessage)msg.Content).Message);
+	}
+
+	[Fact]
+	public void SdfFileOfTheEarlierStructureLoadsAfterTheFirstTryFails()
+	{
+		Stor s = new Stor();
+		s.Init(new[] { "Ch1" }, new[] { "Spr" }, new[] { "Hz" });
+		s.AddSample(new double[,] { { 0, 10 } });
+		string file = Path.GetTempFileName();
+		using (FileStream fs = File.Create(file)) new BinaryFormatter().Serialize(fs, s.GetAssayAllData());
+
+		Stor l = new Stor();
+		Assert.True(l.Load(file));
+		Assert.Equal(new object[] { "Ch1" }, l.ChanNames.ToArray());
 	}
 
 	[Fact]
