@@ -106,10 +106,10 @@ namespace rmathmc
 					_calcCValues[vecIx] = 0.0;
 					++vecIx;
 
-					if (vecIx + 2 == sz && concChanges[vecIx + 1] == 0.0)
+					if (vecIx + 1 == sz && concChanges[vecIx] == 0.0)
 					{
-						_calcyValues[vecIx + 1] = 0.0;
-						_calcCValues[vecIx + 1] = 0.0;
+						_calcyValues[vecIx] = 0.0;
+						_calcCValues[vecIx] = 0.0;
 						return true;
 					}
 				} while (_cValues[vecIx] == 0.0);
