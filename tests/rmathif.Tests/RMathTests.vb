@@ -134,6 +134,35 @@ Public Class RMathTests
     End Sub
 
     <Fact>
+    Public Sub ReverseFitWithStartTimeEndsWithFinished()
+        Dim curves = SimulatedOneToOne(0.00000001)
+        Dim args() As FitArgument = {Arg("conc", FitArgument.FitArgumentType.Global, 0.000000005), _
+            Arg("kd", FitArgument.FitArgumentType.Constant, 0.001), _
+            Arg("Bmax", FitArgument.FitArgumentType.Constant, 100.0), _
+            Arg("BI", FitArgument.FitArgumentType.Constant, 0.0), _
+            Arg("ka", FitArgument.FitArgumentType.Constant, 100000.0)}
+        Dim result = RunFit(New RMath("test"), args, curves, RMath.targetfcn.ReverseKineticsOneOneFlexT, False)
+        Assert.True(_finished)
+        Assert.InRange(Value(result, "conc"), 0.0000000097, 0.0000000103)
+    End Sub
+
+    <Fact>
+    Public Sub ShorterZeroConcentrationCurveIsPrepared()
+        Dim curves = SimulatedOneToOne(0.00000001)
+        Dim blank As New CurveXYC
+        blank.id = "blank"
+        For t As Integer = 0 To 500 Step 10
+            blank.Add(t, 0.0, 0.0)
+        Next
+        curves.Add(blank)
+        Dim args() As FitArgument = {Arg("ka", FitArgument.FitArgumentType.Global, 50000.0), _
+            Arg("kd", FitArgument.FitArgumentType.Global, 0.002), _
+            Arg("Bmax", FitArgument.FitArgumentType.Global, 80.0), _
+            Arg("BI", FitArgument.FitArgumentType.Constant, 0.0, 2)}
+        Assert.True(New RMath("test").FitPrepare(args, curves, RMath.targetfcn.KineticsOneOne, "RU"))
+    End Sub
+
+    <Fact>
     Public Sub TooFewPointsIsRefused()
         Dim crv As New CurveXYC
         For t As Integer = 0 To 3
