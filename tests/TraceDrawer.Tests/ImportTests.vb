@@ -163,6 +163,27 @@ Public Class ImportTests
         Assert.Equal({"Cy1 Ch1", "Cy1 Ch2"}, runs.Cast(Of Run).SelectMany(AddressOf Names).Take(2).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub IxsaNiaSdfWithTwoCycleEndsInARowGivesACycleForEach()
+        Licensed(LicenseCheck.CompanyIdentification.Jalsanix)
+        AppSettings.gSet.FileName = Path.GetTempFileName()
+        Dim stor As New Stor()
+        stor.Init({"Ch1", "Ch2"}, {"Spr"}, {"RU"})
+        stor.AddSample(New Double(,) {{0, 10}, {0, 20}})
+        stor.AddInjectionStartCycle("cycle", {0, 1})
+        stor.AddSample(New Double(,) {{1, 12.5}, {1, 19}})
+        stor.AddInjectionStopCycle("end", {0, 1})
+        stor.AddSample(New Double(,) {{2, 15}, {2, 18}})
+        stor.AddInjectionStopCycle("end", {0, 1})
+        stor.AddSample(New Double(,) {{3, 16}, {3, 17}})
+        Dim file As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".sdf")
+        Assert.True(stor.SaveBinaryFile(file))
+
+        Dim runs As ArrayList = AddRun(file)
+        Assert.Empty(_messages)
+        Assert.Contains("Cy2 Ch1", runs.Cast(Of Run).SelectMany(AddressOf Names))
+    End Sub
+
     <Theory>
     <InlineData("imap_export.imp")>
     <InlineData("imap_legacy.imp")>

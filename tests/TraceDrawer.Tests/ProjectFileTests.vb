@@ -121,6 +121,17 @@ Public Class ProjectFileTests
     End Sub
 
     <Fact>
+    Public Sub NewKeepsTheProjectWhenItsSaveIsBlocked()
+        Dim file As String = Copy("readonly.ltv")
+        IO.File.SetAttributes(file, FileAttributes.ReadOnly)
+        Start(file)
+        [Global]._runCollection.Description = "changed"
+        Click(_form._newMenuItem, "Yes", "OK")
+        Assert.Contains("read only", _messages.Last())
+        Assert.Equal({"A", "B"}, RunIds())
+    End Sub
+
+    <Fact>
     Public Sub ExitChecksDirtyThenSavesTheSessionForTheNextStart()
         Start()
         _form._leftPanel.Width = 321
