@@ -328,8 +328,9 @@ Imports rmathif
             ' Each argument's values become its text as tab-separated invariant numbers, so the
             ' values 100000 and 250000 are written as "100000<tab>250000". Trim drops the trailing
             ' tab, so the split in LoadXML yields exactly one entry per value. The argument array
-            ' must already be set, which Update does once curves exist. Units and error measures
-            ' are not written here.
+            ' is set by Update once curves exist; an item without curves has none and writes no
+            ' Argument element. Units and error measures are not written here.
+            If Me._arguments IsNot Nothing Then
             For Each argument As FitArgument In Me._arguments
                 Dim argumentElement As System.Xml.XmlElement = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT)
                 arguments.AppendChild(argumentElement)
@@ -345,6 +346,7 @@ Imports rmathif
                 Next
                 argumentElement.InnerText = builder.ToString.Trim
             Next
+            End If
 
             'save the per set values
             Dim perSetElement As System.Xml.XmlElement = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT_PER_SET_ID)
