@@ -1380,6 +1380,7 @@ Partial Public Class ReversedKineticsTabPageForm
             If canceled Then
                 MsgBox("It is not allowed to remove the curve start concentration", MsgBoxStyle.Information + MsgBoxStyle.OKOnly, "TraceDrawer")
             End If
+            Me.ClearFittedDataAndUpdateGUI()
             Me.PopulateConcentrationTable(False)
             Me._concentrationListView_SelectedIndexChanged(Me._concentrationListView, New System.EventArgs)
         Catch exp As System.Exception
@@ -1425,6 +1426,7 @@ Partial Public Class ReversedKineticsTabPageForm
                     Me._reversedKineticsItem.ConcentrationChangeUpdate(curve.Name, timePoint, curve.LigandConcentration / minPositiveCon, False)
                 Next
             End If
+            Me.ClearFittedDataAndUpdateGUI()
             Me.PopulateConcentrationTable(False)
         Catch exp As System.Exception
             Call Global.OnException(exp)
