@@ -592,6 +592,14 @@ Public Class FitDialog
                     fitArg.fitVariable(j) = fitArg.fitVariable(j + 1)
                 Next
                 ReDim Preserve fitArg.fitVariable(fitArg.fitVariable.Length - 2)
+                For a As Integer = 0 To _fitArguments.Length - 1
+                    If _fitArguments(a).argumentType = FitArgument.FitArgumentType.PerSet AndAlso Not _fitArguments(a).name = fitArg.name AndAlso i < _fitArguments(a).fitVariable.Length Then
+                        For j = i To _fitArguments(a).fitVariable.Length - 2
+                            _fitArguments(a).fitVariable(j) = _fitArguments(a).fitVariable(j + 1)
+                        Next
+                        ReDim Preserve _fitArguments(a).fitVariable(_fitArguments(a).fitVariable.Length - 2)
+                    End If
+                Next
                 For Each curve In _visibleCurves
                     newCurveId = GetPerSetID(curve.Name)
                     If newCurveId > i Then

@@ -635,6 +635,14 @@ Public Class ReversedFitDialog
                     fitArg.fitVariable(_index) = fitArg.fitVariable(_index + 1)
                 Next
                 ReDim Preserve fitArg.fitVariable(fitArg.fitVariable.Length - 2)
+                For _arg As Integer = 0 To _fitArguments.Length - 1
+                    If _fitArguments(_arg).argumentType = FitArgumentType.PerSet AndAlso Not _fitArguments(_arg).name = fitArg.name AndAlso _setID < _fitArguments(_arg).fitVariable.Length Then
+                        For _index As Integer = _setID To _fitArguments(_arg).fitVariable.Length - 2
+                            _fitArguments(_arg).fitVariable(_index) = _fitArguments(_arg).fitVariable(_index + 1)
+                        Next
+                        ReDim Preserve _fitArguments(_arg).fitVariable(_fitArguments(_arg).fitVariable.Length - 2)
+                    End If
+                Next
 
                 'change all set ids greater than one memorezed to be removed
                 For Each _curve In _visibleCurves
