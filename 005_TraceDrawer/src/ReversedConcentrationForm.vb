@@ -448,6 +448,7 @@ Public Class ReversedConcentrationForm
     ''' </summary>
     Private _selectedRegion As BoxObj
     Private _lastRegionColor As Color
+    Private _boldFont As Font
     ''' <summary>
     ''' Listview subitem index, set by MouseDown, OnSubItemClicked and keyboard navigation. Subitem
     ''' k refers to change k-1 and to _regions(k-1).
@@ -515,7 +516,8 @@ Public Class ReversedConcentrationForm
         ' bold font.
         modifyRow.UseItemStyleForSubItems = False
         Dim subitem As ListViewItem.ListViewSubItem
-        Dim boldFont As New Font(_concentrationListView.Font, FontStyle.Bold)
+        If _boldFont Is Nothing Then _boldFont = New Font(_concentrationListView.Font, FontStyle.Bold)
+        Dim boldFont As Font = _boldFont
 
         ' Reset color rotator to start at the start
         _colorRotator.ResetRotator()
@@ -1733,6 +1735,13 @@ Public Class ReversedConcentrationForm
 
 
 #End Region
+
+    Private Sub ConcentrationForm_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+        If _boldFont IsNot Nothing Then
+            _boldFont.Dispose()
+            _boldFont = Nothing
+        End If
+    End Sub
 
     ''' <summary>
     ''' Rebuilds again once the form is shown, so the cursor is centred on the real axis range and
