@@ -122,7 +122,8 @@ Public Class ConcentrationForm
 
     ''' <summary>
     ''' The values passed in must cover every curve that is shown: PopulateChartRegions reads the
-    ''' change list of each displayed curve without a null check.
+    ''' change list of each displayed curve without a null check. With no visible curve it returns
+    ''' Cancel without showing.
     ''' </summary>
     Public Function ShowDialog(ByVal curves As ArrayList, ByVal concentrationChanges As Hashtable, ByVal xUnit As Run.XAxisUnits, ByVal yUnit As String, ByVal showReadOnly As Boolean) As DialogResult
         _readonly = showReadOnly
@@ -134,6 +135,10 @@ Public Class ConcentrationForm
         ' right of it.
         _addChangeButton.Left = _timeUnitLabel.Left + _timeUnitLabel.Width + 8
         CopyInData(curves, concentrationChanges)
+        If _curves.Count = 0 Then
+            _concChanges = Nothing
+            Return Windows.Forms.DialogResult.Cancel
+        End If
         ' The Done text and read-only disabling are decided from _curves, which holds only the
         ' visible curves and is also what paging uses.
         If _curves.Count = 1 Then
