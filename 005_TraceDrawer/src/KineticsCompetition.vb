@@ -1912,7 +1912,7 @@ Partial Public Class KineticsCompetition
     End If
 
     ' The model key is the enum member name.
-    Dim modelHash As Hashtable = CType(_configuration(CStr(model.ToString)), Hashtable)
+    Dim modelHash As Hashtable = CType(_configuration(model.ToString), Hashtable)
     If modelHash Is Nothing Then
       Return False
     End If
