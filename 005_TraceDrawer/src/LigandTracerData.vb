@@ -283,7 +283,7 @@ Public Class LigandTracerData
                         End If
                     Loop
                     If noNode Then 'This is the new xml format, Ver 0.9-.
-                        ourBlock.dSensorSignalTime(headerCount) = CDbl(CDbl(timePerStop) / 1000.0)
+                        ourBlock.dSensorSignalTime(headerCount) = CDbl(timePerStop) / 1000.0
                     End If
                     If headerCount >= veclen - 1 Then Exit Do
                 End If
