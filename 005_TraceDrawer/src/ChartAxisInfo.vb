@@ -28,8 +28,7 @@ Public Class ChartAxisInfo
     ''' marks this object clean.
     ''' </summary>
     Public Function Clone() As Object Implements ICloneable.Clone
-        Dim newObj As ChartAxisInfo = New ChartAxisInfo(SaveXML)
-        Return newObj
+        Return New ChartAxisInfo(SaveXML)
     End Function
 
     Public Sub New()
