@@ -121,8 +121,7 @@ Public Class ChartFontInfo
     ''' clean.
     ''' </summary>
     Public Function Clone() As Object Implements ICloneable.Clone
-        Dim newObj As ChartFontInfo = New ChartFontInfo(SaveXML)
-        Return newObj
+        Return New ChartFontInfo(SaveXML)
     End Function
 
     Public Property IsDirty() As Boolean
