@@ -2126,8 +2126,7 @@ Imports rmathif
 
         ' Every slice is created with the same position and size values and the same data source
         ' name, differing only in its numbered table name.
-        Dim resultTable As System.Xml.XmlElement = PrintTools.CreateStampaTable(_PRINT_TABLE_NAME + CStr(tableNumber), 50, 550, 727, 25, _PRINT_TABLE_NAME, "", columns, Color.Black)
-        Return resultTable
+        Return PrintTools.CreateStampaTable(_PRINT_TABLE_NAME + CStr(tableNumber), 50, 550, 727, 25, _PRINT_TABLE_NAME, "", columns, Color.Black)
     End Function
     Private Function GetStampaResultValues() As ArrayList
         Dim resultValues As New ArrayList
