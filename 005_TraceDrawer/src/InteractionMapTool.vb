@@ -1748,14 +1748,12 @@ Public Class InteractionMapTool
     Private Function GetRTFResultTables() As String
         ' RTF version of the same result table, also following the form's log checkbox.
         Dim resultTable As DataTable
-        Dim tableRTF As String
         Dim logValues As Boolean
 
         logValues = _imapForm._logValuesCheckBox.Checked
 
         resultTable = CreateResultDataTable(logValues)
-        tableRTF = PrintTools.BuildTableRTF(resultTable, True, False)
-        Return tableRTF
+        Return PrintTools.BuildTableRTF(resultTable, True, False)
     End Function
 
     ''' <summary>
