@@ -45,11 +45,7 @@ Public Class IIxsaNiaFormat
 
     Public Function OpenFile(ByVal parentForm As Form, ByVal filename As String, ByVal maximizeDialog As Boolean) As System.Collections.ArrayList Implements IOpenFormat.OpenFile
         Dim dialog As New OpenIxsaNiaDataForm
-        Dim filenames As New System.Collections.ArrayList
-        ' The list created above is replaced by what the dialog's ShowDialog returns, so the
-        ' caller gets exactly the dialog's result.
-        filenames = dialog.ShowDialog(parentForm, filename, maximizeDialog)
-        Return filenames
+        Return dialog.ShowDialog(parentForm, filename, maximizeDialog)
     End Function
 
 #End Region
