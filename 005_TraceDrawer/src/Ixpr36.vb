@@ -14,11 +14,11 @@ Public Class Ixpr36
     ''' </summary>
     Public Function OpenFile(ByVal parent As System.Windows.Forms.Form, ByVal filename As String, ByVal maximizeDialog As Boolean) As System.Collections.ArrayList Implements IOpenFormat.OpenFile
         Dim xprForm As New OpenXPR36Form
-        Dim tmp As New ArrayList
+        Dim openedItems As New ArrayList
 
-        tmp.Add(xprForm.showDialog(parent, filename, maximizeDialog))
+        openedItems.Add(xprForm.showDialog(parent, filename, maximizeDialog))
 
-        Return tmp
+        Return openedItems
     End Function
 
     Public ReadOnly Property ShowInOpenDialog() As Boolean Implements IOpenFormat.ShowInOpenDialog
