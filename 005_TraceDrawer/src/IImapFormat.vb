@@ -9,7 +9,7 @@ Public Class IImapFormat
 
     Public Function OpenFile(ByVal parentForm As System.Windows.Forms.Form, ByVal filename As String, ByVal maximizeDialog As Boolean) As System.Collections.ArrayList Implements IOpenFormat.OpenFile
         Dim mapOpener As New OpenInteractionMap
-        Dim tmp As New ArrayList
+        Dim openedItems As New ArrayList
 
         ' Duplicate check over the shared run collection: for each loaded map tool, the ID of its
         ' first source run is compared with the path being opened.
@@ -29,9 +29,9 @@ Public Class IImapFormat
         mapOpener = New OpenInteractionMap
         ' The list gets one element even when OpenFile returns Nothing after a failure or for a
         ' file with no curves.
-        tmp.Add(mapOpener.OpenFile(parentForm, filename))
+        openedItems.Add(mapOpener.OpenFile(parentForm, filename))
 
-        Return tmp
+        Return openedItems
 
     End Function
 
