@@ -318,12 +318,9 @@ Public Class ExportChartForm
 	''' "image too large".
 	''' </summary>
 	Private Function GetImage() As System.Drawing.Image
-		Dim bmp As Image
-
         ' Clean up memory
         System.GC.Collect()
-		bmp = _chart.MasterPane.GetImage(_pixelWidth, _pixelHeight, _dpi, _antiAliasingCheckBox.Checked)
-		Return bmp
+		Return _chart.MasterPane.GetImage(_pixelWidth, _pixelHeight, _dpi, _antiAliasingCheckBox.Checked)
 	End Function
 
 	''' <summary>
