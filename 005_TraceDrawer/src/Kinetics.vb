@@ -1543,7 +1543,6 @@ Imports rmathif
         'this method will calculate 1: the absolute kd value,
         '					and 2: the error by calculating the 
         '					four values, combining the error 
-        Dim kdResult As Result
         Dim kd, error1, error2 As Double
         Dim kdName As String
 
@@ -1579,9 +1578,7 @@ Imports rmathif
             scope = CType(kaRes.ResultScope, Result.Scope)
         End If
 
-        kdResult = New Result(kdName, kd, "M", error1, scope)
-
-        Return kdResult
+        Return New Result(kdName, kd, "M", error1, scope)
     End Function
 
     ''' <summary>
@@ -1601,7 +1598,6 @@ Imports rmathif
         Dim KD_hi, kd_low, error1 As Double
         Dim scope As Result.Scope
         Dim kdName As String = "KD"
-        Dim kd2StateResult As Result
 
         kd = kd1.Value / ka1.Value * (kd2.Value / ka2.Value)
 
@@ -1626,9 +1622,7 @@ Imports rmathif
 
         scope = CType(sizeScope, Result.Scope)
 
-        kd2StateResult = New Result(kdName, kd, "M", error1, scope)
-
-        Return kd2StateResult
+        Return New Result(kdName, kd, "M", error1, scope)
     End Function
 
     'takes the first fit value as scale value and scales all fit values
