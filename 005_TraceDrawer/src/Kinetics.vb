@@ -1573,9 +1573,9 @@ Imports rmathif
         ' The resulting scope is whichever of the two scopes has the larger numeric enum value, so
         ' a KD mixing Global and Local takes the one ranked higher.
         If kdRes.ResultScope > kaRes.ResultScope Then
-            scope = CType(kdRes.ResultScope, Result.Scope)
+            scope = kdRes.ResultScope
         Else
-            scope = CType(kaRes.ResultScope, Result.Scope)
+            scope = kaRes.ResultScope
         End If
 
         Return New Result(kdName, kd, "M", error1, scope)
