@@ -1644,7 +1644,6 @@ Partial Public Class KineticsCompetition
   ''' </summary>
   Private Function CalculateKDResult(ByVal kaRes As Result, ByVal kdRes As Result) As Result
 
-    Dim kdResult As Result
     Dim value As Double
     Dim errorMeasure As Double
     Dim kdName As String
@@ -1681,9 +1680,7 @@ Partial Public Class KineticsCompetition
     End If
 
     ' The unit is always "M", whatever units the rate constants carry.
-    kdResult = New Result(kdName, value, "M", errorMeasure, resultScope)
-
-    Return kdResult
+    Return New Result(kdName, value, "M", errorMeasure, resultScope)
 
   End Function
 
