@@ -727,14 +727,11 @@ Module [Global]
     ''' </summary>
     Public Function InvertColor(ByVal color As Color) As Color
         Dim r, g, b As Integer
-        Dim c2 As Color
 
         r = 255 - color.R
         g = 255 - color.G
         b = 255 - color.B
-        c2 = Color.FromArgb(255, r, g, b)
-
-        Return c2
+        Return Color.FromArgb(255, r, g, b)
 
     End Function
 
