@@ -730,7 +730,7 @@ Public Class CompetitionFitDialog
       Try
          If e.Grid Is Nothing Then Exit Sub 'performcomparisonheaderoverride
 
-         Select Case CStr(e.Grid.Name)
+         Select Case e.Grid.Name
             Case _scopeGrid.Name
                PopulateScopeGrid()
                CType(_scopeGrid(e.Position.Row, e.Position.Column), Cells.Real.ColumnHeader).SortMode = GridSortMode.None
