@@ -375,7 +375,7 @@ Public Class FitDialog
                         curveColumn = c + 1
                     Else
                         _localGrid.ColumnsCount += 1
-                        cellHeader = New Cells.Real.ColumnHeader(CStr(CType(_visibleCurves(c), Curve).Name))
+                        cellHeader = New Cells.Real.ColumnHeader(CType(_visibleCurves(c), Curve).Name)
                         cellHeader.Behaviors.Add(_localsheaderEvent)
                         _localGrid(0, _localGrid.ColumnsCount - 1) = cellHeader
                         curveColumn = _localGrid.ColumnsCount - 1
@@ -423,7 +423,7 @@ Public Class FitDialog
                         curveColumn = c + 1
                     Else
                         _constantGrid.ColumnsCount += 1
-                        cellHeader = New Cells.Real.ColumnHeader(CStr(CType(_visibleCurves(c), Curve).Name))
+                        cellHeader = New Cells.Real.ColumnHeader(CType(_visibleCurves(c), Curve).Name)
                         cellHeader.Behaviors.Add(_constantheaderEvent)
                         _constantGrid(0, _constantGrid.ColumnsCount - 1) = cellHeader
                         curveColumn = _constantGrid.ColumnsCount - 1
