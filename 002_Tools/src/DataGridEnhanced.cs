@@ -640,7 +640,7 @@ namespace Tools
 						// cannot be last row
 
 						selectedBorderPen = new Pen(selectedBorderColor,
-							(float)selectedBorderWidth);
+							selectedBorderWidth);
 
 						// note current cell bounds 
 						// refers to cell below the mouse
