@@ -450,9 +450,7 @@ namespace Tools
 			// Events with no channel, or an empty channel list, are measured against the baseline
 			// of channel 0.
 			int cID = dev.ChanID == null ? 0 : dev.ChanID[0];
-			double pp= dev.SampTime - assay.getBaseLine(cID, 0);
-			
-			return pp;
+			return dev.SampTime - assay.getBaseLine(cID, 0);
 		}
 	}
 }
