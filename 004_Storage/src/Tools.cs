@@ -371,10 +371,10 @@ namespace Tools
 		
 		public static Color BlackOrWhite(Color color)
 		{
-			int tt = color.R + color.G + color.B;
+			int channelSum = color.R + color.G + color.B;
 			// A channel sum above 384 (roughly half of 765) counts as light and gets black text.
 			// For example, (200, 200, 0) sums to 400 and gives black.
-			if(tt > 384)
+			if(channelSum > 384)
 				return Color.Black;
 			else
 				return Color.White;
