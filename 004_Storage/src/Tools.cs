@@ -428,11 +428,11 @@ namespace Tools
 	    {
 			// Only the sign of the difference is used, so differences below one unit still order
 			// correctly.
-			double ss = possition((DeviceEvent.DevEvStruct)x) - possition((DeviceEvent.DevEvStruct)y);
+			double difference = possition((DeviceEvent.DevEvStruct)x) - possition((DeviceEvent.DevEvStruct)y);
 			int r = 0;
-			if(ss > 0.0)
+			if(difference > 0.0)
 				r = 1;
-			else if(ss < 0.0)
+			else if(difference < 0.0)
 				r = -1;
 			return r;
 	    }
