@@ -31,7 +31,7 @@ namespace Tools
 		/// Seeded from the current second, so two generators created within the same second produce
 		/// the same sequence.
 		/// </summary>
-		private static Random r = new Random(DateTime.Now.Second);
+		private static Random random = new Random(DateTime.Now.Second);
 		
 		/// <summary>
 		/// Each pattern is an extension without the "*." prefix, for example "sdf", and the search
@@ -339,7 +339,7 @@ namespace Tools
 			int primal = 33;
 			int step =   77;
 			// Gives colorCnt in 0..850, since 65535 / 77 is 851 and the upper bound is exclusive.
-			colorCnt = r.Next(0, (65535 / step));
+			colorCnt = random.Next(0, (65535 / step));
 			// Example: colorCnt 5 gives (33 + 385) % 256 = 162, and 5 % 3 = 2 selects blue, giving
 			// (33, 33, 162).
 			dynamic = (primal + colorCnt * step) % 256;
