@@ -956,10 +956,10 @@ namespace Storage
                 }
             }
             this.initCalcVals();
-            bool tmp = this.eDataChangedEnabled;
+            bool dataChangedWasEnabled = this.eDataChangedEnabled;
             this.eDataChangedEnabled = false;
             this.RebuildVirtualChannels(virtChannelsRequests);
-            this.eDataChangedEnabled = tmp;
+            this.eDataChangedEnabled = dataChangedWasEnabled;
         }
         private void RebuildVirtualChannels(ArrayList virtChannelsRequests)
         {
