@@ -1905,7 +1905,7 @@ namespace Storage
         {
             EventToMove = new DeviceEvent.DevEvStruct();
             TimeToMoveOn = 0;
-            double tmp = 86401; 
+            double firstEventTime = 86401; 
             double minTimeSetZeroPnt = 86401;
         
             if ( IsValidData() )
@@ -1915,11 +1915,11 @@ namespace Storage
                     DeviceEvent.DevEvStruct dev = (DeviceEvent.DevEvStruct)Header.DeviceEvents[i];
                     if ( dev.DevEvType == eType && dev.SampTime - (double)Data.BaseLine[CP( dev.ChanID[ 0 ], 0 )] < minTimeSetZeroPnt )
                     {
-                        tmp=dev.SampTime;
+                        firstEventTime=dev.SampTime;
                         minTimeSetZeroPnt = dev.SampTime - (double)Data.BaseLine[CP( dev.ChanID[ 0 ], 0 )];
                     }   
                 }
-                TimeToMoveOn = tmp;
+                TimeToMoveOn = firstEventTime;
                 double i_min = minTimeSetZeroPnt;
                 for ( int i = 0; i < Header.DeviceEvents.Count; i++ )
                 {
