@@ -1758,10 +1758,10 @@ namespace Storage
         #region Metods for using for adding events
         private int[] ArrParameters() { return null; }
         private int[] ArrParametersAll() { int[] arr = new int[Header.ParCount]; for (int i = 0; i < Header.ParCount; i++) arr[i] = i; return arr; }
-        private int[] ArrParameters(int ChannelNR) { int[] arr = new int[1]; arr[0] = ChannelNR; return arr; }
+        private int[] ArrParameters(int ParameterNR) { int[] arr = new int[1]; arr[0] = ParameterNR; return arr; }
         private int[] ArrChannels() { return null; }
         private int[] ArrChannelsAll() { int[] arr = new int[Header.ChanCount]; for (int i = 0; i < Header.ChanCount; i++) arr[i] = i; return arr; }
-        private int[] ArrChannels(int ParameterNR) { int[] arr = new int[1]; arr[0] = ParameterNR; return arr; }
+        private int[] ArrChannels(int ChannelNR) { int[] arr = new int[1]; arr[0] = ChannelNR; return arr; }
         private DeviceEvent.DevEvContentMessage gAppMsg(String msg)
         {
             DeviceEvent.DevEvContentMessage content = new DeviceEvent.DevEvContentMessage();
