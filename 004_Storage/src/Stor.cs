@@ -1051,19 +1051,19 @@ namespace Storage
         }
         public ArrayList GetChanNumbers(Boolean OnlyRealData)
         {
-            ArrayList ss = new ArrayList();
+            ArrayList channelNumbers = new ArrayList();
             for (int i = 0; i < this.Head.ChanCount; i++)
-                if (!this.IsReference(i)) ss.Add(i);
-                else if (!OnlyRealData) ss.Add(i);
-            return ss;
+                if (!this.IsReference(i)) channelNumbers.Add(i);
+                else if (!OnlyRealData) channelNumbers.Add(i);
+            return channelNumbers;
         }
         public ArrayList GetParNumbers(Boolean OnlyRealData)
         {
-            ArrayList ss = new ArrayList();
+            ArrayList parameterNumbers = new ArrayList();
             int start = OnlyRealData ? 1 : 0;
             for (int i = start; i < this.Head.ParCount; i++)
-                ss.Add(i);
-            return ss;
+                parameterNumbers.Add(i);
+            return parameterNumbers;
         }
         /// <summary>
         /// Vrací číslo kanálu podle jména.
