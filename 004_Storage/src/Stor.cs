@@ -1513,30 +1513,30 @@ namespace Storage
 
             using (fStream)
             {
-                String ss = "";
+                String line = "";
                 for (int i = 0; i < Cnt; i++)
                 {
-                    ss = "";
+                    line = "";
                     int col = -1;
                     for (int c = 0; c < chCnt; c++)
                     {
                         col++;
                         if (scVals.Length > col && scVals[col].Length > i) //Cas
-                            ss = ss + FormatedValue(0, scVals[col][i]);                        
-                        ss += Delimiter; 
+                            line = line + FormatedValue(0, scVals[col][i]);                        
+                        line += Delimiter; 
                         
                         for (int p = 0; p < pCnt; p++)
                         {
                             col ++;
                             if (scVals.Length > col && scVals[col].Length > i)
-                                ss = ss + FormatedValue((int)filt.selParams[p], scVals[col][i]);                        
-                            ss += Delimiter; 
+                                line = line + FormatedValue((int)filt.selParams[p], scVals[col][i]);                        
+                            line += Delimiter; 
                         
                         }
 
                     }
-                    if (ss.Length > 1) ss = ss.Substring(0, ss.Length - 1) + "\r\n";
-                    Tools.Tools.WriteTextLine(fStream, ss);
+                    if (line.Length > 1) line = line.Substring(0, line.Length - 1) + "\r\n";
+                    Tools.Tools.WriteTextLine(fStream, line);
                 }
             }
         }
