@@ -1224,11 +1224,11 @@ namespace Storage
                                     String Reagent = ((DeviceEvent.DevEvContentInjection)dse.Content).Reagent;
                                     String konc = String.Format("{0:f}", ((DeviceEvent.DevEvContentInjection)dse.Content).Concentration);
                                     String unit = ((DeviceEvent.DevEvContentInjection)dse.Content).ConcentrationUnit;
-                                    String ss = "ch:" + (i + 1).ToString() + " " + Reagent + " " + konc + unit;
-                                    if (bChan) ss = "[*]" + ss;
-                                    else ss = "[ ]" + ss;
-                                    ss = ss + " [" + ((ParameterSettingStructure)this.Header.ParamCriteria[par]).ParUnit + "]";
-                                    titles.Add(ss);
+                                    String title = "ch:" + (i + 1).ToString() + " " + Reagent + " " + konc + unit;
+                                    if (bChan) title = "[*]" + title;
+                                    else title = "[ ]" + title;
+                                    title = title + " [" + ((ParameterSettingStructure)this.Header.ParamCriteria[par]).ParUnit + "]";
+                                    titles.Add(title);
 
                                     evKonc.Add(((DeviceEvent.DevEvContentInjection)dse.Content).Reagent);
                                     evParams.Add(konc);
