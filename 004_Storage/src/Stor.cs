@@ -1462,10 +1462,10 @@ namespace Storage
                         if (filt.selParams.Contains(par)){
                             if (par != 0)
                             {
-                                ArrayList ss;
+                                ArrayList parValues;
                                 Tools.Tools.GetPartArrayList(getScaledValues(ch, par, false, true, false), startIndex,
-                                                                endIndex, out ss,0);
-                                outVals.Add(ss);
+                                                                endIndex, out parValues,0);
+                                outVals.Add(parValues);
                             }
                         }
                     }
