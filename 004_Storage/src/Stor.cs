@@ -1508,8 +1508,7 @@ namespace Storage
             int Cnt = this.getSampCount(0);
             int chCnt = filt.selChannels.Count;
             int pCnt = filt.selParams.Count;
-            Double[][] scVals = new Double[chCnt * (1 + pCnt)][];
-            scVals = this.getScaledArray(filt.selChannels, filt.selParams);
+            Double[][] scVals = this.getScaledArray(filt.selChannels, filt.selParams);
 
             using (fStream)
             {
