@@ -2051,12 +2051,12 @@ namespace Storage
                     DeviceEvent.DevEvStruct ev = (DeviceEvent.DevEvStruct)Header.DeviceEvents[x];
                     if (ev.ChanID != null)
                     {
-                        ArrayList a = new ArrayList();
+                        ArrayList newChanIDs = new ArrayList();
                         for (int y = 0; y < ev.ChanID.Length; y++)
-                            if (ev.ChanID[y] < Channel) a.Add(ev.ChanID[y]);
-                            else if (ev.ChanID[y] > Channel && ev.ChanID[y] - 1 < Header.ChanCount) a.Add(ev.ChanID[y] - 1);
-                        ev.ChanID = new Int32[a.Count];
-                        a.CopyTo(ev.ChanID);
+                            if (ev.ChanID[y] < Channel) newChanIDs.Add(ev.ChanID[y]);
+                            else if (ev.ChanID[y] > Channel && ev.ChanID[y] - 1 < Header.ChanCount) newChanIDs.Add(ev.ChanID[y] - 1);
+                        ev.ChanID = new Int32[newChanIDs.Count];
+                        newChanIDs.CopyTo(ev.ChanID);
                         Header.DeviceEvents[x] = ev;
                     }
                 }
