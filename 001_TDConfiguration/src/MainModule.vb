@@ -100,7 +100,7 @@ Module MainModule
         End If
         If logMode Then Console.Out.WriteLine("Config start menu path: " + storeFolder)
 
-        Dim myShell, myAut As Object
+        Dim myShell, shortcut As Object
         Dim lnkFile As String
 
 
@@ -131,11 +131,11 @@ Module MainModule
                 End If
 
                 Console.Out.WriteLine("Creating start menu short cut")
-                myAut = myShell.CreateShortcut(lnkFile)
-                myAut.TargetPath = IO.Path.Combine(CmdArgs(1), "TraceDrawer.exe")
+                shortcut = myShell.CreateShortcut(lnkFile)
+                shortcut.TargetPath = IO.Path.Combine(CmdArgs(1), "TraceDrawer.exe")
                 ' The ",0" suffix picks the first icon in the executable.
-                myAut.IconLocation = IO.Path.Combine(CmdArgs(1), "TraceDrawer.exe") & "," & 0
-                myAut.Save()
+                shortcut.IconLocation = IO.Path.Combine(CmdArgs(1), "TraceDrawer.exe") & "," & 0
+                shortcut.Save()
             End If
         End If
 
