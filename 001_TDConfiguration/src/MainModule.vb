@@ -14,17 +14,17 @@ Module MainModule
     ''' matches, the default is returned.
     ''' </summary>
     Function GetConfigString(ByVal filename As String, ByVal key As String, ByVal defaultValue As String) As String
-        Dim line, unCoded() As String
+        Dim line, keyAndValue() As String
         Dim file As System.IO.StreamReader
 
         Try
             file = New System.IO.StreamReader(filename)
             While file.Peek <> file.EndOfStream
                 line = file.ReadLine
-                unCoded = line.Trim.Split(New Char() {"="c})
-                If unCoded.Length = 2 Then
-                    If unCoded(0).Trim.Equals(key) Then
-                        defaultValue = unCoded(1).Trim
+                keyAndValue = line.Trim.Split(New Char() {"="c})
+                If keyAndValue.Length = 2 Then
+                    If keyAndValue(0).Trim.Equals(key) Then
+                        defaultValue = keyAndValue(1).Trim
                         Exit While
                     End If
                 End If
