@@ -236,8 +236,7 @@ Public Class InteractionMapExportData
     End Function
 
     Public Sub SaveXMLData(ByVal path As String)
-        Dim pp As Char() = New Char() {" "c, "("c, ")"c, "<"c, ">"c, "@"c, ","c, ";"c, ":"c, """"c, "/"c, "["c, "]"c, "?"c, "."c, "="c}
-        Dim badChars As Char() = pp
+        Dim badChars As Char() = New Char() {" "c, "("c, ")"c, "<"c, ">"c, "@"c, ","c, ";"c, ":"c, """"c, "/"c, "["c, "]"c, "?"c, "."c, "="c}
         Dim cleanString As String = System.IO.Path.GetFileNameWithoutExtension(path)
         Dim c As Char
         For Each c In System.IO.Path.GetInvalidFileNameChars
