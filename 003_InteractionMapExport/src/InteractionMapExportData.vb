@@ -601,23 +601,23 @@ Public Class InteractionMapExportException
     Private _type As IMapExceptionType
 
     Public Sub New(ByVal exceptionType As InteractionMapExportException.IMapExceptionType)
-        MyBase.New(CType(exceptionType, InteractionMapExportException.IMapExceptionType).ToString)
-        _type = CType(exceptionType, InteractionMapExportException.IMapExceptionType)
+        MyBase.New(exceptionType.ToString)
+        _type = exceptionType
     End Sub
 
     Public Sub New(ByVal exceptionType As InteractionMapExportException.IMapExceptionType, ByVal message As String)
-        MyBase.New(CType(exceptionType, InteractionMapExportException.IMapExceptionType).ToString & " : " & message)
-        _type = CType(exceptionType, InteractionMapExportException.IMapExceptionType)
+        MyBase.New(exceptionType.ToString & " : " & message)
+        _type = exceptionType
     End Sub
 
     Public Sub New(ByVal exceptionType As InteractionMapExportException.IMapExceptionType, ByVal innerException As Exception)
-        MyBase.New(CType(exceptionType, InteractionMapExportException.IMapExceptionType).ToString, innerException)
-        _type = CType(exceptionType, InteractionMapExportException.IMapExceptionType)
+        MyBase.New(exceptionType.ToString, innerException)
+        _type = exceptionType
     End Sub
 
     Public Sub New(ByVal exceptionType As InteractionMapExportException.IMapExceptionType, ByVal message As String, ByVal innerException As System.Exception)
-        MyBase.New(CType(exceptionType, InteractionMapExportException.IMapExceptionType).ToString & " : " & message, innerException)
-        _type = CType(exceptionType, InteractionMapExportException.IMapExceptionType)
+        MyBase.New(exceptionType.ToString & " : " & message, innerException)
+        _type = exceptionType
     End Sub
 
     Public ReadOnly Property Type() As IMapExceptionType
