@@ -566,16 +566,16 @@ Public Class InteractionMapExportData
     End Function
 
     Private Function CreateArrayFromString(ByVal data As String) As Double()
-        Dim tmp() As String
+        Dim parts() As String
         Dim o() As Double = Nothing
         Dim i As Integer
         If data.Length = 0 Then Return o
 
         CleanDataString(data)
-        tmp = data.Split(_XML_DOUBLE_SEPARATOR.ToCharArray)
-        ReDim o(tmp.Length - 1)
-        For i = 0 To tmp.Length - 1
-            o(i) = Double.Parse(tmp(i), Globalization.NumberStyles.Any, Globalization.NumberFormatInfo.InvariantInfo)
+        parts = data.Split(_XML_DOUBLE_SEPARATOR.ToCharArray)
+        ReDim o(parts.Length - 1)
+        For i = 0 To parts.Length - 1
+            o(i) = Double.Parse(parts(i), Globalization.NumberStyles.Any, Globalization.NumberFormatInfo.InvariantInfo)
         Next
         Return o
     End Function
