@@ -567,17 +567,17 @@ Public Class InteractionMapExportData
 
     Private Function CreateArrayFromString(ByVal data As String) As Double()
         Dim parts() As String
-        Dim o() As Double = Nothing
+        Dim values() As Double = Nothing
         Dim i As Integer
-        If data.Length = 0 Then Return o
+        If data.Length = 0 Then Return values
 
         CleanDataString(data)
         parts = data.Split(_XML_DOUBLE_SEPARATOR.ToCharArray)
-        ReDim o(parts.Length - 1)
+        ReDim values(parts.Length - 1)
         For i = 0 To parts.Length - 1
-            o(i) = Double.Parse(parts(i), Globalization.NumberStyles.Any, Globalization.NumberFormatInfo.InvariantInfo)
+            values(i) = Double.Parse(parts(i), Globalization.NumberStyles.Any, Globalization.NumberFormatInfo.InvariantInfo)
         Next
-        Return o
+        Return values
     End Function
 
     Private Sub CleanDataString(ByRef data As String)
