@@ -59,7 +59,6 @@ Public Structure CurveXYC
             Me.x = x
             Me.y = y
             Me.c = c
-            Dim n As Integer = x.Length
             Return True
         End If
         Return False
@@ -81,7 +80,6 @@ Public Structure CurveXYC
             Me.y = y
             Me.c = c
             Me.c2 = c2
-            Dim n As Integer = x.Length
             Return True
         End If
         Return False
