@@ -32,7 +32,7 @@ Public Class InteractionMapExportDataTests
     <Fact>
     Public Sub ChangedChecksumIsRefused()
         Dim xml = Export()
-        Dim root = DirectCast(xml.DocumentElement, XmlElement)
+        Dim root = xml.DocumentElement
         root.SetAttribute("checkSum", (Integer.Parse(root.GetAttribute("checkSum")) + 1).ToString())
         Dim ex = Assert.Throws(Of InteractionMapExportException)(Sub() Call New InteractionMapExportData(xml).ToString())
         Assert.Equal(InteractionMapExportException.IMapExceptionType.ChecksumError, ex.Type)
