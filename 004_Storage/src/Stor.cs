@@ -2022,7 +2022,7 @@ namespace Storage
         {
             lock (lObject)
             {
-                for (int i = (Int32)Header.ParCount - 1; i >= 0; i--)
+                for (int i = Header.ParCount - 1; i >= 0; i--)
                 {
                     int index = CP(Channel, i);
                     Data.SampVals = GetAlistRemove(Data.SampVals, index);
@@ -2064,7 +2064,7 @@ namespace Storage
                 initCalcVals();
                 CheckPlotSetting(false);
             }
-            if (dataCursorChannel > (Int32)Header.ChanCount - 1) dataCursorChannel = (Int32)Header.ChanCount - 1;
+            if (dataCursorChannel > Header.ChanCount - 1) dataCursorChannel = Header.ChanCount - 1;
             
             DataSettingStructure dss = this.DataSettingCriteria;
             if (dss.selChannels != null)
