@@ -613,7 +613,7 @@ namespace Storage
         {
             get
             {
-                return (int)Stor.PARAMETER_TIMES;
+                return Stor.PARAMETER_TIMES;
             }
         }
         public ArrayList DeviceEvents
@@ -2371,7 +2371,7 @@ namespace Storage
                 {
                     DateTime eT =   de.RealTime;
                     String eTs = eT.ToString("r", System.Globalization.CultureInfo.CreateSpecificCulture("de-DE"));
-                    Int32 junk = (Int32)((double)de.SampTime - (eT-Head.DateTime).TotalSeconds); 
+                    Int32 junk = (Int32)(de.SampTime - (eT-Head.DateTime).TotalSeconds); 
                     if (Math.Abs(junk) > 2) { 
                     Trace.TraceInformation("Event {0} : SapleTime={1}[sec], RealTime={2}, ShiftError_to_ExperimetStart={3}[sec]",
                         de.DevEvType.ToString(), de.SampTime.ToString(), eTs, junk.ToString());
