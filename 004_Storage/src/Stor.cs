@@ -2371,10 +2371,10 @@ namespace Storage
                 {
                     DateTime eT =   de.RealTime;
                     String eTs = eT.ToString("r", System.Globalization.CultureInfo.CreateSpecificCulture("de-DE"));
-                    Int32 junk = (Int32)(de.SampTime - (eT-Head.DateTime).TotalSeconds); 
-                    if (Math.Abs(junk) > 2) { 
+                    Int32 shiftError = (Int32)(de.SampTime - (eT-Head.DateTime).TotalSeconds); 
+                    if (Math.Abs(shiftError) > 2) { 
                     Trace.TraceInformation("Event {0} : SapleTime={1}[sec], RealTime={2}, ShiftError_to_ExperimetStart={3}[sec]",
-                        de.DevEvType.ToString(), de.SampTime.ToString(), eTs, junk.ToString());
+                        de.DevEvType.ToString(), de.SampTime.ToString(), eTs, shiftError.ToString());
                     }
                 }
                 Boolean haveChanndelsCheck = false;
