@@ -79,7 +79,7 @@ namespace rmathmc
 			double[] concChanges;
 			double[] conc2Changes;
 			int vecIx, s, j, l;
-			double x, stat2, h0, tstep, sum;
+			double x, targetX, h0, tstep, sum;
 
 			for (s = 0; s < nStage; ++s)
 				k[s] = new double[nY];
@@ -122,15 +122,15 @@ namespace rmathmc
 			{
 				do
 				{
-					stat2 = _xValues[vecIx];
+					targetX = _xValues[vecIx];
 					concDiff = Math.Abs(oldConc - curConc) + Math.Abs(oldConc2 - curConc2);
 
 					if (concDiff < 1.0e-20)
 					{
 						h0 = lastStep;
-						if (x + lastStep > stat2)
+						if (x + lastStep > targetX)
 						{
-							h0 = stat2 - x;
+							h0 = targetX - x;
 						}
 					}
 					else
@@ -140,7 +140,7 @@ namespace rmathmc
 							onConc(Y, curConc);
 					}
 
-					if (x < stat2)
+					if (x < targetX)
 					{
 						// curConc is still the previous point's concentration here.
 						do
@@ -205,9 +205,9 @@ namespace rmathmc
 							}
 
 							h0 = tstep;
-							if (tstep + x > stat2)
+							if (tstep + x > targetX)
 							{
-								h0 = stat2 - x;
+								h0 = targetX - x;
 							}
 							else
 							{
@@ -217,7 +217,7 @@ namespace rmathmc
 								}
 								lastStep = h0;
 							}
-						} while (x < stat2);
+						} while (x < targetX);
 					}
 
 					oldConc = curConc;

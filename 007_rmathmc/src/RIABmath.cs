@@ -535,7 +535,7 @@ namespace rmathmc
 
 			int vecIx;
 			double x;
-			double stat2;
+			double targetX;
 			double h0;
 			double tstep;
 
@@ -575,7 +575,7 @@ namespace rmathmc
 			x = _xValues[vecIx] - _MAXSTEP * 2.0; //start a little before the first data point
 			do
 			{
-				stat2 = _xValues[vecIx];
+				targetX = _xValues[vecIx];
 				// After a concentration change the step restarts at 1e-11 so the controller can
 				// resolve the jump and grow again; otherwise the last accepted step is reused,
 				// shortened to land exactly on the next point.
@@ -584,9 +584,9 @@ namespace rmathmc
 				if (concDiff < 1.0e-20)
 				{
 					h0 = lastStep;
-					if (x + lastStep > stat2)
+					if (x + lastStep > targetX)
 					{
-						h0 = stat2 - x;
+						h0 = targetX - x;
 					}
 				}
 				else
@@ -594,7 +594,7 @@ namespace rmathmc
 					h0 = 1.0e-11;
 				}
 
-				if (x < stat2)
+				if (x < targetX)
 				{
 					// curConc is still the previous point's concentration here, so each
 					// concentration governs the interval from its point up to the next.
@@ -664,9 +664,9 @@ namespace rmathmc
 						}
 
 						h0 = tstep;
-						if (tstep + x > stat2)
+						if (tstep + x > targetX)
 						{
-							h0 = stat2 - x;
+							h0 = targetX - x;
 						}
 						else
 						{
@@ -679,7 +679,7 @@ namespace rmathmc
 							}
 							lastStep = h0;
 						}
-					} while (x < stat2);
+					} while (x < targetX);
 				}
 
 				oldConc = curConc;
