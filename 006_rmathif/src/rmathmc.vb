@@ -387,8 +387,6 @@ Partial Public Class RMath
         Dim dummy As Double
 
         Dim Dim1, Dim2 As Integer
-        Dim dummyD As Double
-        Dim dummyI As Integer
 
         Dim R23big(,), Q23big(,), Q23bigT(,), R23bigT(,), R23invDIVq23T(,) As Double
         Dim converged As Boolean
