@@ -384,7 +384,7 @@ Partial Public Class RMath
     Private Function MatrixInverse(ByVal M(,) As Double, ByRef Minverse(,) As Double) As Boolean
         Dim Q23(,), R23(,), QR23inverse(,), Identity(,), Zeros(,), R23inv(,) As Double
         Dim NQsquared, i, j, k, indexi, indexj, NR23squared As Integer
-        Dim dummy As Double
+        Dim factor As Double
 
         Dim Dim1, Dim2 As Integer
 
@@ -433,15 +433,15 @@ Partial Public Class RMath
             ' R is upper triangular, so rows are processed bottom-up. Each row is divided by its
             ' pivot, then column j is cleared from the rows above it, leaving the identity on the
             ' left.
-            dummy = Minvtimes(j, j)
+            factor = Minvtimes(j, j)
             For k = 0 To Dim2 + Dim2 - 1
-                Minvtimes(j, k) /= dummy
+                Minvtimes(j, k) /= factor
             Next k
 
             For indexi = j - 1 To 0 Step -1
-                dummy = -Minvtimes(indexi, j)
+                factor = -Minvtimes(indexi, j)
                 For k = 0 To Dim2 + Dim2 - 1
-                    Minvtimes(indexi, k) += dummy * Minvtimes(j, k)
+                    Minvtimes(indexi, k) += factor * Minvtimes(j, k)
                 Next k
             Next indexi
         Next j
