@@ -32,7 +32,6 @@ Partial Public Class RMath
         Dim NegBIIterationStep As Integer
         Dim i As Integer
         Dim s As String
-        Dim dblTmp As Double
         Dim retVal As Double
         Dim BestBIvals() As Double
         ' Scratch output for odeBIoptimize, copied over _bestX after each call.
@@ -138,7 +137,7 @@ Partial Public Class RMath
                 ' each run adds 5.
                 If i >= NegBIIterationStep Then
                     If _allowNegBI Then
-                        dblTmp = _odeS.odeBIoptimize(_bestX, BestBIvals)
+                        _odeS.odeBIoptimize(_bestX, BestBIvals)
                         BestBIvals.CopyTo(_bestX, 0)
                         NegBIIterationStep = i
                     Else
@@ -315,7 +314,6 @@ Partial Public Class RMath
         Dim NegBIIterationStep As Integer
         Dim i As Integer
         Dim s As String
-        Dim dblTmp As Double
         Dim retVal As Double
         Dim BestBIvals() As Double
         ReDim BestBIvals(_bestX.Length - 1)
@@ -399,7 +397,7 @@ Partial Public Class RMath
                 Next
                 If i >= NegBIIterationStep Then
                     If _allowNegBI Then
-                        dblTmp = _odeS.odeBIoptimize(_bestX, BestBIvals)
+                        _odeS.odeBIoptimize(_bestX, BestBIvals)
                         BestBIvals.CopyTo(_bestX, 0)
                         NegBIIterationStep = i
                     Else
@@ -700,7 +698,6 @@ Partial Public Class RMath
         Dim NMSGain As Double
         Dim NegBIIterationStep As Integer
         Dim i As Integer
-        Dim dblTmp As Double
         Dim retVal As Double
         Dim BestBIvals() As Double
         ReDim BestBIvals(_bestX.Length - 1)
@@ -748,7 +745,7 @@ Partial Public Class RMath
             Next
             If i >= NegBIIterationStep Then
                 If _allowNegBI Then
-                    dblTmp = _odeS.odeBIoptimize(_bestX, BestBIvals)
+                    _odeS.odeBIoptimize(_bestX, BestBIvals)
                     BestBIvals.CopyTo(_bestX, 0)
                     NegBIIterationStep = i
                 Else
