@@ -560,7 +560,7 @@ Partial Public Class RMath
         Dim leaststepbx(_bestX.Length - 1) As Double
         Dim phaseonemsg As String
         Dim dblSSQ As Double
-        Dim tpla(_bestX.Length - 1) As Double
+        Dim optimizedX(_bestX.Length - 1) As Double
         Dim remembery As Double
 
         ' Only the KineticsOneOneDL fit function is accepted here.
@@ -652,8 +652,8 @@ Partial Public Class RMath
             If i >= bigqnindex Then
                 'allow all parameters to be varied as much as it benefits the descent
                 If _allowNegBI Then
-                    dblSSQ = _odeS.odeBIoptimize(_bestX, tpla)
-                    tpla.CopyTo(_bestX, 0)
+                    dblSSQ = _odeS.odeBIoptimize(_bestX, optimizedX)
+                    optimizedX.CopyTo(_bestX, 0)
                     _bestSsqr = dblSSQ
                     bigqnindex = i
                 Else
@@ -708,11 +708,11 @@ Partial Public Class RMath
                 solveQNxBI(3)
                 remembery = _bestSsqr
                 odeDOEonlyOnOffBmax(5, 0.001)
-                _bestSsqr = _odeS.odeBIoptimize(_bestX, tpla)
-                tpla.CopyTo(_bestX, 0)
+                _bestSsqr = _odeS.odeBIoptimize(_bestX, optimizedX)
+                optimizedX.CopyTo(_bestX, 0)
                 odeDOEonlyOnOffBmax(5, 0.001)
-                _bestSsqr = _odeS.odeBIoptimize(_bestX, tpla)
-                tpla.CopyTo(_bestX, 0)
+                _bestSsqr = _odeS.odeBIoptimize(_bestX, optimizedX)
+                optimizedX.CopyTo(_bestX, 0)
                 remembery = _bestSsqr
             End If
             Dim thisconverger As Double = -1
