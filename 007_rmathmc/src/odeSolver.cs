@@ -169,8 +169,6 @@ namespace rmathmc
             double ssq;
             int i;
             double logStep;
-            /*variables used for scaling*/
-            double[] dummyScale;
 
             if (iDf > 0)
             {
@@ -230,10 +228,9 @@ namespace rmathmc
                             ssq = logStep + ssq;
                             break;
                         case 9:
-                            dummyScale = scaledParam;
                             // The analytic dissociation model receives only this curve's scaled kd
                             // and Bzero values.
-                            curCrv.targetOODanal(dummyScale[curCrv._kdix], dummyScale[curCrv._Bzeroix]);
+                            curCrv.targetOODanal(scaledParam[curCrv._kdix], scaledParam[curCrv._Bzeroix]);
                             ssq = logStep + ssq;
                             break;
                         case 10:
@@ -289,9 +286,6 @@ namespace rmathmc
         /// </summary>
         public bool odeSolveDerivative(double[] runparam, double[] derivative, double derivativeMultStep, double derivativeAddStep)
         {
-            /*variables used for scaling*/
-            double[] dummyParam;
-            double[] dummyScale;
             RIABmath curCrv;
             int i, j, ii;
             double ssq, currBI;
@@ -319,10 +313,8 @@ namespace rmathmc
                     currBI = param[j];
                     param[j] = param[j] * ssq + derivativeAddStep;
                     j = runparamix[i];
-                    // dummyParam is the same array object as scaledParam, so this write changes
-                    // the scaled vector that every curve receives.
-                    dummyParam = scaledParam;
-                    dummyParam[j] = scale[j] * param[j];
+                    // This write changes the scaled vector that every curve receives.
+                    scaledParam[j] = scale[j] * param[j];
                     curCrv = firstCrv;
 
                     usingBI = false;
@@ -343,7 +335,7 @@ namespace rmathmc
                         if (!firstIsProcessed)
                         {
                             curCrv = firstCrv;
-                            curCrv.targetOODLrk45(dummyParam);
+                            curCrv.targetOODLrk45(scaledParam);
                             if (curCrv != lastCrv)
                                 do
                                 {
@@ -408,8 +400,7 @@ namespace rmathmc
                                 ssq = curCrv.getSsqr() + ssq;
                                 break;
                             case 9:
-                                dummyScale = scaledParam;
-                                curCrv.targetOODanal(dummyScale[curCrv._kdix], dummyScale[curCrv._Bzeroix]);
+                                curCrv.targetOODanal(scaledParam[curCrv._kdix], scaledParam[curCrv._Bzeroix]);
                                 ssq = curCrv.getSsqr() + ssq;
                                 break;
                             case 10:
@@ -445,8 +436,7 @@ namespace rmathmc
                     // alone.
                     j = runparamix[i];
                     param[j] = currBI;
-                    dummyParam = scaledParam;
-                    dummyParam[j] = scale[j] * param[j];
+                    scaledParam[j] = scale[j] * param[j];
                     derivative[i] = ssq;
                 }
                 return (true);
