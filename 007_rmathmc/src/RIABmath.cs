@@ -1292,10 +1292,9 @@ namespace rmathmc
 			// Dense points left after the sparse range runs out get 0.
 			if (n != _fullDensityLen)
 			{
-				double[] rfer = _fullDensitycalcYValues;
 				do
 				{
-					rfer[n] = 0.0;
+					_fullDensitycalcYValues[n] = 0.0;
 					++n;
 				} while (n < _fullDensityLen);
 			}
