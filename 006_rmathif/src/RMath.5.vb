@@ -94,7 +94,6 @@ Partial Public Class RMath
         Dim GoalChi2 As Double
 
         'remember s0 to find out if Distance to SCMP is to be changed
-        Dim oldssqr As Double
         Dim notactive As Boolean = True
         Dim lastDist As Double
         Dim lastMethod As LeapMethod = LeapMethod.DOEbigstep
