@@ -78,14 +78,10 @@ Partial Public Class RMath
     _dX.CopyTo(_lastdX, 0)
     Dim myL As Double = _bestSsqr
     Dim i As Integer
-    Dim myFA() As FitArgument
-    Dim tempX() As Double
     Dim tempF1 As Double
-    Dim tempSt As Double 'temporary estimate of step derivative
     Dim bi() As Integer
     Dim myStep As Double
     Dim tempL() As Double
-    Dim tempLnorm As Double
     Dim dLdXRaw() As Double
     ReDim tempL(_bestX.Length - 1)
     dt = Now
@@ -155,14 +151,11 @@ Partial Public Class RMath
   ''' </summary>
   Private Sub odeFollowDerivative(Optional ByVal blendValue As Double = -0.1)
     Dim i, j, k As Integer
-    Dim blendfrac As Double ' stores the optimum value for the blending fraction between derivate and last drivative
     Dim maxFollow As Integer = 35 ' Steps to follow derivative
-    Dim dX() As Double 'stores dX(old)*multiplier + dX(new)
     Dim myL As Double
     Dim tempBestL As Double
     Dim tempBestblend As Double
     Dim tempX() As Double
-    Dim mydX() As Double
     Dim myMult As Double = 1
     ' Weights given to _lastdX in the trial blends: 1 %, 3 % and 10 %.
     Dim derivmult(2) As Double
@@ -242,9 +235,7 @@ Partial Public Class RMath
     Dim onlyNonBI() As Integer
     Dim i, j, k, m As Integer
     Dim DOE2nd As New ArrayList
-    Dim myFA() As FitArgument
     Dim myTestIndex() As Integer
-    Dim nbi As Integer
     Dim newLeng As Integer
     odeConvertXtoFA(_myFitArg, _fitCrvs, _bestX, _errVec)
     For i = 0 To _myFitArg.Length
@@ -326,10 +317,9 @@ Partial Public Class RMath
     Dim tempTestIndex() As Integer
     Dim b As Boolean = True
     Dim onlyNonBI() As Integer
-    Dim i, j, k, m As Integer
+    Dim i, j, k As Integer
     Dim DOE2nd As New ArrayList
     Dim myTestIndex() As Integer
-    Dim nbi As Integer
     Dim newLeng As Integer
     Dim tempSteps As Integer
     Dim hibound As Integer = 10
@@ -506,11 +496,9 @@ Partial Public Class RMath
     Dim i, j, k As Integer
     Dim bestmult As Double
     Dim bestL As Double = 0.0
-    Dim maxdsqr As Double
     Dim compStep As Double
-    Dim factor(), tempX(), tempX2(), tempX3(), newdX(), derivbiL() As Double
+    Dim factor(), tempX(), tempX2(), derivbiL() As Double
     Dim l As Double
-    Dim myfactor As Double
     ReDim tempX(_bestX.Length - 1)
     ReDim tempX2(_bestX.Length - 1)
     ReDim derivbiL(_bestX.Length - 1)
@@ -622,13 +610,11 @@ Partial Public Class RMath
   Private Function odeMakeDOEstep(ByVal AllowSingle As Boolean, ByVal nSteps As Integer, Optional ByVal steplen As Double = 0.01, Optional ByVal FollowBestSteps As Integer = 100) As Boolean
     Dim step2ndorder As Integer
     Dim tempTestIndex() As Integer
-    Dim bi() As Integer
     Dim b As Boolean = True
     Dim onlyNonBI() As Double
-    Dim i, k, m As Integer
+    Dim i, k As Integer
     Dim DOE2nd As New ArrayList
     Dim myTestIndex() As Integer
-    Dim nbi As Integer
     Dim newLeng As Integer
     Dim tempSsqr As Double = _bestSsqr
     For i = 0 To nSteps - 1
@@ -692,9 +678,7 @@ Partial Public Class RMath
     Dim i, j, k As Integer
     Dim bestmult As Double = 1.0
     Dim bestL As Double = Double.MaxValue
-    Dim maxdsqr As Double
-    Dim compStep As Double
-    Dim factor(), tempX(), tempX2(), tempX3(), newdX(), derivbiL() As Double
+    Dim factor(), tempX(), tempX2() As Double
     Dim l As Double
     Dim myfactor As Double = -1.0
     Dim firstsq As Double
@@ -770,7 +754,7 @@ Partial Public Class RMath
     If _fitProgress.Count < 2 Then Return True
     Dim mydChi2 As Double
     Dim mydChi2abs As Double
-    Dim lastSame, dxvec As Boolean
+    Dim dxvec As Boolean
     Dim i As Integer
     Dim curr As FitPerformance = CType(_fitProgress(_fitProgress.Count - 1), FitPerformance)
     Dim last As FitPerformance = CType(_fitProgress(_fitProgress.Count - 2), FitPerformance)
