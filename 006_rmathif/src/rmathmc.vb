@@ -25,19 +25,15 @@ Partial Public Class RMath
         Dim lowerlimit As Double = 0.25
 
 
-        Dim bestXthisCG() As Double
 
         Dim ssqr, bestSsqr As Double
 
-        Dim bestX() As Double
         Dim bestIt As Integer = 0
 
         Dim logStr As String
 
-        Dim xminmax As Double
         Dim iTarget As Integer
 
-        Dim StepCGnudge As Double
         Dim CGstepSeries() As Double = {1.0, 10.0, 100.0, 300.0, _
         1000.0, 3000.0, 10000.0, 30000.0}
         ' Multipliers of the Newton direction, tried in this order. Failures at the first three
@@ -49,34 +45,21 @@ Partial Public Class RMath
 
         Dim SSQRaverage As Double
 
-        Dim LowerBoundX() As Double
-        Dim UpperBoundX() As Double
-        Dim StepListX(), fListX(), ssqrList(,), ssqrListDiagonalExcluded(,), CGStepList(,), bestCGstepList() As Double
+        Dim StepListX(), ssqrList(,), ssqrListDiagonalExcluded(,), CGStepList(,), bestCGstepList() As Double
 
         Dim phaseFirst As Boolean = True
 
-        Dim StartStep, StartTime, EndTime As Date
+        Dim StartTime As Date
 
-        Dim FinnishReason As String
         Dim NFnc As Integer
 
-        Dim diffILarge, diffJLarge, diffJNoLargeI As Integer
-        Dim allowLargeI, allowLargeJ As Boolean
-        Dim SSQRwtdeltaRatio As Double
-        Dim loopcnt, xDeltaIs, deltaIdecrer, deltaJdecrer As Integer
-        Dim nextStepInCGsteplistx, ssqrdelta As Double
         Dim DerivativeList() As Double
-        Dim deltaI, deltaJ As Integer
 
 
-        Dim ixdeltaLimit As Integer
         Dim GSdirection() As Double
         Dim lastGSdirection() As Double
         Dim pDirection() As Double
         Dim Vdirection() As Double
-        Dim pGSnorm, PV As Double
-        Dim printflg As Integer
-        Dim BigChangeFlg As Object
         Dim dX(,) As Double
         Dim nextX() As Double
         Dim lastM(,) As Double
@@ -85,7 +68,6 @@ Partial Public Class RMath
 
         Dim Hessian(,) As Double
         Dim Hinvers(,) As Double
-        Dim bestControl As Integer
         Dim refInd As Integer
 
         StartTime = Now
@@ -382,18 +364,16 @@ Partial Public Class RMath
     ''' value is GramSchmidtQR's flag.
     ''' </summary>
     Private Function MatrixInverse(ByVal M(,) As Double, ByRef Minverse(,) As Double) As Boolean
-        Dim Q23(,), R23(,), QR23inverse(,), Identity(,), Zeros(,), R23inv(,) As Double
-        Dim NQsquared, i, j, k, indexi, indexj, NR23squared As Integer
+        Dim NQsquared, j, k, indexi As Integer
         Dim factor As Double
 
-        Dim Dim1, Dim2 As Integer
+        Dim Dim2 As Integer
 
-        Dim R23big(,), Q23big(,), Q23bigT(,), R23bigT(,), R23invDIVq23T(,) As Double
+        Dim R23big(,), Q23big(,), Q23bigT(,) As Double
         Dim converged As Boolean
 
 
-        Dim NR(), NC(), M2(,), Minvtimes(,), MinvInit(,) As Double
-        Dim row, Mrows, col, inv, Mcols, innerC, invC As Integer
+        Dim Minvtimes(,), MinvInit(,) As Double
 
         NQsquared = M.GetLength(0)
         Dim2 = M.GetLength(1)
@@ -465,7 +445,7 @@ Partial Public Class RMath
     ''' beyond M's row count stay zero. v must be at least as long as M has rows and columns.
     ''' </summary>
     Private Sub MatrixTimesVector(ByVal M(,) As Double, ByVal v() As Double, ByRef p() As Double)
-        Dim indexI, indexJ, i, j As Integer
+        Dim indexI, indexJ As Integer
 
         Dim Dim1, Dim2 As Integer
 
@@ -488,7 +468,7 @@ Partial Public Class RMath
     ''' </summary>
     Private Sub MatrixTimesMatrix(ByVal M1(,) As Double, ByVal M2(,) As Double, ByRef P(,) As Double)
 
-        Dim indexI, indexK, i, j, k As Integer
+        Dim indexI, indexK, j As Integer
         Dim Dim1i, Dim2i, Dim1k, Dim2k As Integer
 
         Dim1i = M1.GetLength(0)
@@ -517,7 +497,6 @@ Partial Public Class RMath
 
 
         Dim indexI, indexJ As Integer
-        Dim i, j As Integer
         Dim Dim1, Dim2 As Integer
 
         Dim1 = M.GetLength(0)
@@ -546,19 +525,17 @@ Partial Public Class RMath
 
         ' for now just assume x is dimension b
 
-        Dim Dim1, Dim2 As Integer
         Dim RxSum As Double
 
         ' first of all we do a QR factorization
 
         Dim N As Integer
-        Dim Q23(,), R23(,) As Double
-        Dim QR23transpose(,), Qbig(,), Rbig(,), QbigT(,) As Double
-        Dim Qb(), RestY() As Double
-        Dim i, j, k, NQ, NR As Integer
+        Dim Qbig(,), Rbig(,), QbigT(,) As Double
+        Dim Qb() As Double
+        Dim j, k As Integer
         Dim converged As Boolean
 
-        Dim ARows, AColumns, QBigColumns As Integer
+        Dim ARows, AColumns As Integer
 
         ARows = A.GetLength(0)
         AColumns = A.GetLength(1)
@@ -610,7 +587,6 @@ Partial Public Class RMath
 
         ' the A matrix is N * N
 
-        Dim N As Integer
         Dim W() As Double, RestY As Double
         Dim Wdotji As Double
         Dim Wdotj As Double
@@ -619,7 +595,7 @@ Partial Public Class RMath
         Dim Dim1 As Integer
         Dim Dim2 As Integer
 
-        Dim scratch(,), QbigT(,), q0(,) As Double
+        Dim scratch(,), q0(,) As Double
 
         GramSchmidtQR = True
 
