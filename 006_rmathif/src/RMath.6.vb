@@ -16,7 +16,6 @@ Partial Public Class RMath
         Dim LMMaxIterations As Double = 400.0
         Dim TotalChisqrDist As Double
         Dim RestartIterationCounter As Integer = 0
-        Dim R4 As Integer
         Dim NextDOEIterationStep As Integer
         Dim bestX0 As Double()  'best unscaled Free parameters
         Dim bestX1 As Double()  'best unscaled Free parameters
@@ -99,7 +98,6 @@ Partial Public Class RMath
 
         End If
         ' initialize for phase two
-        R4 = 3
         odeRaiseProgressEvent("Preparing phase two..", "p2_hd", False, True)
         ' Second iteration 0 record, holding the state after phase one.
         _fitProgress.Add(New FitPerformance(Now.Subtract(_fitStart), GetCHI2, _bestX, _scaleX, 0))
@@ -300,7 +298,6 @@ Partial Public Class RMath
         Dim LMMaxIterations As Double = 400.0
         Dim TotalChisqrDist As Double
         Dim RestartIterationCounter As Integer = 0
-        Dim R4 As Integer
         Dim NextDOEIterationStep As Integer
         Dim bestX0 As Double()  'best unscaled Free parameters
         Dim bestX1 As Double()  'best unscaled Free parameters
@@ -367,7 +364,6 @@ Partial Public Class RMath
             _bestX.CopyTo(bestX1, 0)
         End If
         ' initialize for phase two
-        R4 = 3
         odeRaiseProgressEvent("Preparing phase two..", "p2_hd", False, True)
         _fitProgress.Add(New FitPerformance(Now.Subtract(_fitStart), GetCHI2, _bestX, _scaleX, 0))
         If Not _doAbort Then
