@@ -558,7 +558,6 @@ Partial Public Class RMath
         Dim lastlastbx(_bestX.Length - 1) As Double
         Dim leaststepbx(_bestX.Length - 1) As Double
         Dim phaseonemsg As String
-        Dim dblSSQ As Double
         Dim optimizedX(_bestX.Length - 1) As Double
         Dim remembery As Double
 
@@ -651,9 +650,8 @@ Partial Public Class RMath
             If i >= bigqnindex Then
                 'allow all parameters to be varied as much as it benefits the descent
                 If _allowNegBI Then
-                    dblSSQ = _odeS.odeBIoptimize(_bestX, optimizedX)
+                    _bestSsqr = _odeS.odeBIoptimize(_bestX, optimizedX)
                     optimizedX.CopyTo(_bestX, 0)
-                    _bestSsqr = dblSSQ
                     bigqnindex = i
                 Else
                     odeMakeDOEstep(True, 1, 0.1, 100)
