@@ -1174,8 +1174,8 @@ Public Class ReversedFitDialog
     ''' curve columns and some argument row has no cell in the first of them.
     ''' </summary>
     Private Sub _okButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _okButton.Click
-        Dim _tmp As Boolean = True
-        Dim _tmp2 As Boolean
+        Dim allCurvesHaveSetId As Boolean = True
+        Dim emptyCellFound As Boolean
 
         Try
 
@@ -1183,19 +1183,19 @@ Public Class ReversedFitDialog
                 'check if perSetgrid is not populated
                 If _perSetGrid.ColumnsCount > 1 AndAlso _
                     _perSetGrid(_index, 1) Is Nothing Then
-                    _tmp2 = True
+                    emptyCellFound = True
                     Exit For
                 End If
             Next
-            If _tmp2 Then
+            If emptyCellFound Then
                 For _index As Integer = 1 To _perSetGrid.ColumnsCount - 1
                     If _perSetGrid(1, _index) Is Nothing Then
-                        _tmp = False
+                        allCurvesHaveSetId = False
                     End If
                 Next
 
             End If
-            If Not _tmp Then
+            If Not allCurvesHaveSetId Then
                 MsgBox("All curves must have an per set id." & vbLf & "Please update the per set table. ", MsgBoxStyle.Information, "TraceDrawer")
                 Exit Sub
             End If
