@@ -742,19 +742,19 @@ Partial Class MainForm
     ''' Last chart size seen by the resize handler. It starts at 0 by 0, so the first resize never
     ''' counts as shrinking.
     ''' </summary>
-    Private u As Size
+    Private _lastChartSize As Size
     ''' <summary>
     ''' Visibility is rechecked only when the chart shrinks in width or height. Going from 800x600
     ''' to 700x600 triggers the check; going to 900x600 only records the new size. Minimized states
-    ''' are skipped, so the collapsed size never replaces u.
+    ''' are skipped, so the collapsed size never replaces _lastChartSize.
     ''' </summary>
     Private Sub _chart_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles _chart.Resize
         If WindowState = FormWindowState.Minimized Then Exit Sub
         Dim v As Size = _chart.Size
-        If v.Width < u.Width OrElse _chart.Size.Height < u.Height Then
+        If v.Width < _lastChartSize.Width OrElse _chart.Size.Height < _lastChartSize.Height Then
             CheckChartAndLegendVisibility()
         End If
-        u = _chart.Size
+        _lastChartSize = _chart.Size
     End Sub
 
     ''' <summary>
