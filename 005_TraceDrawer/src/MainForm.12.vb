@@ -750,8 +750,7 @@ Partial Class MainForm
     ''' </summary>
     Private Sub _chart_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles _chart.Resize
         If WindowState = FormWindowState.Minimized Then Exit Sub
-        Dim v As Size = _chart.Size
-        If v.Width < _lastChartSize.Width OrElse _chart.Size.Height < _lastChartSize.Height Then
+        If _chart.Size.Width < _lastChartSize.Width OrElse _chart.Size.Height < _lastChartSize.Height Then
             CheckChartAndLegendVisibility()
         End If
         _lastChartSize = _chart.Size
