@@ -161,11 +161,9 @@ Public Class UndoHandler : Implements IDisposable
     ''' </summary>
     Public ReadOnly Property StateIdList() As ArrayList
         Get
-            Dim ls As New ArrayList
             ' Clone makes a shallow copy, so callers can change the returned list without altering
             ' the handler's Ids.
-            ls = CType(_idlist.Clone, ArrayList)
-            Return (ls)
+            Return CType(_idlist.Clone, ArrayList)
         End Get
 
     End Property
