@@ -724,7 +724,7 @@ Partial Public Class OpenLTDataForm
             End If
 
             Dim selectedNuclide As Nuclide
-            Dim cuhHF As CustomHalflifeFormEx
+            Dim halflifeForm As CustomHalflifeFormEx
 
             selectedNuclide = GetNuclide(_lt2NuclideCorrComboBox.SelectedItem.ToString)
 
@@ -734,9 +734,9 @@ Partial Public Class OpenLTDataForm
                     _lt2NuclideCorr = selectedNuclide
                     _lt2NuclideHalfLife = NuclideToHalflife(_lt2NuclideCorr)
                 Else
-                    cuhHF = New CustomHalflifeFormEx
-                    If cuhHF.ShowDialog(_lt2NuclideHalfLife) = DialogResult.OK Then
-                        _lt2NuclideHalfLife = cuhHF.HalflifeValue
+                    halflifeForm = New CustomHalflifeFormEx
+                    If halflifeForm.ShowDialog(_lt2NuclideHalfLife) = DialogResult.OK Then
+                        _lt2NuclideHalfLife = halflifeForm.HalflifeValue
                         _lt2NuclideCorr = Nuclide.Custom
                     Else
                         ' On cancel the combo is set back to the previous nuclide's name. This
@@ -744,7 +744,7 @@ Partial Public Class OpenLTDataForm
                         ' change and exits.
                         _lt2NuclideCorrComboBox.SelectedItem = GetNuclideName(_lt2NuclideCorr)
                     End If
-                    cuhHF.Dispose()
+                    halflifeForm.Dispose()
 
                 End If
 
