@@ -488,7 +488,6 @@ Public Class MiniatureChart
     ''' copy drawn sits on top.
     ''' </summary>
     Private Sub DrawPictureCursor(ByVal multipleDragObjects As Boolean)
-        Dim tmpCursor As Cursor
         Dim tmpImg As Image = _bgImage.GetThumbnailImage(CInt(_bgImage.Width / 2), CInt(_bgImage.Height / 2), Nothing, IntPtr.Zero)
         Dim moveImg As Image
         Dim enableBmp As Bitmap
