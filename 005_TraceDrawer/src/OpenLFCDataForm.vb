@@ -468,7 +468,6 @@ Public Class OpenLFCDataForm
         Dim data As String
         Dim startIndex As Integer
         Dim endIndex As Integer
-        Dim xUnitString() As String
         Dim startfluo As Boolean
         Dim curvePoints As MatchCollection
 
