@@ -743,7 +743,6 @@ Partial Public Class OpenLTDataForm
         Dim i As Integer
 
         Dim columnCurveCount As Integer
-        Dim rowStrings() As String
         Dim curvePointTime, curvePointValue As Double
 
         ' Line endings are normalised to LF before splitting, so CRLF, CR and LF files all give
