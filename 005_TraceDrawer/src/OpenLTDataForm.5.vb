@@ -37,7 +37,6 @@ Partial Public Class OpenLTDataForm
         Dim index As Integer
         Dim curveNuclide As Nuclide
         Dim nuclideStringArray() As String
-        Dim nuclideString As String
 
         mintemp = Double.MaxValue
 
@@ -240,7 +239,6 @@ Partial Public Class OpenLTDataForm
         Dim positionId As Integer
         Dim positionName As String
         Dim positionType As LTPlateControl.PlatePositionType
-        Dim nuclideName As String
         '*Node
         Dim node_runview, node_position, node_node, node_addedCurve As Xml.XmlNode
         Dim node_positions, node_nodes, node_events As Xml.XmlNodeList
@@ -254,7 +252,6 @@ Partial Public Class OpenLTDataForm
         Dim xmlNodeEventList As List(Of Xml.XmlElement)
         Dim curveEvent As CurveEvent
         '*Time
-        Dim xmlNodeTime As Xml.XmlElement
         Dim textString As String
         '*XY-Data
         Dim xArr(0) As Double, yArr(0) As Double
@@ -265,7 +262,6 @@ Partial Public Class OpenLTDataForm
         Dim xValue, yValue, ySum As Double
         '*Strings
         Dim tempString, averaged_active_curve, averaged_ref_curve, timeString As String
-        Dim myString() As String
         Dim instrumentSN, instrumentType, instrumentSoft, instrumentVersion As String
         Dim xmlDoc_inner As Xml.XmlDocument
 
@@ -517,9 +513,7 @@ Partial Public Class OpenLTDataForm
         Dim activeCurve, referenceCurve As Curve
         Dim addedCurve As Curve
         Dim cRotator As New ColorRotator
-        Dim splitString() As String
         Dim labelString As String
-        Dim stringArray() As String
         Dim nuclideStringArray() As String
 
         ' Clearing first keeps repeated reloads from duplicating curves.
