@@ -53,7 +53,6 @@ Partial Public Class OpenLTDataForm
     Dim curveEvent As CurveEvent = Nothing
 
     Dim curve As Curve
-    Dim un As String = Nothing
 
 
     Dim curveEvents As New ArrayList
