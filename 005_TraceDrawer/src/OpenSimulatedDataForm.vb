@@ -294,7 +294,6 @@ Public Class OpenSimulatedDataForm
         Dim newColumn As New ColumnHeader
         Dim item As ListViewItem
         Dim curveColor As Color
-        Dim concentration As Double
 
         ' Initiate list
         _curvesListViewEx.BeginUpdate()
