@@ -1816,7 +1816,6 @@ Partial Public Class ReversedKineticsTabPageForm
     Private Sub _cutDataButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles _cutDataButton.Click
         Dim curve As Curve
         Dim endValue As Double
-        Dim gapsMerged As Boolean
         Dim startEndReversed As Boolean
         Dim totalNumberOfOutsideCurves As Integer = 0
         Dim outsideMsgBegun As Boolean
