@@ -911,14 +911,14 @@ Public Class ReportForm
                     'Not have description and landscape chart
                     chartSectionImage = _printChart.GetImage(982, _PAGE_WIDTH, 300.0!)
                     chartSectionImage.RotateFlip(RotateFlipType.Rotate270FlipNone)
-                    _report.AddPicture(_NAME_CHART, CType(chartSectionImage, Bitmap))
+                    _report.AddPicture(_NAME_CHART, chartSectionImage)
                     PrintTools.RemovePrintSection(_SECTION_CHART, reportXML)
                     resultSectionName = _SECTION_DESCRIPTION
                 Else
                     ' Portrait renders a 727 by 440 image at 300 dpi and keeps only chartSection,
                     ' which holds the graph, description and table on the same page.
                     chartSectionImage = _printChart.GetImage(_PAGE_WIDTH, 440, 300.0!)
-                    _report.AddPicture(_NAME_CHART, CType(chartSectionImage, Bitmap))
+                    _report.AddPicture(_NAME_CHART, chartSectionImage)
                     PrintTools.RemovePrintSection(_SECTION_FULL_CHART, reportXML)
                     PrintTools.RemovePrintSection(_SECTION_DESCRIPTION, reportXML)
                 End If
@@ -953,7 +953,7 @@ Public Class ReportForm
                     ' The picture is added only when PrintImageXML exists, which is the same test
                     ' AddResultsImageAndTable uses before inserting the picture item.
                     evalSectionImage = _evaluation.PrintImage(evaluationImageName)
-                    _report.AddPicture(evaluationImageName, CType(evalSectionImage, Bitmap))
+                    _report.AddPicture(evaluationImageName, evalSectionImage)
                 End If
 
                 'add evaluation type text 
@@ -1058,22 +1058,22 @@ Public Class ReportForm
             ' under five names, logo1 to logo5; a missing file leaves those pictures unset.
             If File.Exists(Global._preferences.PrintLogo) Then
                 chartSectionImage = New Bitmap(Global._preferences.PrintLogo)
-                _report.AddPicture(_NAME_LOGO + "1", CType(chartSectionImage, Bitmap))
-                _report.AddPicture(_NAME_LOGO + "2", CType(chartSectionImage, Bitmap))
-                _report.AddPicture(_NAME_LOGO + "3", CType(chartSectionImage, Bitmap))
-                _report.AddPicture(_NAME_LOGO + "4", CType(chartSectionImage, Bitmap))
-                _report.AddPicture(_NAME_LOGO + "5", CType(chartSectionImage, Bitmap))
+                _report.AddPicture(_NAME_LOGO + "1", chartSectionImage)
+                _report.AddPicture(_NAME_LOGO + "2", chartSectionImage)
+                _report.AddPicture(_NAME_LOGO + "3", chartSectionImage)
+                _report.AddPicture(_NAME_LOGO + "4", chartSectionImage)
+                _report.AddPicture(_NAME_LOGO + "5", chartSectionImage)
             End If
 
             ' An optional system.bmp next to the executable is registered under system1 to system5
             ' in the same way.
             If File.Exists(Path.Combine(Application.StartupPath, _NAME_SYSTEM + ".bmp")) Then
                 chartSectionImage = New Bitmap(Path.Combine(Application.StartupPath, _NAME_SYSTEM + ".bmp"))
-                _report.AddPicture(_NAME_SYSTEM + "1", CType(chartSectionImage, Bitmap))
-                _report.AddPicture(_NAME_SYSTEM + "2", CType(chartSectionImage, Bitmap))
-                _report.AddPicture(_NAME_SYSTEM + "3", CType(chartSectionImage, Bitmap))
-                _report.AddPicture(_NAME_SYSTEM + "4", CType(chartSectionImage, Bitmap))
-                _report.AddPicture(_NAME_SYSTEM + "5", CType(chartSectionImage, Bitmap))
+                _report.AddPicture(_NAME_SYSTEM + "1", chartSectionImage)
+                _report.AddPicture(_NAME_SYSTEM + "2", chartSectionImage)
+                _report.AddPicture(_NAME_SYSTEM + "3", chartSectionImage)
+                _report.AddPicture(_NAME_SYSTEM + "4", chartSectionImage)
+                _report.AddPicture(_NAME_SYSTEM + "5", chartSectionImage)
             End If
 
             ' The edited template goes to the report last, after all data, pictures and parameters
