@@ -699,17 +699,17 @@ Public Class ReversedFitDialog
 
                 ' The step follows the click direction, e.g. anchor 2 and click 5 give 2, 3, 4, 5,
                 ' while a click on 1 gives 2, 1.
-                If CType(i, Integer) > e.Position.Column Then
-                    _stepValue = CInt(-1)
+                If i > e.Position.Column Then
+                    _stepValue = -1
                 Else
-                    _stepValue = CInt(1)
+                    _stepValue = 1
                 End If
 
                 Dim _column As Integer
                 _selectedColumns.Clear()
 
-                For _column = CType(i, Integer) To e.Position.Column Step _stepValue
-                    _selectedColumns.Add(CType(_column, Integer))
+                For _column = i To e.Position.Column Step _stepValue
+                    _selectedColumns.Add(_column)
                 Next
 
             ElseIf System.Windows.Forms.Control.ModifierKeys = System.Windows.Forms.Keys.Control Then
