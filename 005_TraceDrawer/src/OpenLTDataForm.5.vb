@@ -481,7 +481,7 @@ Partial Public Class OpenLTDataForm
                 Else
                     ' Only non-empty, non-temperature curves become base curves; LoadLT2Curves
                     ' clones them on every reload, so these stay uncorrected.
-                    _lt2BaseCurves.Add(CType(curve, Curve))
+                    _lt2BaseCurves.Add(curve)
                 End If
             End If
 
