@@ -600,7 +600,7 @@ Partial Public Class ReversedKinetics
                     argResults.SetAttribute(_XML_CALCULATED_CURVE_NAME, kvp.Key.ToString())
                     svalues = New StringBuilder()
                     For Each o As Result In CType(kvp.Value, ArrayList)
-                        res = CType(o, Result)
+                        res = o
                         svalues.Append(res.GetSaveString())
                     Next
                     argResults.InnerText = svalues.ToString().Trim()
@@ -704,7 +704,7 @@ Partial Public Class ReversedKinetics
             ' Each Concentrations element becomes one ArrayList of ConcentrationChange objects. As
             ' with the per-set ids, only lines with exactly two tab-separated numbers are kept.
             For Each cList As XmlElement In concentrationsList
-                concElementList = CType(cList, XmlElement)
+                concElementList = cList
                 ccArray = New ArrayList()
                 value = concElementList.InnerText
                 Dim values As String() = value.Split(New Char() {ControlChars.Lf})
@@ -750,7 +750,7 @@ Partial Public Class ReversedKinetics
                 Dim resultsElementList As XmlElement
                 Dim resultsList As XmlNodeList = reveresdKinetics.SelectNodes(_XML_CALCULATED_VALUES)
                 For Each rList As XmlElement In resultsList
-                    resultsElementList = CType(rList, XmlElement)
+                    resultsElementList = rList
                     results = New ArrayList()
                     value = resultsElementList.InnerText
                     ' Each line-feed-separated piece of the results text becomes one Result
