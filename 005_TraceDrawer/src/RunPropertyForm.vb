@@ -131,7 +131,7 @@ Public Class RunPropertyForm
         Else
             _overlayMode = False
             _itemType = RunCollection.DataType.Run
-            _run = DirectCast(run, Run)
+            _run = run
         End If
 
         'Populate
