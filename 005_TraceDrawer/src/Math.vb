@@ -6,7 +6,6 @@ Module MathFunctions
     Function Slope(ByVal xValues() As Double, ByVal yValues() As Double) As Double
         If Not xValues.Length = yValues.Length Then Throw New Exception("Arrays must be of equal length")
         Dim i As Integer
-        Dim slope_ As Double
         Dim xValuesSum, yValuesSum, sumTopPart, sumBottomPart As Double
         Mean(xValues, xValuesSum, Nothing)
         Mean(yValues, yValuesSum, Nothing)
@@ -15,8 +14,7 @@ Module MathFunctions
             sumTopPart = sumTopPart + (xValues(i) - xValuesSum) * (yValues(i) - yValuesSum)
             sumBottomPart = sumBottomPart + System.Math.Pow((xValues(i) - xValuesSum), 2)
         Next
-        slope_ = sumTopPart / sumBottomPart
-        Return slope_
+        Return sumTopPart / sumBottomPart
     End Function
 
     ''' <summary>
@@ -72,7 +70,6 @@ Module MathFunctions
         String.Format("X value ({0}) is outside the interpolation range x1-x2 ({1} - {2}) ", xValue, x1, x2))
         Dim k As Double = (y2 - y1) / (x2 - x1)
         Dim m As Double = y1 - (x1 * k)
-        Dim interpolatedValue As Double = k * xValue + m
-        Return interpolatedValue
+        Return k * xValue + m
     End Function
 End Module
