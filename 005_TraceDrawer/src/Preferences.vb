@@ -91,9 +91,7 @@ Public Class Preferences
             binary.Serialize(memory, Me)
             ' Rewinds so Deserialize reads from the start of what was just written.
             memory.Position = 0
-            Dim preferences As Preferences
-            preferences = CType(binary.Deserialize(memory), Preferences)
-            Return preferences
+            Return CType(binary.Deserialize(memory), Preferences)
         Catch ex As Exception
             Throw New Exception("Failed to clone preferences.", ex)
         Finally
