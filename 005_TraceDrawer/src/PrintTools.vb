@@ -776,10 +776,7 @@ Module PrintTools
     ''' </summary>
     Public Function GetPrintSection(ByVal sectionName As String, _
                 ByVal reportXML As System.Xml.XmlDocument) As System.Xml.XmlNode
-        Dim section As Xml.XmlNode
-
-        section = reportXML.SelectSingleNode("//section[@name='" & sectionName & "']")
-        Return section
+        Return reportXML.SelectSingleNode("//section[@name='" & sectionName & "']")
     End Function
 
     ''' <summary>
