@@ -213,8 +213,7 @@ Imports ZedGraph
       binForm = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
       binForm.Serialize(oStream, Me)
       oStream.Position = 0
-      Dim myRun As Run = CType(binForm.Deserialize(oStream), Run)
-      Return myRun
+      Return CType(binForm.Deserialize(oStream), Run)
     Catch ex As Exception
       Throw New RunException(RunException.RunExceptionType.FailedToCloneRun, ex)
     Finally
