@@ -887,9 +887,7 @@ Public Class RunCollection
         Try
             fs = New FileStream(filename, FileMode.Open)
             Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-            Dim runCollection As RunCollection
-            runCollection = CType(formatter.Deserialize(fs), RunCollection)
-            Return runCollection
+            Return CType(formatter.Deserialize(fs), RunCollection)
         Catch ex As Exception
             Throw New RunCollectionException(RunCollectionException.RunCollectionExceptionType.FailedToOpenFile, filename, ex)
         Finally
