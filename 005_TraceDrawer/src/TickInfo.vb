@@ -66,8 +66,7 @@ Public Class TickInfo
     ''' over.
     ''' </summary>
     Public Function Clone() As Object Implements ICloneable.Clone
-        Dim newObj As TickInfo = New TickInfo(SaveXML)
-        Return newObj
+        Return New TickInfo(SaveXML)
     End Function
 
     Public Property Visible() As Boolean
