@@ -1858,14 +1858,14 @@ Partial Public Class ReversedKinetics
         kdError = kdError / 2
 
         Dim scope As Result.Scope = Result.Scope.Constant
-        Dim tmp As Integer() = New Integer(3) {}
-        tmp(0) = CInt(ka1.ResultScope)
-        tmp(1) = CInt(kd1.ResultScope)
-        tmp(2) = CInt(ka2.ResultScope)
-        tmp(3) = CInt(kd2.ResultScope)
-        ' order refers to the same array as tmp, so the in-place sort leaves the highest scope
+        Dim scopeNumbers As Integer() = New Integer(3) {}
+        scopeNumbers(0) = CInt(ka1.ResultScope)
+        scopeNumbers(1) = CInt(kd1.ResultScope)
+        scopeNumbers(2) = CInt(ka2.ResultScope)
+        scopeNumbers(3) = CInt(kd2.ResultScope)
+        ' order refers to the same array as scopeNumbers, so the in-place sort leaves the highest scope
         ' number last. The returned result takes that scope.
-        Dim order As Integer() = tmp
+        Dim order As Integer() = scopeNumbers
         Array.Sort(order)
         Dim scopeNumber As Integer = order(order.Length - 1)
         scope = CType(scopeNumber, Result.Scope)
