@@ -1901,7 +1901,7 @@ Partial Public Class ReversedKinetics
         Dim concChangeTime As Double
         Dim conc As Double
         Dim cci As Integer
-        Dim maxyvalue As Double
+        Dim fitYValue As Double
         Dim concChanges As ArrayList
         Dim curve As Curve
         Dim originalXUnit As Run.XAxisUnits
@@ -1984,13 +1984,13 @@ Partial Public Class ReversedKinetics
                     ' Points whose Y is Double.MaxValue are passed to the fitter with the same y
                     ' value used for the inserted points. All other Y values are passed unchanged.
                     If curve.YArray(i) = Double.MaxValue Then
-                        maxyvalue = -1.234E+56
+                        fitYValue = -1.234E+56
                     Else
-                        maxyvalue = curve.YArray(i)
+                        fitYValue = curve.YArray(i)
                     End If
                     ' Every original point is kept, with the concentration in force at its time,
                     ' so the fit curve has the original points plus one per change.
-                    rmathCurve.Add(curve.XArray(i), maxyvalue, conc)
+                    rmathCurve.Add(curve.XArray(i), fitYValue, conc)
                 Next
                 rmathCurves.Add(rmathCurve)
             End If
