@@ -354,7 +354,7 @@ Partial Class MainForm
     ''' were.
     ''' </summary>
     Private Sub _intervalStartTextBox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles _intervalStartTextBox.TextChanged
-        Dim temp As Double, tempStart As Double, tempWidth As Double
+        Dim tempEnd As Double, tempStart As Double, tempWidth As Double
         If _intervalsetByCode Then Exit Sub
         If _intervalWidthCheckBox.Checked Then
             ' The width box is rewritten before the guard is raised. If its text actually changes,
@@ -371,10 +371,10 @@ Partial Class MainForm
             _intervalsetByCode = False
         Else
             If Not StringToDouble(_intervalStartTextBox.Text, tempStart) Then Exit Sub
-            If Not StringToDouble(_intervalEndTextBox.Text, temp) Then Exit Sub
+            If Not StringToDouble(_intervalEndTextBox.Text, tempEnd) Then Exit Sub
             ' If end is less than start the width comes out negative. It is still stored; the add
             ' button rejects such intervals later.
-            _intervalWidth = temp - tempStart
+            _intervalWidth = tempEnd - tempStart
             _sessionState.AddState(_STATE_INTERVAL_WIDTH, _intervalWidth)
             _intervalsetByCode = True
             _intervalWidthTextBox.Text = _intervalWidth.ToString(_preferences.NumberFormat)
@@ -390,21 +390,21 @@ Partial Class MainForm
     ''' end and saved to session state.
     ''' </summary>
     Private Sub _intervalEndTextBox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles _intervalEndTextBox.TextChanged
-        Dim temp As Double, tempStart As Double, tempWidth As Double
+        Dim tempEnd As Double, tempStart As Double, tempWidth As Double
         If _intervalsetByCode Then Exit Sub
         If _intervalWidthCheckBox.Checked Then
             _intervalWidthTextBox.Text = _intervalWidth.ToString(_preferences.NumberFormat)
             If Not StringToDouble(_intervalWidthTextBox.Text, tempWidth) Then Exit Sub
-            If Not StringToDouble(_intervalEndTextBox.Text, temp) Then Exit Sub
+            If Not StringToDouble(_intervalEndTextBox.Text, tempEnd) Then Exit Sub
             _intervalsetByCode = True
-            _intervalStartTextBox.Text = (temp - tempWidth).ToString()
+            _intervalStartTextBox.Text = (tempEnd - tempWidth).ToString()
             _intervalStartTextBox.ForeColor = Control.DefaultForeColor
             _intervalStartTextBox.Refresh()
             _intervalsetByCode = False
         Else
             If Not StringToDouble(_intervalStartTextBox.Text, tempStart) Then Exit Sub
-            If Not StringToDouble(_intervalEndTextBox.Text, temp) Then Exit Sub
-            _intervalWidth = temp - tempStart
+            If Not StringToDouble(_intervalEndTextBox.Text, tempEnd) Then Exit Sub
+            _intervalWidth = tempEnd - tempStart
             _sessionState.AddState(_STATE_INTERVAL_WIDTH, _intervalWidth)
             _intervalsetByCode = True
             _intervalWidthTextBox.Text = _intervalWidth.ToString(_preferences.NumberFormat)
