@@ -1103,7 +1103,7 @@ Public Class ReportForm
         Dim height As Integer
         Dim imageName As String = Nothing
         Dim strList As String
-        Dim tempInt As Integer
+        Dim tableNumber As Integer
         Dim resultIndex As Integer
         Dim summaryIndex As Integer
         Dim evaluationTypeIndex As Integer
@@ -1222,9 +1222,9 @@ Public Class ReportForm
             End If
             strList = strList + resultIndex.ToString + ","
         Else
-            tempInt = 0
+            tableNumber = 0
             Do
-                resultIndex = PrintTools.GetPrintItemIndex(sectionName, _TYPE_TABLE, _NAME_RESULT + tempInt.ToString, reportXML)
+                resultIndex = PrintTools.GetPrintItemIndex(sectionName, _TYPE_TABLE, _NAME_RESULT + tableNumber.ToString, reportXML)
                 If resultIndex = -1 Then
                     Exit Do
                 End If
@@ -1232,7 +1232,7 @@ Public Class ReportForm
                     resultIndex -= 1
                 End If
                 strList = strList + resultIndex.ToString + ","
-                tempInt += 1
+                tableNumber += 1
             Loop
         End If
 
@@ -1244,9 +1244,9 @@ Public Class ReportForm
             End If
             strList = strList + summaryIndex.ToString + ","
         Else
-            tempInt = 0
+            tableNumber = 0
             Do
-                summaryIndex = PrintTools.GetPrintItemIndex(sectionName, _TYPE_TABLE, _NAME_SUMMARY + tempInt.ToString, reportXML)
+                summaryIndex = PrintTools.GetPrintItemIndex(sectionName, _TYPE_TABLE, _NAME_SUMMARY + tableNumber.ToString, reportXML)
                 If summaryIndex = -1 Then
                     Exit Do
                 End If
@@ -1254,7 +1254,7 @@ Public Class ReportForm
                     summaryIndex -= 1
                 End If
                 strList = strList + summaryIndex.ToString + ","
-                tempInt += 1
+                tableNumber += 1
             Loop
         End If
 
