@@ -347,18 +347,18 @@ Partial Public Class OpenLTDataForm
         _lt2ReferenceListView.Items.Clear()
 
         Dim baseCurve As Curve
-        Dim tempNum As Integer
+        Dim curveId As Integer
         For Each baseCurve In _lt2BaseCurves
             ' A curve that has a plate position uses that position id. One that returns -1 gets
             ' the next sequential number starting at 1. For example, curves "A" (position 5), "B"
             ' (none) and "C" (none) get ids 5, 1 and 2.
-            tempNum = _lt2PosPlateControl.GetPositionId(baseCurve.Name)
-            If tempNum = -1 Then
-                tempNum = nextId
+            curveId = _lt2PosPlateControl.GetPositionId(baseCurve.Name)
+            If curveId = -1 Then
+                curveId = nextId
                 nextId = nextId + 1
             End If
-            _lt2ActiveListView.Items.Add(New ListViewItem(New String() {tempNum.ToString, baseCurve.Name}))
-            _lt2ReferenceListView.Items.Add(New ListViewItem(New String() {tempNum.ToString, baseCurve.Name}))
+            _lt2ActiveListView.Items.Add(New ListViewItem(New String() {curveId.ToString, baseCurve.Name}))
+            _lt2ReferenceListView.Items.Add(New ListViewItem(New String() {curveId.ToString, baseCurve.Name}))
         Next
 
         ' Sorting happens after all rows are added, and the columns are then fitted to the longest
