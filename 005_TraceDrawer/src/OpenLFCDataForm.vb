@@ -987,7 +987,7 @@ Public Class OpenLFCDataForm
 
     Private Sub _listViewEditTextbox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles _listViewEditTextbox.TextChanged
         Try
-            If _editedColumn = 3 Then
+            If _editedColumn = _CURVE_LIGAND_CONCENTRATION_COLUMN Then
                 'make sure the ligand concentration is numeric
                 CheckNumericInput(_listViewEditTextbox)
             End If
