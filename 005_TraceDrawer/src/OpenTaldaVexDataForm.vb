@@ -1223,7 +1223,7 @@ Public Class OpenTaldaVexDataForm
     Private Sub _listViewEditTextbox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles _listViewEditTextbox.TextChanged
         Try
 
-            If (_editedColumn = 3) Then
+            If (_editedColumn = _CURVE_LIGAND_CONCENTRATION_COLUMN) Then
                 [Global].CheckNumericInput(_listViewEditTextbox)
             End If
 
