@@ -398,7 +398,7 @@ Public Class RunPropertyForm
             End If
             ' The Source cell gets the control colour to set it apart, and the click handler never
             ' opens an editor on column 4.
-            item.SubItems(4).BackColor = Color.FromKnownColor(KnownColor.Control)
+            item.SubItems(_CURVE_SOURCE_COLUMN).BackColor = Color.FromKnownColor(KnownColor.Control)
             item.SubItems.Add(curve.Description)
             _curvesListViewEx.Items.Add(item)
         Next
@@ -678,7 +678,7 @@ Public Class RunPropertyForm
                         ' From Target (3) the editor skips the Source column (4) and opens
                         ' Description (5). From the last column it wraps to the first column of
                         ' the next row; on the last row nothing opens.
-                        If subItemIndex = 3 Then
+                        If subItemIndex = _CURVE_TARGET_COLUMN Then
                             _curvesListViewEx.StartEditing(_listViewEditTextbox, item, subItemIndex + 2)
                         ElseIf (subItemIndex < subItemCount - 1) Then
                             _curvesListViewEx.StartEditing(_listViewEditTextbox, item, subItemIndex + 1)
@@ -691,7 +691,7 @@ Public Class RunPropertyForm
                     If _listViewEditTextbox.Text.Length > textBoxPositon Then
                         designatedHandle = False
                     ElseIf _curvesListViewEx.EndEditing(True) Then
-                        If subItemIndex = 3 Then
+                        If subItemIndex = _CURVE_TARGET_COLUMN Then
                             _curvesListViewEx.StartEditing(_listViewEditTextbox, item, subItemIndex + 2)
                         ElseIf (subItemIndex < subItemCount - 1) Then
                             _curvesListViewEx.StartEditing(_listViewEditTextbox, item, subItemIndex + 1)
@@ -704,7 +704,7 @@ Public Class RunPropertyForm
                     If textBoxPositon <> 0 Then
                         designatedHandle = False
                     ElseIf _curvesListViewEx.EndEditing(True) Then
-                        If subItemIndex = 5 Then
+                        If subItemIndex = _CURVE_DESCRIPTION_COLUMN Then
                             _curvesListViewEx.StartEditing(_listViewEditTextbox, item, subItemIndex - 2)
                         ElseIf (subItemIndex > 0) Then
                             _curvesListViewEx.StartEditing(_listViewEditTextbox, item, subItemIndex - 1)
@@ -845,7 +845,7 @@ Public Class RunPropertyForm
             End If
 
             'Ignore run id column
-            If e.SubItemIndex <> 4 Then
+            If e.SubItemIndex <> _CURVE_SOURCE_COLUMN Then
                 _editedColumn = e.SubItemIndex
                 _curvesListViewEx.StartEditing(_listViewEditTextbox, e.Item, e.SubItemIndex)
             End If
