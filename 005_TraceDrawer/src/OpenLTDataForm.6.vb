@@ -894,7 +894,7 @@ Partial Public Class OpenLTDataForm
         Try
             ' Only column 3 is checked as numeric input; the column index comes from the key
             ' navigation.
-            If _editedColumn = 3 Then
+            If _editedColumn = _CURVE_LIGAND_CONCENTRATION_COLUMN Then
                 CheckNumericInput(_listViewEditTextbox)
             End If
         Catch ex As Exception
