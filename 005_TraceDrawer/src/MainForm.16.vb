@@ -616,7 +616,7 @@ Partial Friend Class MainForm
         Dim output As String = ""
         For Each crv As Curve In crvs
             If crv.Visible Then
-                Dim o As String = ""
+                Dim indexes As String = ""
                 Dim index As Integer = -1
                 ' The search starts at index + 1, beginning from 0, so each match is reported
                 ' once. A match at the last element moves the start to the array length, where
@@ -624,36 +624,36 @@ Partial Friend Class MainForm
                 Do
                     index = Array.IndexOf(crv.YArray, Double.NaN, index + 1)
                     If Not index = -1 Then
-                        o &= ", " & index.ToString
+                        indexes &= ", " & index.ToString
                     End If
                 Loop Until index = -1
-                If o.Length > 0 Then
+                If indexes.Length > 0 Then
                     output &= String.Format("{0}: NaN found at {1}{2}" _
-                    , crv.Name, o, Environment.NewLine)
+                    , crv.Name, indexes, Environment.NewLine)
                 End If
-                o = ""
+                indexes = ""
                 index = -1
                 Do
                     index = Array.IndexOf(crv.YArray, Double.PositiveInfinity, index + 1)
                     If Not index = -1 Then
-                        o &= ", " & index.ToString
+                        indexes &= ", " & index.ToString
                     End If
                 Loop Until index = -1
-                If o.Length > 0 Then
+                If indexes.Length > 0 Then
                     output &= String.Format("{0}: Pos INF found at {1}{2}" _
-                    , crv.Name, o, Environment.NewLine)
+                    , crv.Name, indexes, Environment.NewLine)
                 End If
-                o = ""
+                indexes = ""
                 index = -1
                 Do
                     index = Array.IndexOf(crv.YArray, Double.NegativeInfinity, index + 1)
                     If Not index = -1 Then
-                        o &= ", " & index.ToString
+                        indexes &= ", " & index.ToString
                     End If
                 Loop Until index = -1
-                If o.Length > 0 Then
+                If indexes.Length > 0 Then
                     output &= String.Format("{0}: Neg INF found at {1}{2}" _
-                    , crv.Name, o, Environment.NewLine)
+                    , crv.Name, indexes, Environment.NewLine)
                 End If
             End If
         Next
