@@ -1,5 +1,5 @@
 // Stand-in for NI Measurement Studio's NationalInstruments.UI (commercial, not served by any
-// registry): only the two types that 004_Storage uses. Storage keeps the cursor crosshair mode as an
+// registry): only the two types that Storage uses. Storage keeps the cursor crosshair mode as an
 // int and a plot's LineStyle (never serialized) defaulting to Solid.
 namespace NationalInstruments.UI
 {

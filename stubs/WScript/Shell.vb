@@ -1,6 +1,6 @@
 ' Stand-in for the Windows Script Host's "WScript.Shell" COM object (Windows only; there is no COM
 ' under Mono). VB's CreateObject("WScript.Shell") makes this class through its ProgId. Only what
-' 001_TDConfiguration calls is here: SpecialFolders("AllUsersPrograms") and CreateShortcut(path)
+' TDConfiguration calls is here: SpecialFolders("AllUsersPrograms") and CreateShortcut(path)
 ' with TargetPath, IconLocation and Save().
 ' The programs folder is the folder named by the environment variable TD_ALLUSERSPROGRAMS, else
 ' the "applications" folder of the user's data folder (~/.local/share/applications under Mono).
