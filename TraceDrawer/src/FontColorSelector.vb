@@ -107,23 +107,23 @@ Public Class FontColorSelector
     Private Sub _fontButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles _fontButton.Click
         Try
             Using fontDialog As New System.Windows.Forms.FontDialog
-            ' The dialog opens on the current font and colour. ShowColor adds the colour list.
-            fontDialog.Font = _fontInfo.Font
-            fontDialog.Color = _fontInfo.Color
-            fontDialog.ShowColor = True
-            fontDialog.ShowEffects = True
-            fontDialog.FontMustExist = True
+                ' The dialog opens on the current font and colour. ShowColor adds the colour list.
+                fontDialog.Font = _fontInfo.Font
+                fontDialog.Color = _fontInfo.Color
+                fontDialog.ShowColor = True
+                fontDialog.ShowEffects = True
+                fontDialog.FontMustExist = True
 
-            ' Only OK writes back and raises the event; a cancelled dialog changes nothing, but
-            ' the controls are still repopulated.
-            If fontDialog.ShowDialog() = DialogResult.OK Then
-                _fontInfo.Font = fontDialog.Font
-                _fontInfo.Color = fontDialog.Color
+                ' Only OK writes back and raises the event; a cancelled dialog changes nothing, but
+                ' the controls are still repopulated.
+                If fontDialog.ShowDialog() = DialogResult.OK Then
+                    _fontInfo.Font = fontDialog.Font
+                    _fontInfo.Color = fontDialog.Color
 
-                RaiseEvent OnFontAndColorChanged(Me, New System.EventArgs)
-            End If
+                    RaiseEvent OnFontAndColorChanged(Me, New System.EventArgs)
+                End If
 
-            PopulateControls()
+                PopulateControls()
             End Using
 
         Catch exception As System.Exception

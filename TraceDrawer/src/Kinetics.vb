@@ -331,21 +331,21 @@ Imports rmathif
             ' is set by Update once curves exist; an item without curves has none and writes no
             ' Argument element. Units and error measures are not written here.
             If Me._arguments IsNot Nothing Then
-            For Each argument As FitArgument In Me._arguments
-                Dim argumentElement As System.Xml.XmlElement = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT)
-                arguments.AppendChild(argumentElement)
-                argumentElement.SetAttribute(_XML_ARGUMENT_NAME, argument.name)
-                argumentElement.SetAttribute(_XML_ARGUMENT_TYPE, argument.argumentType.ToString)
-                argumentElement.SetAttribute(_XML_ARGUMENT_ALLOW_NEGATIVE, argument.allowNegative.ToString)
-                argumentElement.SetAttribute(_XML_ARGUMENT_SCALE, argument.scale.ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
+                For Each argument As FitArgument In Me._arguments
+                    Dim argumentElement As System.Xml.XmlElement = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT)
+                    arguments.AppendChild(argumentElement)
+                    argumentElement.SetAttribute(_XML_ARGUMENT_NAME, argument.name)
+                    argumentElement.SetAttribute(_XML_ARGUMENT_TYPE, argument.argumentType.ToString)
+                    argumentElement.SetAttribute(_XML_ARGUMENT_ALLOW_NEGATIVE, argument.allowNegative.ToString)
+                    argumentElement.SetAttribute(_XML_ARGUMENT_SCALE, argument.scale.ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
 
-                builder = New System.Text.StringBuilder
-                For i As Integer = 0 To argument.fitVariable.Length - 1
-                    builder.Append(argument.fitVariable(i).ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
-                    builder.Append(CType(ControlChars.Tab, Char))
+                    builder = New System.Text.StringBuilder
+                    For i As Integer = 0 To argument.fitVariable.Length - 1
+                        builder.Append(argument.fitVariable(i).ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
+                        builder.Append(CType(ControlChars.Tab, Char))
+                    Next
+                    argumentElement.InnerText = builder.ToString.Trim
                 Next
-                argumentElement.InnerText = builder.ToString.Trim
-            Next
             End If
 
             'save the per set values

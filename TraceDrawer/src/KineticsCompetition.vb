@@ -343,24 +343,24 @@ Partial Public Class KineticsCompetition
 
       ' Store arguments Fit Arguments
       If _arguments IsNot Nothing Then
-      For Each fitArg As FitArgument In _arguments
-        Dim argElem As Xml.XmlElement = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT)
-        fitArgumentsElem.AppendChild(argElem)
-        argElem.SetAttribute(_XML_ARGUMENT_NAME, fitArg.name)
-        argElem.SetAttribute(_XML_ARGUMENT_TYPE, fitArg.argumentType.ToString())
-        argElem.SetAttribute(_XML_ARGUMENT_ALLOW_NEGATIVE, fitArg.allowNegative.ToString())
-        argElem.SetAttribute(_XML_ARGUMENT_SCALE, fitArg.scale.ToString(Globalization.NumberFormatInfo.InvariantInfo))
-        ' A fresh builder per argument. The values are tab-separated, for example [1, 2.5] becomes
-        ' "1\t2.5" after Trim, which LoadXML splits on tabs.
-        sb = New Text.StringBuilder
-        For i = 0 To fitArg.fitVariable.Length - 1
-          sb.Append(fitArg.fitVariable(i).ToString(Globalization.NumberFormatInfo.InvariantInfo))
-          sb.Append(ControlChars.Tab)
+        For Each fitArg As FitArgument In _arguments
+          Dim argElem As Xml.XmlElement = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT)
+          fitArgumentsElem.AppendChild(argElem)
+          argElem.SetAttribute(_XML_ARGUMENT_NAME, fitArg.name)
+          argElem.SetAttribute(_XML_ARGUMENT_TYPE, fitArg.argumentType.ToString())
+          argElem.SetAttribute(_XML_ARGUMENT_ALLOW_NEGATIVE, fitArg.allowNegative.ToString())
+          argElem.SetAttribute(_XML_ARGUMENT_SCALE, fitArg.scale.ToString(Globalization.NumberFormatInfo.InvariantInfo))
+          ' A fresh builder per argument. The values are tab-separated, for example [1, 2.5] becomes
+          ' "1\t2.5" after Trim, which LoadXML splits on tabs.
+          sb = New Text.StringBuilder
+          For i = 0 To fitArg.fitVariable.Length - 1
+            sb.Append(fitArg.fitVariable(i).ToString(Globalization.NumberFormatInfo.InvariantInfo))
+            sb.Append(ControlChars.Tab)
+          Next
+          ' Trim removes the trailing tab, so no empty field is produced when the text is split
+          ' again.
+          argElem.InnerText = sb.ToString.Trim
         Next
-        ' Trim removes the trailing tab, so no empty field is produced when the text is split
-        ' again.
-        argElem.InnerText = sb.ToString.Trim
-      Next
       End If
 
       ' Store curve names

@@ -130,16 +130,16 @@ Partial Friend Class MainForm
             ' give ".LTV" and go to OpenFileWithProgressForm. Any other extension, or a name with
             ' no extension, is tried as a run file instead.
             Try
-            If Path.GetExtension(fileName).ToUpper.Equals(".LTV") Then
-                Me.OpenFileWithProgressForm(fileName)
-            Else
-                ' OpenRunWithProgressForm returns False when it cannot read the file, and the user
-                ' then gets an information box naming only the file, not its folder. Initialize
-                ' still runs afterwards on an empty chart.
-                If Me.OpenRunWithProgressForm(fileName) = False Then
-                    MessageBox.Show(Me, "Unknown file format for file: " & Path.GetFileName(fileName), "TraceDrawer", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
+                If Path.GetExtension(fileName).ToUpper.Equals(".LTV") Then
+                    Me.OpenFileWithProgressForm(fileName)
+                Else
+                    ' OpenRunWithProgressForm returns False when it cannot read the file, and the user
+                    ' then gets an information box naming only the file, not its folder. Initialize
+                    ' still runs afterwards on an empty chart.
+                    If Me.OpenRunWithProgressForm(fileName) = False Then
+                        MessageBox.Show(Me, "Unknown file format for file: " & Path.GetFileName(fileName), "TraceDrawer", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
+                    End If
                 End If
-            End If
             Catch loadEx As Exception
                 OnException(loadEx)
             End Try

@@ -544,17 +544,17 @@ Partial Public Class OpenLTDataForm
             If _halflifeComboBox.SelectedIndex = _halflifeComboBox.Items.Count - 1 Then
                 newTriggered = True
                 Using customHalflifeForm As New CustomHalflifeFormEx
-                If customHalflifeForm.ShowDialog(_customHalflifeTime) = DialogResult.OK Then
-                    _customHalflifeTime = customHalflifeForm.HalflifeValue
-                Else
-                    ' On cancel, the selection goes back to entry 0, with _initiating set so this
-                    ' handler does not run again for that change.
-                    _customHalflifeTime = 1.0E+20 '100 000 000 000 000 000 000
+                    If customHalflifeForm.ShowDialog(_customHalflifeTime) = DialogResult.OK Then
+                        _customHalflifeTime = customHalflifeForm.HalflifeValue
+                    Else
+                        ' On cancel, the selection goes back to entry 0, with _initiating set so this
+                        ' handler does not run again for that change.
+                        _customHalflifeTime = 1.0E+20 '100 000 000 000 000 000 000
 
-                    _initiating = True
-                    _halflifeComboBox.SelectedIndex = 0
-                    _initiating = False
-                End If
+                        _initiating = True
+                        _halflifeComboBox.SelectedIndex = 0
+                        _initiating = False
+                    End If
                 End Using
             End If
             If _selectedNuclideIndex <> _halflifeComboBox.SelectedIndex OrElse newTriggered Then

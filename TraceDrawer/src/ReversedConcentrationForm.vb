@@ -985,18 +985,18 @@ Public Class ReversedConcentrationForm
             ' Hit test against all graph objects, so hovering a region box or a label also returns
             ' True here.
             Using g As Graphics = Me.CreateGraphics
-            If _chart.GraphPane.FindNearestObject(mousePt, g, current, index) Then
+                If _chart.GraphPane.FindNearestObject(mousePt, g, current, index) Then
 
-                ' The split pointer is shown only for the cursor and only with no modifier keys
-                ' held.
-                If current Is _cursor1 AndAlso System.Windows.Forms.Control.ModifierKeys = System.Windows.Forms.Keys.None Then
-                    _chart.Cursor = System.Windows.Forms.Cursors.VSplit
-                Else
-                    _chart.Cursor = System.Windows.Forms.Cursors.Default
+                    ' The split pointer is shown only for the cursor and only with no modifier keys
+                    ' held.
+                    If current Is _cursor1 AndAlso System.Windows.Forms.Control.ModifierKeys = System.Windows.Forms.Keys.None Then
+                        _chart.Cursor = System.Windows.Forms.Cursors.VSplit
+                    Else
+                        _chart.Cursor = System.Windows.Forms.Cursors.Default
+                    End If
+                    _chart.Invalidate()
+                    Return True
                 End If
-                _chart.Invalidate()
-                Return True
-            End If
             End Using
 
             _chart.Cursor = System.Windows.Forms.Cursors.Default

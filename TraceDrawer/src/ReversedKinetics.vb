@@ -506,23 +506,23 @@ Partial Public Class ReversedKinetics
             ' tabs. Numbers use the invariant culture, so a file written under a locale with
             ' decimal commas still parses elsewhere.
             If _arguments IsNot Nothing Then
-            For Each fa As rmathif.FitArgument In _arguments
-                argument = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT)
-                args.AppendChild(argument)
-                argument.SetAttribute(_XML_ARGUMENT_NAME, fa.name)
-                argument.SetAttribute(_XML_ARGUMENT_TYPE, fa.argumentType.ToString())
-                argument.SetAttribute(_XML_ARGUMENT_ALLOW_NEGATIVE, fa.allowNegative.ToString())
-                argument.SetAttribute(_XML_ARGUMENT_SCALE, fa.scale.ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
-                svalues = New StringBuilder()
-                For i = 0 To fa.fitVariable.Length - 1
-                    svalues.Append(fa.fitVariable(i).ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
-                    svalues.Append(ControlChars.Tab)
+                For Each fa As rmathif.FitArgument In _arguments
+                    argument = parentNode.OwnerDocument.CreateElement(_XML_ARGUMENT)
+                    args.AppendChild(argument)
+                    argument.SetAttribute(_XML_ARGUMENT_NAME, fa.name)
+                    argument.SetAttribute(_XML_ARGUMENT_TYPE, fa.argumentType.ToString())
+                    argument.SetAttribute(_XML_ARGUMENT_ALLOW_NEGATIVE, fa.allowNegative.ToString())
+                    argument.SetAttribute(_XML_ARGUMENT_SCALE, fa.scale.ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
+                    svalues = New StringBuilder()
+                    For i = 0 To fa.fitVariable.Length - 1
+                        svalues.Append(fa.fitVariable(i).ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
+                        svalues.Append(ControlChars.Tab)
+                    Next
+                    ' The loop leaves a tab after every value, and Trim removes the last one. For
+                    ' start values {1, 2} the text is "1", tab, "2". LoadXML splits on tabs to get the
+                    ' same two values back.
+                    argument.InnerText = svalues.ToString().Trim()
                 Next
-                ' The loop leaves a tab after every value, and Trim removes the last one. For
-                ' start values {1, 2} the text is "1", tab, "2". LoadXML splits on tabs to get the
-                ' same two values back.
-                argument.InnerText = svalues.ToString().Trim()
-            Next
             End If
 
             ' perset id
