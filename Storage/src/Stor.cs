@@ -2108,6 +2108,7 @@ namespace Storage
 
 
             IFormatter formatter = new BinaryFormatter();
+            formatter.Binder = new StorBinder();
             try
             {
                 using (FileStream ss = new FileStream(fName, FileMode.Open, FileAccess.Read, FileShare.None))
@@ -2148,6 +2149,7 @@ namespace Storage
             if (!functionReturnValue)
             {
                 formatter = new BinaryFormatter();
+                formatter.Binder = new StorBinder();
                 try
                 {
                     using (FileStream ss = new FileStream(fName, FileMode.Open, FileAccess.Read, FileShare.None))
@@ -2173,6 +2175,7 @@ namespace Storage
             {
                 AssayData aData = new AssayData();
                 formatter = new BinaryFormatter();
+                formatter.Binder = new StorBinder();
                 try {
                     using (FileStream ss = new FileStream(fName, FileMode.Open, FileAccess.Read, FileShare.None))
                     {
@@ -2953,5 +2956,25 @@ namespace Storage
         }
         #endregion
         #endregion
+    }
+
+    // Binder of the formatters that read a data file in Stor.Load. A .sdf file holds only the
+    // [Serializable] types of this assembly and the framework types their fields keep: ArrayList,
+    // Hashtable (MetaInformation), MemoryStream (LabBookStream) and Color (ChanColors, LineColor);
+    // primitives, strings, DateTime and their arrays need no binding. Any other type named in a
+    // file is refused with a SerializationException, so the file fails to load like a corrupt one.
+    internal class StorBinder : SerializationBinder
+    {
+        private static readonly Type[] frameworkTypes = { typeof(ArrayList), typeof(Hashtable), typeof(MemoryStream), typeof(Color) };
+
+        public override Type BindToType(String assemblyName, String typeName)
+        {
+            String assembly = new AssemblyName(assemblyName).Name;
+            Type type = null;
+            if (assembly == typeof(Stor).Assembly.GetName().Name) type = typeof(Stor).Assembly.GetType(typeName);
+            else foreach (Type t in frameworkTypes) if (t.FullName == typeName && t.Assembly.GetName().Name == assembly) type = t;
+            if (type == null) throw new SerializationException("The type " + typeName + ", " + assemblyName + " is not allowed in a data file");
+            return type;
+        }
     }
 }

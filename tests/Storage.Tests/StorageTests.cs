@@ -1,3 +1,4 @@
+using System.Diagnostics;
 using System.IO;
 using System.Runtime.Serialization.Formatters.Binary;
 using AppSettings;
@@ -56,6 +57,28 @@ public class StorageTests
 		Stor l = new Stor();
 		Assert.True(l.Load(file));
 		Assert.Equal(new object[] { "Ch1" }, l.ChanNames.ToArray());
+	}
+
+	[Fact]
+	public void FileHoldingATypeOutsideTheAssayDataIsRefusedByTheFormatter()
+	{
+		string file = Path.GetTempFileName();
+		using (FileStream fs = File.Create(file)) new BinaryFormatter().Serialize(fs, new System.Version(1, 2));
+		StringWriter log = new StringWriter();
+		TextWriterTraceListener listener = new TextWriterTraceListener(log);
+		Trace.Listeners.Add(listener);
+		try
+		{
+			Assert.False(new Stor().Load(file));
+		}
+		finally
+		{
+			Trace.Listeners.Remove(listener);
+		}
+		listener.Flush();
+		// Refused while reading, with the type named, not only when cast after it was made.
+		Assert.Contains("System.Version, mscorlib", log.ToString());
+		Assert.Contains("is not allowed in a data file", log.ToString());
 	}
 
 	[Fact]
