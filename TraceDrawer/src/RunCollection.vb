@@ -844,7 +844,7 @@ Public Class RunCollection
         Dim cryptoStream As CryptoStream = Nothing
 
         Try
-            fs = New FileStream(filename, FileMode.OpenOrCreate)
+            fs = New FileStream(filename, FileMode.Create)
             Dim formatter As New System.Runtime.Serialization.Formatters.Soap.SoapFormatter
             If crypto Then
                 key(5) = 1
@@ -857,6 +857,11 @@ Public Class RunCollection
             Else
                 formatter.Serialize(fs, Me)
             End If
+
+            For Each run As Run In _runs
+                run.IsDirty = False
+            Next
+            _isDirty = False
         Catch ex As Exception
             Throw New RunCollectionException(RunCollectionException.RunCollectionExceptionType.FailedToSaveFile, filename, ex)
         Finally
@@ -871,10 +876,6 @@ Public Class RunCollection
                 fs.Close()
             End If
 
-            For Each run As Run In _runs
-                run.IsDirty = False
-            Next
-            _isDirty = False
         End Try
     End Sub
 
@@ -907,16 +908,16 @@ Public Class RunCollection
 
             Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
             formatter.Serialize(fs, Me)
+            For Each run As Run In _runs
+                run.IsDirty = False
+            Next
+            _isDirty = False
         Catch ex As Exception
             Throw New RunCollectionException(RunCollectionException.RunCollectionExceptionType.FailedToSaveFile, filename, ex)
         Finally
             If Not fs Is Nothing Then
                 fs.Close()
             End If
-            For Each run As Run In _runs
-                run.IsDirty = False
-            Next
-            _isDirty = False
         End Try
     End Sub
 

@@ -212,4 +212,37 @@ Public Class ProjectFileTests
         Assert.Empty(_messages)
         Assert.Equal(saved, [Global]._runCollection.FileName)
     End Sub
+
+    ''' <summary>
+    ''' With the SOAP preference, a plain save over a longer earlier version of the file leaves none
+    ''' of its old bytes behind: the project opens again.
+    ''' </summary>
+    <Fact>
+    Public Sub SoapSaveOverALongerFileOpensAgain()
+        Dim file As String = Copy("soap.ltv")
+        Start(file)
+        [Global]._preferences.SOAPFileFormat = True
+        [Global]._runCollection.Description = New String("x"c, 10000)
+        Click(_form._saveMenuItem)
+        [Global]._runCollection.Description = "short"
+        Click(_form._saveMenuItem)
+        Click(_form._newMenuItem)
+        Click(_form._openMenuItem, file, "OK")
+
+        Assert.Empty(_messages)
+        Assert.Equal("short", [Global]._runCollection.Description)
+        Assert.Equal({"A", "B"}, RunIds())
+    End Sub
+
+    ''' <summary>A save in SOAP or binary format that fails (its folder does not exist) leaves the project dirty.</summary>
+    <Theory>
+    <InlineData(RunCollection.FileFormat.SOAP)>
+    <InlineData(RunCollection.FileFormat.Binary)>
+    Public Sub FailedSaveLeavesTheProjectDirty(format As RunCollection.FileFormat)
+        Start(_sample)
+        [Global]._runCollection.Description = "changed"
+        Dim missing As String = Path.Combine(_dir, "missing", "saved.ltv")
+        Assert.Throws(Of RunCollectionException)(Sub() [Global]._runCollection.Save(missing, format, False, New ProgressForm("test")))
+        Assert.True([Global]._runCollection.IsDirty)
+    End Sub
 End Class
