@@ -63,7 +63,8 @@ Partial Public Class ProgressForm
 #Region " Initialize "
 
 	''' <summary>
-	''' fitProgressMode only decides whether the abort button stays visible.
+	''' fitProgressMode decides whether the abort button stays visible; the form keeps its bottom
+	''' row while the button or the time labels of a timed operation are shown.
 	''' </summary>
 	Private Sub Initialize(ByVal text As String, ByVal fitProgressMode As Boolean, ByVal timedOperation As Boolean)
 
@@ -80,9 +81,9 @@ Partial Public Class ProgressForm
 
 		If Not Me._abortButtonVisible Then
 			Me._abortButton.Visible = False
-			' Shrinks the outer height to 90 pixels, which clips the bottom row that holds the
-			' button.
-			Me.Height = 90
+			' Without the time row either, shrinks the outer height to 90 pixels, which clips the
+			' bottom row that holds the button and the time labels.
+			If Not timedOperation Then Me.Height = 90
 		End If
 
 		If Not timedOperation Then

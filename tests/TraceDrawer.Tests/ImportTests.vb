@@ -225,6 +225,17 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub SimulatingDataProgressFormHoldsTheElapsedTimeRow()
+        ' The progress dialog of the simulated-data job: timed, without an abort button. Measured
+        ' before Show: Mono sizes the designed client area without the caption bar and takes the
+        ' bar's height out of it once the form is shown.
+        Using progress As New ProgressForm("Simulating data", False, True)
+            Assert.InRange(progress._timeLabel.Bottom, 0, progress.ClientSize.Height)
+            Assert.InRange(progress._timeNameLabel.Bottom, 0, progress.ClientSize.Height)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OldRawXmlRmlGivesPeakMinusBackgroundPerBlock()
         Licensed(LicenseCheck.CompanyIdentification.Gartelor)
         Dim run As Run = AddOneRun(Data("lt_old.rml"))
