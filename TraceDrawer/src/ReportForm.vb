@@ -2648,6 +2648,9 @@ Public Class ReportForm
                     ' The printer settings chosen in the dialog replace the defaults the document
                     ' was built with.
                     _report.PrinterSettings = printDialog.PrinterSettings
+                    ' A click on a closed preview's toolbar may have left the flag raised; cleared
+                    ' here, _report_BeginPrint lets this job through.
+                    _cancelPrint = False
                     _report.Print()
                     ' Setting DialogResult ends the modal ShowDialog, and the overload then saves
                     ' the session state.
@@ -2805,8 +2808,8 @@ Public Class ReportForm
     ''' <remarks></remarks>
     Private Sub _report_BeginPrint(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintEventArgs) _
      Handles _report.BeginPrint
-        ' Cancels a job whenever the flag is raised; only _previewPrintButton_Click clears it
-        ' before printing.
+        ' Cancels a job whenever the flag is raised; _previewPrintButton_Click and
+        ' _printButton_Click clear it before printing.
         If _cancelPrint Then
             e.Cancel = True
         End If

@@ -78,4 +78,42 @@ Public Class ReportTests
         Assert.Contains("A2", recorder.Texts)
         Assert.Contains("3.00e-9", recorder.Texts)
     End Sub
+
+    <Fact>
+    Public Sub PrintAfterAClickOnThePreviewToolbarPrintsTheReport()
+        Start()
+        Dim templates As String = Path.Combine(Application.StartupPath, "ApplicationData")
+        Dim made As Boolean = Not Directory.Exists(templates)
+        Directory.CreateDirectory(templates)
+        If made Then File.Copy(Path.Combine(AppContext.BaseDirectory, "ApplicationData", "ReportData.xml"), Path.Combine(templates, "ReportData.xml"))
+        Dim pages As Integer = 0
+        Try
+            Answer(AddressOf _form._printMenuItem.PerformClick,
+                   New Action(Of Form)(Sub(d)
+                                           Dim dialog = TryCast(d, ReportForm)
+                                           If dialog Is Nothing Then d.Close() : Return
+                                           ' A click on the preview's toolbar (its zoom, say) before the preview was closed.
+                                           GetType(ReportForm).GetMethod("_previewToolbar_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(dialog, {Nothing, EventArgs.Empty})
+                                           ' Print's own dialog gets OK; the job goes to pages counted here, not to the printer.
+                                           Dim timer As New Timer With {.Interval = 100}
+                                           AddHandler timer.Tick,
+                                               Sub()
+                                                   Dim p As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible AndAlso f IsNot dialog)
+                                                   If p Is Nothing Then Return
+                                                   timer.Stop()
+                                                   Dim report = DirectCast(GetType(ReportForm).GetProperty("_report", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog), ReportDocument)
+                                                   report.PrintController = New PreviewPrintController
+                                                   AddHandler report.PrintPage, Sub() pages += 1
+                                                   p.Controls.OfType(Of Button).First(Function(b) b.Text = "OK").PerformClick()
+                                               End Sub
+                                           timer.Start()
+                                           dialog._printButton.PerformClick()
+                                           timer.Dispose()
+                                       End Sub))
+        Finally
+            If made Then Directory.Delete(templates, True)
+        End Try
+        Assert.Empty(_messages)
+        Assert.NotEqual(0, pages)
+    End Sub
 End Class
