@@ -473,11 +473,16 @@ Public Class MiniatureChart
         img = CType(img.Clone, Bitmap)
         colorMap.OldColor = _run.BackgroundColor
         selectedAttributes.SetRemapTable(New Drawing.Imaging.ColorMap() {colorMap})
-        Dim g As Graphics = Graphics.FromImage(img)
-        g.DrawImage(_bgImage, _
-            New Point() {New Point(0, 0), New Point(img.Width, 0), New Point(0, img.Height)}, _
-            New Rectangle(0, 0, img.Width, img.Height), GraphicsUnit.Pixel, selectedAttributes)
+        Using g As Graphics = Graphics.FromImage(img)
+            g.DrawImage(_bgImage, _
+                New Point() {New Point(0, 0), New Point(img.Width, 0), New Point(0, img.Height)}, _
+                New Rectangle(0, 0, img.Width, img.Height), GraphicsUnit.Pixel, selectedAttributes)
+        End Using
+        selectedAttributes.Dispose()
+        ' A marked copy replaces the recolored one, which is then no longer needed.
+        Dim recolored As Image = img
         img = AddColorMarker(img)
+        If img IsNot recolored Then recolored.Dispose()
         Return img
     End Function
 
@@ -572,8 +577,7 @@ Public Class MiniatureChart
         End If
         Dim b_img As Image = CType(img.Clone, Image)
         Dim size As Integer = CInt(img.Height * _COLOR_PERCENTAGE)
-        Using brush As New SolidBrush(_run.MarkColor)
-            Dim g As Graphics = Graphics.FromImage(b_img)
+        Using brush As New SolidBrush(_run.MarkColor), g As Graphics = Graphics.FromImage(b_img)
             g.FillPie(brush, New Rectangle(0 - size, 0 - size, size * 2, size * 2), 0, 90)
         End Using
         Return b_img
@@ -585,14 +589,18 @@ Public Class MiniatureChart
 
     ''' <summary>
     ''' The snapshot is recolored or marked on every paint, not cached, so selection and mark-color
-    ''' changes show up without a rebuild.
+    ''' changes show up without a rebuild. The copy painted is disposed right after drawing.
     ''' </summary>
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
+        Dim img As Image
         If _selected Then
-            e.Graphics.DrawImage(GetSelectedImage(_bgImage), 0, 0)
+            img = GetSelectedImage(_bgImage)
         Else
-            e.Graphics.DrawImage(AddColorMarker(_bgImage), 0, 0)
+            img = AddColorMarker(_bgImage)
         End If
+        e.Graphics.DrawImage(img, 0, 0)
+        ' AddColorMarker hands back _bgImage itself when there is no mark to add.
+        If img IsNot _bgImage Then img.Dispose()
         If _current Then
             ' Four nested one-pixel rectangles, each 2 pixels smaller than the last, form a solid
             ' 4-pixel frame. At a width of 312 the rectangle widths are 311, 309, 307 and 305.
